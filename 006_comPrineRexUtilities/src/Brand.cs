@@ -1,0 +1,12 @@
+namespace com.PrineRex.Utilities
+{
+  /// <summary>
+  /// The brand whose labels and defaults the program uses.
+  /// </summary>
+  public enum Brand
+  {
+    Socket,
+    PrineRex,
+    Other
+  }
+}

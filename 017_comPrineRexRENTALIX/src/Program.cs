@@ -1,0 +1,65 @@
+using System;
+using System.Linq;
+using System.Windows.Forms;
+using System.IO;
+using System.IO.Ports;
+using Shared;
+using Analysis;
+using SerialComms;
+using C1.Win.C1FlexGrid;
+
+
+namespace com.PrineRex.RENTALIX
+{
+    static class Program
+    {
+        private static MainForm TheMainForm;  // for recieving messages from other instances that double-clicked a location file
+        [STAThread]
+        static void Main(string[] args)
+        {
+            TheMainForm = new MainForm(args);
+            SingleInstanceApplication.Run(TheMainForm, NewInstanceHandler);
+        }
+        public static void NewInstanceHandler(object sender, Microsoft.VisualBasic.ApplicationServices.StartupNextInstanceEventArgs e)
+        {
+            string S = "";
+            // Index 0 is skipped as the executable path. A path containing spaces arrives split
+            // over several arguments, so pieces are joined with a space until the text names an
+            // existing file.
+            for (int I = 1; I < e.CommandLine.Count; I++) {
+                S += e.CommandLine[I]; S += " ";
+                if (S.ToLower().Contains(".lcz") || S.ToLower().Contains(".loc") || S.ToLower().Contains(".lxx"))
+                {
+                    if (File.Exists(S))
+                    {
+                        // A file SmartOpenFiles declines is added as a new location view instead.
+                        if (!TheMainForm.SmartOpenFiles(S)) {
+                            TheMainForm.AddLocationForm(S);
+                        }                       
+                        // Reset only after a file is found, so a partial path keeps collecting the
+                        // following arguments.
+                        S = "";
+                    }
+                }
+            }
+            e.BringToForeground = true;
+        }
+    }
+    public class SingleInstanceApplication :
+            Microsoft.VisualBasic.ApplicationServices.WindowsFormsApplicationBase
+    {
+        SingleInstanceApplication()
+        {
+            base.IsSingleInstance = true;
+        }
+        public static void Run ( MainForm f, Microsoft.VisualBasic.ApplicationServices.StartupNextInstanceEventHandler startupHandler)
+        {
+            SingleInstanceApplication R = new SingleInstanceApplication();
+            R.MainForm = f;
+            R.StartupNextInstance += startupHandler;
+            // A second launch passes its arguments to the first copy's StartupNextInstance handler
+            // and then exits.
+            R.Run(Environment.GetCommandLineArgs());
+        }
+    }
+}
