@@ -1,0 +1,1 @@
+// Stubs project root; the stand-ins live in the subfolders.
