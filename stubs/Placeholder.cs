@@ -1,1 +1,0 @@
-// Stubs project root; the stand-ins live in the subfolders.
