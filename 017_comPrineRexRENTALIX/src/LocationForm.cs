@@ -1109,7 +1109,7 @@ namespace com.PrineRex.RENTALIX
 
         private void noteToolBar1_NoteButtonClicked(object sender, NoteButtonArgs arg)
         {
-            if (arg.ntd.Type == Notes.NoteType.Photo)
+            if (arg.ntd != null && arg.ntd.Type == Notes.NoteType.Photo)
             {
                 ShowPhotoReview();
                 return;
@@ -1324,7 +1324,7 @@ namespace com.PrineRex.RENTALIX
                 DialogResult result = axesselect.ShowDialog();
                 if (DialogResult.OK == result)
                 {
-                    NoTimeXYGraph tmpgraph = new NoTimeXYGraph(_logger, dupetable, axesselect.PrimaryAxes[0], axesselect.SecondaryAxes[0], _title, _notes);
+                    NoTimeXYGraph tmpgraph = new NoTimeXYGraph(_logger, dupetable, axesselect.PrimaryAxes[0], axesselect.SecondaryAxes[0], _title, _notes, RenderModeType.NormalRENTALIX);
                     tmpgraph.MdiParent = this.MdiParent;
                     tmpgraph.Show();
                     if (tmpgraph.WindowState != FormWindowState.Maximized)
@@ -1643,7 +1643,7 @@ namespace com.PrineRex.RENTALIX
                 int[] primary = new int[] { colforiaqid - 1 };
                 int[] secondary = new int[0];
                 com.PrineRex.Graph.XYGraph tmpgraph = new com.PrineRex.Graph.XYGraph(this.Logger, _table, primary, secondary,
-                    _title, _notes);
+                    _title, _notes, RenderModeType.NormalRENTALIX);
 
                 tmpgraph.MdiParent = this.MdiParent;
                 tmpgraph.Show();

@@ -2032,10 +2032,10 @@ namespace com.PrineRex.RENTALIX
                 // The last site folder is stored with a trailing backslash.
                 RegistryRelated.WriteRENTALIXRegistryItem("Directory:LastSite", usepath2);
 
-                string sitename = Site.SiteName(path, path);
+                string sitename = com.PrineRex.FileLocation.Site.SiteName(path, path);
 
                 Site si = new Site(path, null);
-                si.DateFormat = Site.DateSpanFormats.Initial_Final;
+                si.DateFormat = com.PrineRex.FileLocation.Site.DateSpanFormats.Initial_Final;
 
                 string[] files = si.GetFilesRecursive();
                 // Outdoor air files are moved to the top before the table is built, which puts
@@ -2099,10 +2099,10 @@ namespace com.PrineRex.RENTALIX
                     usepath2 += "\\";
                 RegistryRelated.WriteRENTALIXRegistryItem("Directory:LastSite", usepath2);
 
-                string sitename = Site.SiteName(path, path);
+                string sitename = com.PrineRex.FileLocation.Site.SiteName(path, path);
 
                 Site si = new Site(path, null);
-                si.DateFormat = Site.DateSpanFormats.Initial_Final;
+                si.DateFormat = com.PrineRex.FileLocation.Site.DateSpanFormats.Initial_Final;
 
                 string[] files = si.GetFilesRecursive();
                 //
@@ -3179,7 +3179,7 @@ namespace com.PrineRex.RENTALIX
                     if (!inil.EndsWith("\\"))
                         inil += "\\";
                     inil += "PrineRex Sensing Solutions\\";
-                    path = Utilities.DirectoryRelated.FindFile(inil, "");
+                    path = Utilities.DirectoryRelated.FindFile(inil, "AdvancedSenseTransferPC.exe");
                     if (path == null)
                     {
                         inil = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ProgramFiles);

@@ -17,7 +17,8 @@ namespace com.PrineRex.RENTALIX
         private LinkLabel linkLabel2;
         private LinkLabel linkLabel1;
 
-        const String _urlupdates = "https://news.example/news/news.xml";
+        // The feed address is a setting (NewsFeedURL), pointing at this machine unless set.
+        static String _urlupdates { get { return RegistryRelated.GetRENTALIXRegistryItem("NewsFeedURL", "http://127.0.0.1/news/news.xml").ToString(); } }
         private Button buttonSnooze;
         private Button buttonClose;
         private Timer timer1;

@@ -677,6 +677,7 @@ namespace com.PrineRex.RENTALIX
 			this.Size = new System.Drawing.Size(184, 150);
 			this.DragOver += new System.Windows.Forms.DragEventHandler(this.NoteDisplay_DragOver);
 			this.DragDrop += new System.Windows.Forms.DragEventHandler(this.NoteDisplay_DragDrop);
+			this.Resize += new System.EventHandler(this.NoteDisplay_Resize);
 			this.ResumeLayout(false);
 
 		}

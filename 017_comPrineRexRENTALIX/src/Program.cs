@@ -13,12 +13,13 @@ namespace com.PrineRex.RENTALIX
 {
     static class Program
     {
-        private static MainForm TheMainForm;  // for recieving messages from other instances that double-clicked a location file
+        internal static MainForm TheMainForm;  // for recieving messages from other instances that double-clicked a location file
         [STAThread]
         static void Main(string[] args)
         {
-            TheMainForm = new MainForm(args);
-            SingleInstanceApplication.Run(TheMainForm, NewInstanceHandler);
+            // The main form is built by the first instance only (OnCreateMainForm), so a second
+            // start hands its arguments over without cleaning up the first one's files.
+            SingleInstanceApplication.Run(args, NewInstanceHandler);
         }
         public static void NewInstanceHandler(object sender, Microsoft.VisualBasic.ApplicationServices.StartupNextInstanceEventArgs e)
         {
@@ -48,14 +49,20 @@ namespace com.PrineRex.RENTALIX
     public class SingleInstanceApplication :
             Microsoft.VisualBasic.ApplicationServices.WindowsFormsApplicationBase
     {
+        string[] _args;
         SingleInstanceApplication()
         {
             base.IsSingleInstance = true;
         }
-        public static void Run ( MainForm f, Microsoft.VisualBasic.ApplicationServices.StartupNextInstanceEventHandler startupHandler)
+        protected override void OnCreateMainForm()
+        {
+            Program.TheMainForm = new MainForm(_args);
+            this.MainForm = Program.TheMainForm;
+        }
+        public static void Run ( string[] args, Microsoft.VisualBasic.ApplicationServices.StartupNextInstanceEventHandler startupHandler)
         {
             SingleInstanceApplication R = new SingleInstanceApplication();
-            R.MainForm = f;
+            R._args = args;
             R.StartupNextInstance += startupHandler;
             // A second launch passes its arguments to the first copy's StartupNextInstance handler
             // and then exits.
