@@ -1,5 +1,6 @@
 using System;
 using System.Xml;
+using com.PrineRex.Shared.DSII;
 using com.PrineRex.Shared.Sensors;
 using System.Collections;
 using com.PrineRex.Shared;

@@ -83,7 +83,12 @@ namespace com.PrineRex.Utilities
 			Warn,
 			Error,
 			Fatal,
-			Debug
+			Debug,
+			Info,
+			// The names callers use, each on the level it means.
+			Warning = Warn, Minor = Warn, Low = Warn, LOW = Warn, MEDIUM = Warn,
+			Exception = Error, Unexpected = Error, Unknown = Error, High = Error, Major = Error,
+			Critical = Fatal, Information = Info, Message = Info
 		}
 
 		public void Add(string s, Exception e, ErrorType type, string source)

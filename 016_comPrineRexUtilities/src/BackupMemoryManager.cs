@@ -62,7 +62,7 @@ namespace com.PrineRex.Utilities
 		private long _memondevice;
 		private long _memorythreshold = 500;
 
-		private Wolf.Logging.WolfErrorLog _errorlogger;
+		private WolfErrorLog _errorlogger;
 
 		public string BackupPath
 		{
@@ -97,7 +97,7 @@ namespace com.PrineRex.Utilities
 			}
 		}
 
-		public BackupManager(WolfSettings set,Wolf.Logging.WolfErrorLog errlog)
+		public BackupManager(WolfSettings set,WolfErrorLog errlog)
 		{
 			_errorlogger = errlog;
 			MemoryManager mm = new MemoryManager(set);
@@ -117,7 +117,7 @@ namespace com.PrineRex.Utilities
 					{
 						places.Add(item);
 						if (_errorlogger != null)
-							_errorlogger.Log(Wolf.Logging.WolfErrorLog.ErrorMessageLevel.Debug,"Backup Memory Possible Location=" + item);
+							_errorlogger.Log(WolfErrorLog.ErrorMessageLevel.Debug,"Backup Memory Possible Location=" + item);
 					}
 
 				}
@@ -154,7 +154,7 @@ namespace com.PrineRex.Utilities
 				}
 
 				if (_errorlogger != null)
-					_errorlogger.Log(Wolf.Logging.WolfErrorLog.ErrorMessageLevel.Debug,"Backup Memory Location=" + _backuppath);
+					_errorlogger.Log(WolfErrorLog.ErrorMessageLevel.Debug,"Backup Memory Location=" + _backuppath);
 
 			}
 		}
@@ -174,7 +174,7 @@ namespace com.PrineRex.Utilities
 
 				ArrayList copytothese = new ArrayList();
 
-				Wolf.Logging.FileRelated.FindAll(MemoryManager.TheRootSiteFolder,"*.loc",ref copytothese);
+				FileRelated.FindAll(MemoryManager.TheRootSiteFolder,"*.loc",ref copytothese);
 
 				copytothese.Sort(new BackupFileSort());
 
@@ -196,7 +196,7 @@ namespace com.PrineRex.Utilities
 				try
 				{
 					ArrayList backup = new ArrayList();
-					Wolf.Logging.FileRelated.FindAll(this.BackupPath,"*.loc",ref backup);
+					FileRelated.FindAll(this.BackupPath,"*.loc",ref backup);
 					if (backup != null)
 						if (backup.Count > 0)
 					{
@@ -218,7 +218,7 @@ namespace com.PrineRex.Utilities
 								if (boolok)
 								{
 									if (_errorlogger != null)
-										_errorlogger.Log(Wolf.Logging.WolfErrorLog.ErrorMessageLevel.Debug,"Backup skipped : "+check.FullName);
+										_errorlogger.Log(WolfErrorLog.ErrorMessageLevel.Debug,"Backup skipped : "+check.FullName);
 									return true;
 								}
 							}
@@ -240,12 +240,12 @@ namespace com.PrineRex.Utilities
 				LocationManager.CopyLocation(im.FullName,im.DirectoryName,desiname,out newloc);
 
 				if (_errorlogger != null)
-					_errorlogger.Log(Wolf.Logging.WolfErrorLog.ErrorMessageLevel.Debug,"Backup To =" + newloc);
+					_errorlogger.Log(WolfErrorLog.ErrorMessageLevel.Debug,"Backup To =" + newloc);
 			}
 			catch (Exception e)
 			{
 				if (_errorlogger != null)
-					_errorlogger.Log(Wolf.Logging.WolfErrorLog.ErrorMessageLevel.Error,"Backup Exception-B",e);
+					_errorlogger.Log(WolfErrorLog.ErrorMessageLevel.Error,"Backup Exception-B",e);
 				return false;
 			}
 
@@ -271,7 +271,7 @@ namespace com.PrineRex.Utilities
 						return;
 
 					if (_errorlogger != null)
-						_errorlogger.Log(Wolf.Logging.WolfErrorLog.ErrorMessageLevel.Debug,"Backup Delete Site =" + oldestname);
+						_errorlogger.Log(WolfErrorLog.ErrorMessageLevel.Debug,"Backup Delete Site =" + oldestname);
 
 					if (oldestname != null && oldestname.Length > 0)
 						LocationManager.DeleteSite(oldestname);
@@ -282,7 +282,7 @@ namespace com.PrineRex.Utilities
 			catch (Exception e)
 			{
 				if (_errorlogger != null)
-					_errorlogger.Log(Wolf.Logging.WolfErrorLog.ErrorMessageLevel.Error,"Backup Exception-A",e);
+					_errorlogger.Log(WolfErrorLog.ErrorMessageLevel.Error,"Backup Exception-A",e);
 			}
 		}
 
@@ -319,7 +319,7 @@ namespace com.PrineRex.Utilities
 			catch (Exception e)
 			{
 				if (_errorlogger != null)
-					_errorlogger.Log(Wolf.Logging.WolfErrorLog.ErrorMessageLevel.Error,"Backup Exection",e);
+					_errorlogger.Log(WolfErrorLog.ErrorMessageLevel.Error,"Backup Exection",e);
 			}
 			return null;
 		}

@@ -2,8 +2,6 @@ using System;
 using System.Xml;
 using System.Collections;
 
-using Wolf.Settings;
-using PrineRex.Calibration;
 using com.PrineRex.Shared.Sensors;
 
 namespace com.PrineRex.Utilities

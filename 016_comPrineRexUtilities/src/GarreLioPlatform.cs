@@ -20,7 +20,8 @@ namespace com.PrineRex.Utilities
     {
         Socket = 0,
         PrineRex = 1,
-        Other = 2
+        Other = 2,
+        SmartMedic = 3
     }
     public class GarreLioPlatform
     {

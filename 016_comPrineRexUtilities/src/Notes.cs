@@ -1,5 +1,6 @@
 using System;
 using com.PrineRex.Shared.Location;
+using com.PrineRex.Utilities;
 using System.Collections;
 using System.Data;
 using System.Drawing;
@@ -7,10 +8,10 @@ using System.Drawing.Imaging;
 using System.IO;
 using System.Xml;
 
-namespace com.PrineRex.Utilities
+namespace com.PrineRex.FileLocation
 {
 
-	public class Notes
+	public partial class Notes
 	{
         public enum NoteType
         {
@@ -323,7 +324,7 @@ namespace com.PrineRex.Utilities
 
             // English uses the built-in text. Other languages look up "NOTE_" plus the type name
             // and fall back to the English text.
-            if (GlobalResources.Resource.SelectedLanguage != GlobalResources.LanguagesType.English)
+            if (GlobalResources.Resource.SelectedLanguage != International.Languages.English)
             {
                 desc = GlobalResources.Resource.NoteLookup("NOTE_" + nt.ToString().ToUpper(), desc);
             }

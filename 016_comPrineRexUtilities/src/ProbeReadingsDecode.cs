@@ -2,7 +2,6 @@ using System;
 using System.Collections;
 using System.Windows.Forms;
 using com.PrineRex.Shared.DSII;
-using com.PrineRex.ExperimentObjects.Hardware;
 using System.Xml;
 
 namespace com.PrineRex.Utilities

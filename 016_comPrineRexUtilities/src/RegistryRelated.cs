@@ -201,5 +201,65 @@ namespace com.PrineRex.Utilities
         }	
 	
 
+
+        /// <summary>The program's own settings key (HKCU); its sub keys hold grouped items.</summary>
+        public const string RENTALIXKEY = @"SOFTWARE\PrineRex\GarreLioPC";
+
+        public static object GetRENTALIXRegistryItem(string name, object def)
+        {
+            return GetRENTALIXRegistryItem(name, "", def);
+        }
+
+        public static object GetRENTALIXRegistryItem(string name, string sub, object def)
+        {
+            string key = RENTALIXKey(sub);
+            return key == null ? def : GetRegistryItem(key, name, def);
+        }
+
+        public static void WriteRENTALIXRegistryItem(string name, object val)
+        {
+            WriteRENTALIXRegistryItem(name, "", val);
+        }
+
+        public static void WriteRENTALIXRegistryItem(string name, string sub, object val)
+        {
+            string key = RENTALIXKey(sub);
+            if (key != null) WriteRegistryItem(key, name, val);
+        }
+
+        /// <summary>Reads a number kept under the program key's sub key keyname; null when none is stored.</summary>
+        public static object Blob1(string keyname, string name)
+        {
+            try
+            {
+                RegistryKey obj = Registry.CurrentUser.OpenSubKey(RENTALIXKEY + "\\" + keyname, false);
+                return obj == null ? null : obj.GetValue(name);
+            }
+            catch
+            {
+                return null;
+            }
+        }
+
+        /// <summary>Stores a number under the program key's sub key keyname (read back by Blob1).</summary>
+        public static void _Blob1(string keyname, string name, long val)
+        {
+            string key = RENTALIXKey(keyname);
+            if (key != null) WriteRegistryItem(key, name, val.ToString());
+        }
+
+        static string RENTALIXKey(string sub)
+        {
+            try
+            {
+                string key = (sub == null || sub.Length == 0) ? RENTALIXKEY : RENTALIXKEY + "\\" + sub;
+                using (RegistryKey k = Registry.CurrentUser.CreateSubKey(key)) { }
+                return key;
+            }
+            catch
+            {
+                return null;
+            }
+        }
 	}
 }

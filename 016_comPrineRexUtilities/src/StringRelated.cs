@@ -356,25 +356,26 @@ namespace com.PrineRex.Utilities
         /// <returns>A string representing the timespan in short form.</returns>
         public static string FormatUnEvenSpan_short(TimeSpan span)
         {
-            string result = "";
-            string mins = "";
-            string hours = "";
-            // Uses only the Hours, Minutes and Seconds components, so whole days are dropped. Zero
-            // seconds still shows "0 sec".
-            result = span.Seconds + " sec";
-            if (span.Seconds > 1)
-                result += "s";
-            mins = span.Minutes + " min";
-            if (span.Minutes > 1)
-                mins += "s";
-            if (span.Minutes == 0)
-                mins = "";
-            hours = span.Hours + " hr";
-            if (span.Hours > 1)
-                hours += "s";
-            if (span.Hours == 0)
-                hours = "";
-            return (hours + " " + mins + " " + result).Trim();
+            string sec = "";
+            string min = "";
+            string hour = "";
+
+            sec = span.Seconds.ToString() + " sec";
+            if (span.Seconds > 1) sec += "s";
+            min = span.Minutes.ToString() + " min";
+            if (span.Minutes > 1) min += "s";
+            if (span.Minutes == 0) min = "";
+            hour = span.Hours.ToString() + " hr";
+            if (span.Hours > 1) hour += "s";
+            if (span.Hours == 0) hour = "";
+            string days = "";
+            if (span.Days >= 1)
+            {
+                days = span.Days.ToString() + " day";
+                if (span.Days > 1) days += "s";
+                days += " ";
+            }
+            return (days + hour + " " + min + " " + sec).Trim();
         }
 
 
@@ -642,46 +643,36 @@ namespace com.PrineRex.Utilities
         /// Botched wolf. Obfuscates in date with batch/sample count code.
         /// </summary>
         /// <returns>The code</returns>
-        public static long CD()
+        public static Int64 CD()
         {
-            byte d = (byte)DateTime.Now.Day;
-            // Day goes into bits 8 and up, year since 2000 into bits 4 and up, and month into the
-            // low 4 bits. The fields overlap where a value exceeds 4 bits; for example, day 31 and
-            // year 24 overlap in bit 8.
-            byte y = (byte)(DateTime.Now.Year - 2000);
-            byte m = (byte)(DateTime.Now.Month);
-            long xd = d<<8;
-            long xy = y<<4;
-            long xm = m;
-            long dt = DateTime.Now.Ticks;
-            long id = STICKENMASK & dt;
-            long ic = id ^ xd ^ xy ^ xm;
-            return ic;
+            try
+            {
+                DateTime now = DateTime.Now;
+                DateTime ds = new DateTime(2000, 01, 01, 01, 01, 0);
+                TimeSpan sa = now - ds;
+                Int64 cp = sa.Ticks / (long)10000000;
+                return cp;
+            }
+            catch
+            {
+                return 0;
+            }
         }
 
         /// <summary>
         /// Botched wolf. De-obfuscates date with batch/sample count code.
         /// </summary>
-        public static DateTime DC(long r)
+        public static DateTime DC(Int64 r)
         {
-            DateTime stamp = DateTime.MinValue;
+            DateTime retdt = DateTime.MinValue;
             try
             {
-                long clk = CLOAKMASK & r;
-                // Each field is read back as only 4 bits, so days above 15 or years after 2015 do
-                // not round-trip. An invalid date ends in the catch and returns MinValue.
-                long xd = ((clk >> 8) & 0xF);
-                long xy = ((clk >> 4) & 0xF);
-                long xm = ((clk) & 0xF);
-                int d = (int)xd;
-                int m = (int)xm;
-                int y = (int)xy;
-                return new DateTime(2000 + y, m, d,1,0,0);
-
+                DateTime ds = new DateTime(2000, 01, 01, 01, 01, 0);
+                TimeSpan sa = new TimeSpan(r * (long)10000000);
+                retdt = ds + sa;
             }
-            catch
-            {}
-            return stamp;
+            catch { }
+            return retdt;
         }
 
         /// <summary>
@@ -817,6 +808,113 @@ namespace com.PrineRex.Utilities
                 return "Location1";
             }
             return startname;
+        }
+
+        // From 007's copy of this class (merged here: one copy is built).
+        public static string MakeSafeName(string name)
+        {
+            string scrap = ".\\/:*?\"<>|&()";
+            string ret = "";
+            foreach (Char c in name)
+            {
+                if (scrap.IndexOf(c) < 0)
+                    ret += c.ToString();
+            }
+            return ret;
+        }
+
+        public static bool CompareNoSpacesNoCase(string a, string b)
+        {
+            try
+            {
+                string textboxval = a.ToLower();
+                string locnameval = b.ToLower();
+
+                string comparetextboxval = "";
+                string comparelocnameval = "";
+
+                foreach (Char c in textboxval)
+                    if (!(Char.IsWhiteSpace(c) || Char.IsSymbol(c)))
+                        comparetextboxval += c.ToString();
+
+                foreach (Char c in locnameval)
+                    if (!(Char.IsWhiteSpace(c) || Char.IsSymbol(c)))
+                        comparelocnameval += c.ToString();
+
+                if (comparelocnameval.CompareTo(comparetextboxval) == 0)
+                    return true;
+            }
+            catch { }
+            return false;
+        }
+
+        public static bool StartsWithNoSpacesNoCase(string a, string b)
+        {
+            try
+            {
+                string textboxval = a.ToLower();
+                string locnameval = b.ToLower();
+
+                string comparetextboxval = "";
+                string comparelocnameval = "";
+
+                foreach (Char c in textboxval)
+                    if (!(Char.IsWhiteSpace(c) || Char.IsSymbol(c)))
+                        comparetextboxval += c.ToString();
+
+                foreach (Char c in locnameval)
+                    if (!(Char.IsWhiteSpace(c) || Char.IsSymbol(c)))
+                        comparelocnameval += c.ToString();
+
+                if (comparelocnameval.IndexOf(comparetextboxval) == 0 ||
+                    comparetextboxval.IndexOf(comparelocnameval) == 0)
+                    return true;
+            }
+            catch { }
+            return false;
+        }
+
+        public static void RepositionListItem(ref string[] list, string itemtext, int pos)
+        {
+            if (list.Length == 0)
+                return;
+
+            int itempos = -1;
+            for (int i = 0; i < list.Length; i++)
+            {
+                if (list[i].ToLower().Contains(itemtext.ToLower()))
+                {
+                    itempos = i;
+                    break;
+                }
+            }
+
+            int justputithere = pos;
+            if (pos < 0) justputithere = list.Length - 1;
+
+            if (itempos >= 0)
+            {
+                string f = list[itempos];
+                list[itempos] = list[justputithere];
+                list[justputithere] = f;
+            }
+        }
+
+        public static void SortList(ref string[] list)
+        {
+            for (int i = 1; i < list.Length; i++)
+            {
+                for (int j = list.Length - 1; j >= i; j--)
+                {
+                    string a = list[j];
+                    string b = list[j - 1];
+                    if (a.CompareTo(b) < 0)
+                    {
+                        list[j - 1] = a;
+                        list[j] = b;
+                    }
+                }
+            }
         }
 
         /// <summary>

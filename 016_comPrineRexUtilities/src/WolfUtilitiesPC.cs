@@ -5,8 +5,6 @@ using System.Collections;
 using System.Collections.Specialized;
 using System.Windows.Forms;
 using System.Xml;
-using LAP;
-using LAP.Enums;
 using System.Runtime.InteropServices;
 using com.PrineRex.Shared.Location;
 
@@ -448,6 +446,7 @@ namespace com.PrineRex.Utilities
 
     }
 
+#if UTILITIES_EVENTS // one copy is built: com.PrineRex.FileLocation.Events (009) is the fuller one
 	public class Events
 	{
 		private string[] _textlines;
@@ -627,6 +626,7 @@ namespace com.PrineRex.Utilities
 		}
 		
 	}
+#endif
     public class ExternalPhotoVideoManager
     {
         public enum ImageMode

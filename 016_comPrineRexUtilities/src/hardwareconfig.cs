@@ -2,7 +2,6 @@ using System;
 using System.IO;
 using System.Collections;
 using System.Windows.Forms;
-using sl = SharedLap;
 
 namespace com.PrineRex.Utilities
 {

@@ -285,6 +285,14 @@ namespace com.PrineRex.Utilities
             return path + "\\" + name;
         }
 
+        public static string MakeTempFile(string name, string sub, bool cleanfirst)
+        {
+            string path = GetTempFolder(cleanfirst, sub);
+            if (name.IndexOf('.') < 0) name += ".tmp";
+            if (!path.EndsWith(@"\")) path += @"\";
+            return path + name;
+        }
+
         public static string MakeTempFile()
         {
             string uniqname = System.Guid.NewGuid().ToString();

@@ -8,7 +8,6 @@ using System.Data.Common;
 using com.PrineRex.Utilities;
 using System.Windows.Forms;
 using Newtonsoft.Json;
-using com.PrineRex.Device.ADT.CommLib.Database;
 using static System.Net.Mime.MediaTypeNames;
 using com.PrineRex.Shared.Sensors;
 

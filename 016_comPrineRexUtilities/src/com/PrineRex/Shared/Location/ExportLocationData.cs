@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Data;
 using System.Collections;
 using com.PrineRex.Utilities;
+using com.PrineRex.FileLocation;
 using System.IO;
 
 namespace com.PrineRex.Shared.Location
@@ -84,7 +85,7 @@ namespace com.PrineRex.Shared.Location
                     else { largefileskipped = true; }
                 }
                 Notes note = new Notes(source);
-                List<NoteTagData> ll = note.GetAllNoteTagData();
+                ArrayList ll = note.GetAllNoteTagData();
                 // Each note goes through at most one of the special exports below; when none
                 // applies, added stays false and the raw note may be copied instead.
                 foreach (NoteTagData ntd in ll)
