@@ -2,7 +2,6 @@ using System.Windows.Forms;
 using System.Drawing.Drawing2D;   // smooths out the pixels on expanded image  
 using C1.Win.C1FlexGrid;
 using System.Data.SqlClient;
-using com.PrineRex.Utilities.PDFInvestigator;
 using Newtonsoft.Json;
 
 namespace com.PrineRex.RENTALIX

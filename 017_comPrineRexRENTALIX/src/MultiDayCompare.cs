@@ -2,7 +2,6 @@ using System;
 using System.ComponentModel;
 using System.Data;
 using System.Windows.Forms;
-using C1.C1Chart;
 using System.IO;
 using com.PrineRex.Utilities;
 using com.PrineRex.Analysis;

@@ -3,9 +3,6 @@ using System.Linq;
 using System.Windows.Forms;
 using System.IO;
 using System.IO.Ports;
-using Shared;
-using Analysis;
-using SerialComms;
 using C1.Win.C1FlexGrid;
 
 

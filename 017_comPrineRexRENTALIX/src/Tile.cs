@@ -4,14 +4,10 @@ using System.Windows.Forms;
 using System.Drawing;
 using System.Drawing.Imaging;
 using C1.Win.C1FlexGrid;
-using C1.Win.C1Report;
 
-using Dialogs;
 using com.PrineRex.Utilities;
 using com.PrineRex.FileLocation;
-using com.PrineRex.RAPI2;
 using com.PrineRex.Shared;
-using com.PrineRex.SerialComms;
 using Newtonsoft.Json;
 using com.PrineRex.Analysis;
 using System.IO;

@@ -6,7 +6,6 @@ using System.Linq;
 using System.Windows.Forms;
 using C1.Win.C1FlexGrid;
 using System.Data.SqlClient;
-using com.PrineRex.Utilities.PDFInvestigator;
 
 namespace com.PrineRex.RENTALIX
 
