@@ -4,6 +4,7 @@ using System.Windows.Forms;
 using System.Xml;
 using com.PrineRex.Utilities;
 using System.Drawing;
+using Process = System.Diagnostics.Process;
 
 namespace com.PrineRex.RENTALIX
 {
