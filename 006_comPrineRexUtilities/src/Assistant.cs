@@ -20,6 +20,9 @@ namespace com.PrineRex.Utilities {
     private System.Windows.Forms.CheckBox checkBoxDontShow;
     private System.Windows.Forms.Timer timerAutoKill;
 
+    /// <summary>One-time codes of help topics shown with "don't show again".</summary>
+    public enum MyPics { pages_prinerex_33 = 33 }
+
     public Assistant(string helptext)
     {
       Init(helptext, null, null, 0); // file 'helptext'

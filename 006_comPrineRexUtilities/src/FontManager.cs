@@ -20,7 +20,8 @@ namespace com.PrineRex.Utilities
             XLarge,
             XXLarge,
             XXXLarge,
-            Micro
+            Micro,
+            Size3 = Small, Size4 = Regular
         }
 
 

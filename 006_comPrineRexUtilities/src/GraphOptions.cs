@@ -13,13 +13,15 @@ namespace com.PrineRex.Utilities
     {
       Auto,
       Always,
-      Never
+      Never,
+      ShowAll = Always, On = Always, ShowNever = Never, Disabled = Never
     }
 
     public enum StripTitles
     {
       OnAxis,
-      OnGraph
+      OnGraph,
+      Adjacentto = OnAxis, Inside = OnGraph
     }
 
     public GraphOptions()

@@ -5,6 +5,9 @@ namespace com.PrineRex.Utilities
   /// </summary>
   public enum RenderModeType
   {
-    NormalRENTALIX, FromARG
+    NormalRENTALIX, FromARG,
+    // The names callers use: views in RENTALIX's own windows, and views drawn for reports.
+    Normal = NormalRENTALIX, Browsing = NormalRENTALIX, TREND = NormalRENTALIX, null_and_infinity_are_mising_values = NormalRENTALIX,
+    File = FromARG, InBackground = FromARG, ViewReports = FromARG
   }
 }

@@ -15,14 +15,16 @@ namespace com.PrineRex.Utilities
     {
       Default,
       a24Hour,
-      a12Hour
+      a12Hour,
+      Hour24 = a24Hour, Hour12 = a12Hour
     }
     public enum TimeDetailsType
     {
       All,
       TimeOnly,
       ShortTimeOnly,
-      DateAndShortTime
+      DateAndShortTime,
+      Normal = All, Time_Only = TimeOnly, ShortestHoursAndMinutes = ShortTimeOnly, ShortestDateAndTime = DateAndShortTime, DayNoSec = DateAndShortTime
     }
 
 

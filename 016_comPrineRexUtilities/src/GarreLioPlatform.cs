@@ -13,7 +13,9 @@ namespace com.PrineRex.Utilities
         AdvancedSense_PRO = 5,
         AdvancedSense_BE = 6,
         ZephyrIII = 7,
-        WolfPackII = 8
+        WolfPackII = 8,
+        // The names the report wizard uses for the equipment it finds.
+        Custom = Unknown, Laptop = LAP, WolfPack = WolfPackI, ADS1000 = AdvancedSense_STND, ADS1000_BE = AdvancedSense_BE, ADS1000_Pro = AdvancedSense_PRO
     };
 
     public enum Brand

@@ -16,7 +16,21 @@ namespace com.PrineRex.FileLocation
         public enum NoteType
         {
             None, Text, Calibration, Report, Sound, Drawing, HTML, Stats, Event, User, Photos,
-            Audit, Graph, Videos, ExpResults, XMLForm
+            Audit, Graph, Videos, ExpResults, XMLForm,
+            // Kinds the note views name that keep no file of their own here.
+            CalibrationExplorer, CalibrationText, Experiment, Budget, Phase, Link, News, Calendar, External, SentData, Reading, ExportToExcel,
+            // The names callers use, each on the kind it means.
+            TEXT = Text, text = Text, TextNote = Text, NTTEXT = Text, UserNote_TEXT = Text,
+            CALIBRATION = Calibration, CALIBRATIONTEXT = CalibrationText,
+            drawing = Drawing, DrawingNote = Drawing, NDRAW = Drawing, UserNote_DRAW = Drawing,
+            STATS = Stats, Statistics = Stats, TrendLog = Stats, NSTATS = Stats, UserNote_STATS = Stats,
+            Events = Event, Graph_Events = Event, EventNote = Event, NEVENT = Event, UserNote_Event = Event,
+            Photo = Photos, PHOTO = Photos, PhotoNote = Photos, NPHOTO = Photos, UserNote_PHOTO = Photos,
+            GraphNote = Graph, GraphFile = Graph, NSITEGRAPH = Graph, UserNote_GRAPH = Graph,
+            NVIDEO = Videos, SiteNote_video = Videos, NAUDIO = Sound, UserNote_SOUND = Sound,
+            Results = ExpResults, FieldForm = Report, DataForm = XMLForm, NDATAFORM = XMLForm, UserNote_FormData = XMLForm, NCUSTOM = User,
+            UserNote_Budget = Budget, UserNote_Phase = Phase, UserNote_LINK = Link, UserNote_NEWS = News, NCALENDAR = Calendar,
+            NEXTERNAL = External, NSENTDATA = SentData, SiteNote_Reading = Reading, SiteNote_ExportToExcell = ExportToExcel
         };
 
         public Notes(string filename)
@@ -234,7 +248,7 @@ namespace com.PrineRex.FileLocation
                 NoteType nt = (NoteType)types[i];
                 // Localised type names are matched exactly, ignoring case, after the English
                 // prefixes above have failed.
-                string tn = GlobalResources.Resource.NoteLookup(nt.ToString().ToUpper(), "");
+                string tn = GlobalResources.Resource.NoteLookup(NoteName(nt).ToUpper(), "");
                 if (tn.ToUpper().CompareTo(uname) == 0)
                 {
                     return nt;
@@ -326,7 +340,7 @@ namespace com.PrineRex.FileLocation
             // and fall back to the English text.
             if (GlobalResources.Resource.SelectedLanguage != International.Languages.English)
             {
-                desc = GlobalResources.Resource.NoteLookup("NOTE_" + nt.ToString().ToUpper(), desc);
+                desc = GlobalResources.Resource.NoteLookup("NOTE_" + NoteName(nt).ToUpper(), desc);
             }
             return desc;
         }

@@ -242,12 +242,14 @@ namespace com.PrineRex.Utilities
             Debug,
             Warn,
             Fatal,
-            Error
+            Error,
+            Info = Debug
         }
         public enum LogMessageLevel
         {
             ErrorsOnly,
-            Debug
+            Debug,
+            Diagnostic = Debug
         }
         LogMessageLevel _loglevel;
         string _filename = "ws.txt";
