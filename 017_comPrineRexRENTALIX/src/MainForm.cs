@@ -1812,13 +1812,13 @@ namespace com.PrineRex.RENTALIX
                 LicenseForm lf = new LicenseForm(serial);
                 if (DialogResult.Cancel == lf.ShowDialog())
                     return;
+                key = lf.Key;
+                serial = lf.Serial;
                 if (spc.Send(serial, key) && ((Int32)RegistryRelated.GetRENTALIXRegistryItem("ProductRegistered", 0)) == 0)
                 {
                     Register reg = new Register();
                     reg.ShowDialog();
                 }
-                key = lf.Key;
-                serial = lf.Serial;
             }
 
             // final chec

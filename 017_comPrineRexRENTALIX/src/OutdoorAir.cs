@@ -39,7 +39,7 @@ namespace com.PrineRex.Analysis
 		/// </summary>
 		public bool ReadOutdoorFile(string path)
 		{
-			DataTable table = com.PrineRex.Shared.Location.Location.SafeReadSingleDataTable(path);
+			DataTable table = new com.PrineRex.Shared.Location.Location().SafeReadSingleDataTable(path);
 			if (table == null)
 				return false;
 			for (int i = 1; i < table.Columns.Count; i++)
