@@ -17,6 +17,11 @@ namespace C1.Win.C1FlexGrid
 	[Flags]
 	public enum EditFlags { None = 0, AutoSearch = 1, CycleOnDoubleClick = 2, ExitOnLeftRightKeys = 4 }
 	public enum KeyActionEnum { None, MoveDown, MoveAcross, MoveAcrossOut }
+	public enum TextAlignEnum
+	{
+		LeftTop, LeftCenter, LeftBottom, CenterTop, CenterCenter, CenterBottom, RightTop, RightCenter, RightBottom,
+		GeneralTop, GeneralCenter, GeneralBottom
+	}
 
 	public delegate void OwnerDrawCellEventHandler(object sender, OwnerDrawCellEventArgs e);
 	public delegate void ValidateEditEventHandler(object sender, ValidateEditEventArgs e);
@@ -47,8 +52,14 @@ namespace C1.Win.C1FlexGrid
 		public bool IsValid { get { return r1 >= 0 && c1 >= 0 && r2 >= 0 && c2 >= 0; } }
 	}
 
+	public partial class Column
+	{
+		public TextAlignEnum TextAlign { get; set; } = TextAlignEnum.GeneralCenter;
+	}
+
 	public partial class C1FlexGrid
 	{
+		private bool _formatting;
 		private object _datasource;
 		private OwnerDrawCellEventHandler _ownerdraw;
 		private ValidateEditEventHandler _validateedit;
@@ -70,6 +81,7 @@ namespace C1.Win.C1FlexGrid
 			set
 			{
 				_datasource = value;
+				HookFormatting();
 				DataTable table = value as DataTable;
 				if (table == null) return;
 				_building = true;
@@ -199,20 +211,36 @@ namespace C1.Win.C1FlexGrid
 		{
 			add
 			{
-				if (_ownerdraw == null) _view.CellFormatting += View_CellFormatting;
+				HookFormatting();
 				_ownerdraw += value;
 			}
 			remove { _ownerdraw -= value; }
 		}
 
+		private void HookFormatting()
+		{
+			if (_formatting) return;
+			_formatting = true;
+			_view.CellFormatting += View_CellFormatting;
+		}
+
+		/// <summary>Shows a cell's value in its column's Format and alignment, then lets OwnerDrawCell change the text.</summary>
 		private void View_CellFormatting(object sender, DataGridViewCellFormattingEventArgs e)
 		{
-			if (_ownerdraw == null || DrawMode != DrawModeEnum.OwnerDraw || e.RowIndex < 0) return;
+			if (e.RowIndex < 0 || e.ColumnIndex >= Cols.Count) return;
+			Column col = Cols[e.ColumnIndex];
 			object v = e.Value;
-			string text = v is DateTime && Cols[e.ColumnIndex].Format == null ? ((DateTime)v).ToString() : Convert.ToString(v);
-			OwnerDrawCellEventArgs a = new OwnerDrawCellEventArgs(e.RowIndex + Rows.Fixed, e.ColumnIndex, text);
-			_ownerdraw(this, a);
-			e.Value = a.Text;
+			string text = v is IFormattable && !string.IsNullOrEmpty(col.Format) ? ((IFormattable)v).ToString(col.Format, null) : Convert.ToString(v);
+			if (_ownerdraw != null && DrawMode == DrawModeEnum.OwnerDraw)
+			{
+				OwnerDrawCellEventArgs a = new OwnerDrawCellEventArgs(e.RowIndex + Rows.Fixed, e.ColumnIndex, text);
+				_ownerdraw(this, a);
+				text = a.Text;
+			}
+			string align = col.TextAlign.ToString();
+			if (align.StartsWith("Right")) e.CellStyle.Alignment = DataGridViewContentAlignment.MiddleRight;
+			else if (align.StartsWith("Center")) e.CellStyle.Alignment = DataGridViewContentAlignment.MiddleCenter;
+			e.Value = text;
 			e.FormattingApplied = true;
 		}
 

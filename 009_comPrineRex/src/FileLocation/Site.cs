@@ -15,7 +15,7 @@ namespace com.PrineRex.FileLocation
 		#region Typedefs
 		
 		public enum DataSourceType {SingleLocation=0,MultiLocation,Site,Unknown};
-		public enum DateSpanFormats{DMYSingle=0,MultiLine,SingleLine,DMYMulti};
+		public enum DateSpanFormats{DMYSingle=0,MultiLine,SingleLine,DMYMulti, Initial_Final=SingleLine, None=-1};
 		
 		#endregion
 		#region static
