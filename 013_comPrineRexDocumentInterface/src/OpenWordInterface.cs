@@ -351,7 +351,8 @@ namespace com.PrineRex.DocumentInterface
                 }
                 #endregion
 
-                return true;
+                // Only the types above are written; any other type (e.g. Pdf) writes no file.
+                return (savetype == OutputType.Text) || (savetype == OutputType.Word) || (savetype == OutputType.RTF);
             }
             catch (Exception ee)
             {
@@ -452,8 +453,7 @@ namespace com.PrineRex.DocumentInterface
         /// <param name="font">Font.</param>
         public void AddParagraph(string text,FontType font)
         {
-            // The font argument is not used; body paragraphs always use the Normal style.
-            _documentbuilder.ParagraphFormat.Style = GetStyle(FontType.Normal);
+            _documentbuilder.ParagraphFormat.Style = GetStyle(font);
             _documentbuilder.Writeln(text);
         }
 
@@ -1041,10 +1041,10 @@ namespace com.PrineRex.DocumentInterface
                         ratio = (double)img.Height / (double)img.Width;
                     }
 
-                    // When img is null, the ratio is 0 and newh is infinite, but it is never used
-                    // because the insert below is skipped.
+                    // When img is null, the ratio is 0, but newh is never used because the insert
+                    // below is skipped.
                     double neww = pw;
-                    double newh = pw / ratio;
+                    double newh = pw * ratio;
 
                     _documentbuilder.InsertCell();
                     _documentbuilder.CellFormat.Width = pw;
@@ -1054,8 +1054,7 @@ namespace com.PrineRex.DocumentInterface
                     _documentbuilder.CellFormat.VerticalAlignment = CellVerticalAlignment.Center;
                     if (img != null)
                     {
-                        // The width and height are passed here as (newh, neww).
-                        _documentbuilder.InsertImage(img, newh, neww);
+                        _documentbuilder.InsertImage(img, neww, newh);
                     }
 
                     _documentbuilder.InsertCell();
