@@ -91,7 +91,9 @@ namespace com.PrineRex.Reports
 		{ 
 			Modify,
 			Generate,
-			New,OpenGenerate
+			New,OpenGenerate,
+			// names the main program starts the designer with
+			InputExpert = New, InputUser = New, Template = Modify, Existing = OpenGenerate
 		}
 
 
@@ -1064,8 +1066,8 @@ namespace com.PrineRex.Reports
 					if (foot != null)
 						yes = true;
 			
-					Report_Footer head = new Report_Footer();
-					head = (Report_Footer)_reportfile.FindType(head.GetType());
+					Report_Header head = new Report_Header();
+					head = (Report_Header)_reportfile.FindType(head.GetType());
 					if (head != null)
 						yes = true;
 				

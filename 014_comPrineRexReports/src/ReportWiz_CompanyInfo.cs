@@ -368,7 +368,7 @@ namespace com.PrineRex.Reports
 
 					try
 					{
-						if (x.Length > 40)
+						if (x.Length > 80)
 						{
 							x = s.Substring(0, 80);
 						}

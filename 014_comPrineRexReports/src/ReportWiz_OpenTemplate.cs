@@ -174,6 +174,8 @@ namespace com.PrineRex.Reports {
 		}
 
 		private void DoSelect() {
+			if (listBoxTemplates.SelectedIndex < 0)
+				return;
 			try {
 				int idx = listBoxTemplates.SelectedIndex;
 				if(idx >= 0 && idx < _templatelist.Length) {

@@ -34,23 +34,16 @@ namespace com.PrineRex.Reports
         {
         }
 
-        /// <summary>
-        /// The setter discards the value; the headline changes only through the field or
-        /// DoSubstitutions.
-        /// </summary>
         public string HeadLine
         {
             get { return headline; }
-            set { }
+            set { headline = value; }
         }
 
-        /// <summary>
-        /// The setter discards the value, so the data path comes only from sitepath.
-        /// </summary>
         public string DataPath
         {
             get { return  sitepath; }
-            set { }
+            set { sitepath = value; }
         }
         #endregion
     }

@@ -39,7 +39,7 @@ namespace com.PrineRex.Reports
             }
             set
             {
-                // nothing
+                headline = value;
             }
         }
 

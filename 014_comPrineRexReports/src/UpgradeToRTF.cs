@@ -28,7 +28,7 @@ namespace com.PrineRex.Reports
             if (list1 != null && list1.Length > 0)
                 return true;
 
-            foreach (string path in SensorTips.GetCategoryPaths())
+            foreach (string path in SensorTips.GetCategoryPaths() ?? new string[0])
             {
                 string[] list = Directory.GetFiles(path, "*.tip");
                 if (list != null && list.Length > 0)
@@ -56,6 +56,10 @@ namespace com.PrineRex.Reports
                         if (!File.Exists(target))
                         {
                             string txt = TextManager.GetTextData(ff);
+                            // Text that could not be read comes back as a plain error message:
+                            // the legacy file is kept.
+                            if (!RTFConverter.IsRTF(txt))
+                                continue;
                             TextManager.CreateTextFile(target, null, txt);
                         }
 
@@ -82,6 +86,8 @@ namespace com.PrineRex.Reports
                     if (!File.Exists(target))
                     {
                         string txt = TextManager.GetTextData(ff);
+                        if (!RTFConverter.IsRTF(txt))
+                            continue;
                         TextManager.CreateTextFile(target, null, txt);
                     }
                     File.SetAttributes(ff, FileAttributes.Normal);
@@ -98,7 +104,7 @@ namespace com.PrineRex.Reports
         {
             SensorTips tipconverter = new SensorTips();
 
-            foreach (string path in SensorTips.GetCategoryPaths())
+            foreach (string path in SensorTips.GetCategoryPaths() ?? new string[0])
             {
                 string[] list = Directory.GetFiles(path, "*.tip");
                 if (list != null)
@@ -108,8 +114,10 @@ namespace com.PrineRex.Reports
                         string target = DirectoryRelated.RemoveExt(ff) + ".rtf";
                         if (!File.Exists(target))
                         {
-                            string txt = RTFConverter.StringToRTF(SensorTips.ReadOldTip(ff));
-                            tipconverter.WriteTip(target, txt);
+                            string old = SensorTips.ReadOldTip(ff);
+                            // A tip that could not be read or written is kept.
+                            if (old == null || !tipconverter.WriteTip(target, RTFConverter.StringToRTF(old)))
+                                continue;
                         }
 
                         File.SetAttributes(ff, FileAttributes.Normal);
