@@ -9,7 +9,10 @@ Public Class RemoteCommon
         MT_PPS_AUTH_REQ = 5
 
     End Enum
-    Public Const ServerName As String = "remote.example"
+    ''' <summary>
+    ''' Host of the remote server; the program sets it from its settings before connecting.
+    ''' </summary>
+    Public Shared ServerName As String = "remote.example"
     Public Const VELLENOPort As Integer = 51500
     Public Const PPDPort As Integer = 51501
     Public Const PPSPort As Integer = 51502

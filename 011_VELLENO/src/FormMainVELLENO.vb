@@ -109,18 +109,12 @@ Public Class FormMainVELLENO
         Else
             Dim myText As String = "Instrument Management Software "
 
-            If System.Deployment.Application.ApplicationDeployment.IsNetworkDeployed Then
-                myText += System.Deployment.Application.ApplicationDeployment.CurrentDeployment.CurrentVersion.ToString
-                Dim updateSourcePath As String = System.Deployment.Application.ApplicationDeployment.CurrentDeployment.UpdateLocation.ToString
-                ' An update location containing "IMSENG", in any case, marks the title as the
-                ' engineering build.
-                If (updateSourcePath.ToUpper().Contains("VELLENO".ToUpper() + "ENG")) Then
-                    myText += "- Engineering Version"
-                End If
-
-            Else
+            ' System.Deployment (ClickOnce) cannot be loaded under Mono; the title then says so.
+            Try
+                myText += DeploymentText()
+            Catch ex As Exception
                 myText += "- Not Deployed"
-            End If
+            End Try
             Me.Text = myText
 
 
@@ -168,6 +162,23 @@ Public Class FormMainVELLENO
         End If
 
     End Sub
+
+    Private Function DeploymentText() As String
+        Dim myText As String = ""
+        If System.Deployment.Application.ApplicationDeployment.IsNetworkDeployed Then
+            myText += System.Deployment.Application.ApplicationDeployment.CurrentDeployment.CurrentVersion.ToString
+            Dim updateSourcePath As String = System.Deployment.Application.ApplicationDeployment.CurrentDeployment.UpdateLocation.ToString
+            ' An update location containing "IMSENG", in any case, marks the title as the
+            ' engineering build.
+            If (updateSourcePath.ToUpper().Contains("VELLENO".ToUpper() + "ENG")) Then
+                myText += "- Engineering Version"
+            End If
+
+        Else
+            myText += "- Not Deployed"
+        End If
+        Return myText
+    End Function
 
     Private Sub FormMainPpLd_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles MyBase.FormClosing
         ' An empty filename label means the grid holds data that was not loaded from or saved to a

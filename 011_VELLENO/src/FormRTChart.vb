@@ -55,13 +55,13 @@ Public Class FormRTChart
             Select Case TName
                 Case TraceNames.Ch1, TraceNames.Ch2, TraceNames.Ch3, TraceNames.Ch4, TraceNames.Ch5, TraceNames.Ch6
                     Select Case chartData.ChartSetup.CntUnits
-                        Case CountUnits.Raw
+                        Case CountUnits.RawCounts
                             plist = chartData.TraceData.SumCounts(TName)
-                        Case CountUnits.Ft3
+                        Case CountUnits.CountPerCubicFoot
                             plist = chartData.TraceData.SumCountsFt3(TName)
-                        Case CountUnits.M3
+                        Case CountUnits.CountsPerCubicMeter
                             plist = chartData.TraceData.SumCountsM3(TName)
-                        Case CountUnits.ugM3
+                        Case CountUnits.PM
                             plist = chartData.TraceData.PM(TName)
                         ' An unknown unit leaves the channel curve with no point list.
                         Case Else
@@ -124,7 +124,7 @@ Public Class FormRTChart
         If chartData.ChartSetup.LeftAxisIsLog Then
             zg.GraphPane.YAxis.Type = AxisType.Log
         End If
-        If chartData.ChartSetup.CntUnits = CountUnits.ugM3 Then 'force at least 1 decimal digit
+        If chartData.ChartSetup.CntUnits = CountUnits.PM Then 'force at least 1 decimal digit
             zg.GraphPane.YAxis.Scale.Format = "N1"
         End If
         ' set annotations
@@ -342,7 +342,7 @@ Public Class FormRTChart
             TimerGetData.Enabled = CBool(False) '[StopSampling]
             If (mbMaster IsNot Nothing) Then 'stop sampling
                 Try
-                    mbMaster.WriteMultipleRegisters(mbSlaveId, mbRegisters.mbrRecordModeStartStop, ModBusUtilities.ToRegs(CUShort(0)))
+                    mbMaster.WriteMultipleRegisters(mbSlaveId, mbRegisters.SamplingStartStop, ModBusUtilities.ToRegs(CUShort(0)))
                 Catch ex As Exception
                     Console.WriteLine(ex.Message())
                 Finally
@@ -446,18 +446,18 @@ Public Class FormRTChart
             ' read record count
             Try
                 ' The record count is 32 bits in two registers starting at mbrRecordCntLo.
-                OldRecordCount = ModBusUtilities.RegsToUint32(mbMaster.ReadHoldingRegisters(mbSlaveId, mbRegisters.mbrRecordCntLo, 2))
+                OldRecordCount = ModBusUtilities.RegsToUint32(mbMaster.ReadHoldingRegisters(mbSlaveId, mbRegisters.RecordCount, 2))
 
                 ' start Recording after the delay
-                mbMaster.WriteMultipleRegisters(mbSlaveId, mbRegisters.mbrManualRecipeIdx, ModBusUtilities.ToRegs(CUShort(0)))
+                mbMaster.WriteMultipleRegisters(mbSlaveId, mbRegisters.SamplingCycleCnt, ModBusUtilities.ToRegs(CUShort(0)))
                 ' The CUShort and CUInt casts choose which ToRegs overload builds each register
                 ' array.
-                mbMaster.WriteMultipleRegisters(mbSlaveId, mbRegisters.mbrDelaySec, ModBusUtilities.ToRegs(CUInt(DelayTimeSec)))
-                mbMaster.WriteMultipleRegisters(mbSlaveId, mbRegisters.mbrSampleSec, ModBusUtilities.ToRegs(CUInt(chartData.ChartSetup.SampleTime)))
-                mbMaster.WriteMultipleRegisters(mbSlaveId, mbRegisters.mbrHoldSec, ModBusUtilities.ToRegs(CUInt(chartData.ChartSetup.HoldTime)))
+                mbMaster.WriteMultipleRegisters(mbSlaveId, mbRegisters.SamplingDelayTime, ModBusUtilities.ToRegs(CUInt(DelayTimeSec)))
+                mbMaster.WriteMultipleRegisters(mbSlaveId, mbRegisters.SamplingSamplingTime, ModBusUtilities.ToRegs(CUInt(chartData.ChartSetup.SampleTime)))
+                mbMaster.WriteMultipleRegisters(mbSlaveId, mbRegisters.SamplingHoldTime, ModBusUtilities.ToRegs(CUInt(chartData.ChartSetup.HoldTime)))
                 ' The start flag is written last, after recipe index and timing, so recording
                 ' begins with those values.
-                mbMaster.WriteMultipleRegisters(mbSlaveId, mbRegisters.mbrRecordModeStartStop, ModBusUtilities.ToRegs(CUShort(1)))
+                mbMaster.WriteMultipleRegisters(mbSlaveId, mbRegisters.SamplingStartStop, ModBusUtilities.ToRegs(CUShort(1)))
 
                 PictureBoxStartStop.Tag = "Stop"
                 PictureBoxStartStop.Image = My.Resources.StopImg
@@ -485,14 +485,14 @@ Public Class FormRTChart
         Dim Sum_counts, SumCountsFt3, SumCountsM3, Pm       'Get data using TCP
         Dim NewRecordCount
         Try
-            NewRecordCount = ModBusUtilities.RegsToUint32(mbMaster.ReadHoldingRegisters(mbSlaveId, mbRegisters.mbrRecordCntLo, 2))
+            NewRecordCount = ModBusUtilities.RegsToUint32(mbMaster.ReadHoldingRegisters(mbSlaveId, mbRegisters.RecordCount, 2))
             ' Any change in the count, including a drop, adds exactly one row. Several records
             ' between polls still add only one point.
             If NewRecordCount <> OldRecordCount Then
                 'Modbus output RECORD_CNT_GET
                 OldRecordCount = NewRecordCount
                 'add points
-                mbMaster.WriteMultipleRegisters(mbSlaveId, mbRegisters.mbrRecentRecIdx, ModBusUtilities.ToRegs(CInt(NewRecordCount)))
+                mbMaster.WriteMultipleRegisters(mbSlaveId, mbRegisters.RecordToRead, ModBusUtilities.ToRegs(CInt(NewRecordCount)))
                 ' The timestamp is PC local time in whole seconds, not a time from the instrument.
                 Dim xNow As New XDate(DateAndTime.Now.Year, DateAndTime.Now.Month, DateAndTime.Now.Day, DateAndTime.Now.Hour, DateAndTime.Now.Minute, Int(DateAndTime.Now.Second))
                 LogDataDateTime(xNow)
@@ -514,7 +514,7 @@ Public Class FormRTChart
                             chartData.TraceData.PM(TName).Add(New PointPair(xNow, CDbl(Pm)))
                             LogDataCnts(CSng(Sum_counts), CSng(SumCountsFt3), CSng(SumCountsM3), CSng(Pm))
                         Case TraceNames.Temp 'temperature
-                            yVal = mbMaster.ReadHoldingRegisters(mbSlaveId, mbRegisters.mbrTempDec_C, 1)
+                            yVal = mbMaster.ReadHoldingRegisters(mbSlaveId, mbRegisters.Temp, 1)
                             ' The register holds tenths of a degree Celsius, and 998 or above is
                             ' not plotted. Example: 235 gives 23.5 °C and 74.3 °F.
                             If yVal(0) < 998 Then
@@ -531,14 +531,14 @@ Public Class FormRTChart
                             ' not a point was plotted, so the columns stay under their header.
                             LogDataEnv(yVal)
                         Case TraceNames.RH 'rh
-                            yVal = mbMaster.ReadHoldingRegisters(mbSlaveId, mbRegisters.mbrRh, 1)
+                            yVal = mbMaster.ReadHoldingRegisters(mbSlaveId, mbRegisters.Rh, 1)
                             ' Readings of 1 or less are not plotted but are still logged.
                             If yVal(0) > 1 Then
                                 chartData.TraceData.RhTrace.Add(New PointPair(xNow, CDbl(yVal(0))))
                             End If
                             LogDataEnv(yVal)
                         Case TraceNames.Co2 'co2
-                            yVal = mbMaster.ReadHoldingRegisters(mbSlaveId, mbRegisters.mbrCo2, 1)
+                            yVal = mbMaster.ReadHoldingRegisters(mbSlaveId, mbRegisters.Co2, 1)
                             ' 65535 is skipped, 65534 is plotted as 2000, and readings above 5000
                             ' are clipped to 5000. The change is made in the array, so the log
                             ' gets the adjusted value too.
@@ -552,7 +552,7 @@ Public Class FormRTChart
                             End If
                             LogDataEnv(yVal)
                         Case TraceNames.TVOC 'tvoc
-                            yVal = mbMaster.ReadHoldingRegisters(mbSlaveId, mbRegisters.mbrTvoc, 1)
+                            yVal = mbMaster.ReadHoldingRegisters(mbSlaveId, mbRegisters.Tvoc, 1)
                             ' 65534 and 65535 are not plotted but are still logged.
                             If yVal(0) < 65534 Then
                                 chartData.TraceData.TvocTrace.Add(New PointPair(xNow, CDbl(yVal(0))))
