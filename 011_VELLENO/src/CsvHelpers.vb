@@ -35,7 +35,7 @@ Module CsvHelpers
             Dim loopIterator As Integer = 0
             For Each dr As DataRow In SourceTable.Rows
                 FileContent.AppendLine(Join(Array_To_CSV(dr.ItemArray), ","))
-                FormMainVELLENO.ToolStripProgressBar.Value = CInt(loopIterator / SourceTable.Rows.Count)
+                FormMainVELLENO.ToolStripProgressBar.Value = CInt(loopIterator / SourceTable.Rows.Count * 100)
                 ' Lets the status strip repaint during the loop, but also processes other queued
                 ' UI input meanwhile.
                 Application.DoEvents()

@@ -1025,7 +1025,7 @@ exit_here:
 
     End Sub
 
-    Private Sub ReleaseNotesToolStripMenuItem_Click(sender As System.Object, e As System.EventArgs)
+    Private Sub ReleaseNotesToolStripMenuItem_Click(sender As System.Object, e As System.EventArgs) Handles ReleaseNotesToolStripMenuItem.Click
         FormVELLENOReleaseNotes.ShowDialog()
     End Sub
 

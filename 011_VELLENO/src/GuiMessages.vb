@@ -352,6 +352,9 @@ Module GuiMessages
                         .LabelLastCal.Text = CStr(GlobalData.RtccToDateTime(xferHead.rtccLastCal, True))
                         .LabelChannelCnt.Text = DataRecords.channelCnt.ToString
                         .LabelRecordCount.Text = DataRecords.totalRecordCount.ToString
+                        ' Bound again so the grid takes the new header's columns (Mono's grid does not follow them).
+                        .DataGridFile.DataSource = Nothing
+                        .DataGridFile.DataSource = DataTableRecords
                         .ToolStripProgressBar.Visible = True
                         .ToolStripStatusLabel.Visible = True
                         .ToolStripStatusLabel.Text = Nothing
@@ -384,6 +387,8 @@ Module GuiMessages
                             .ToolStripStatusLabel.Visible = False
                             .DataGridFile.Focus()
                             .ApplySelectedColumns()
+                            ' The summary rows come first, so the record panel sees the records before them.
+                            .AddSummaryStats()
                             If DataTableRecords.Rows.Count = 0 Then
                                 .ClearDataRecord()
                             Else
@@ -393,7 +398,6 @@ Module GuiMessages
                         NetUsb.SendCommand(MESSAGES.ACMD_COM_SERVICE_DISABLE, NET_NODES.UCID_HHCOM, 10, 500)
                         NetUsb.xferInProcess = False
                         FormMainVELLENO.UnlockButtons()
-                        FormMainVELLENO.AddSummaryStats()
                     End If
 
                 Case MESSAGES.ACMD_GUI_CAL_DATES_GET

@@ -1,0 +1,85 @@
+Imports VELLENO
+
+''' <summary>
+''' Reviewing a CSV file in the main window: open, record panel, save.
+''' </summary>
+Public Class CsvTests
+
+    Private Const Header As String = "Date,Time,Location,Annotation,Sample Duration,Flow Rate,Laser OK,Flow OK,Temp OK,RH OK,Temp,RH,CO2,VOC,BP,Ch1 Size,Ch1 Count,Ch1 Alarm,Ch2 Size,Ch2 Count,Ch2 Alarm"
+
+    ''' <summary>
+    ''' Two channels (0.3 and 0.5 um), one minute at 0.1 CFM per record.
+    ''' </summary>
+    Private Function WriteCsv(ByVal folder As String) As String
+        Dim file = Path.Combine(folder, "records.csv")
+        IO.File.WriteAllLines(file, {
+            "Model,PX-2",
+            "Serial #,0102110305",
+            "Last Cal,1/2/2024",
+            "Channel Count,2",
+            Header,
+            "1/3/2024,10:00:00,Room A,,60,0.1,1,1,1,1,23.5,45,800,100,101.3,0.3,1000000,0,0.5,2000,1",
+            "1/3/2024,10:01:00,Room A,note,60,0.1,1,1,1,1,24.5,47,900,120,101.2,0.3,3000000,0,0.5,4000,0"})
+        Return file
+    End Function
+
+    <Fact>
+    Public Sub OpenCsv_FillsTableWithDerivedCountsAndSummaryRows()
+        Dim f = MainForm
+        f.ReadCsv(WriteCsv(TempFolder()))
+        f.AddSummaryStats()
+
+        Dim t = DataRecords.DataTableRecords
+        Assert.Equal(2, t.Rows.Count)
+        Assert.Equal("PX-2", f.LabelModel.Text)
+        Assert.Equal("2", f.LabelChannelCnt.Text)
+        ' Cumulative raw counts run from the largest channel down.
+        Assert.Equal("1,002,000", t.Rows(0)("CntsCumRaw Ch1"))
+        Assert.Equal("2,000", t.Rows(0)("CntsCumRaw Ch2"))
+        Assert.True(t.Columns.Contains("TPM"))
+        Assert.True(t.Columns.Contains("TempF"))
+
+        ' Min, Max, Avg and SD follow the two records in the grid.
+        Assert.Equal(6, f.DataGridFile.Rows.Count)
+        Assert.Equal("Avg", f.DataGridFile.Rows(4).HeaderCell.Value)
+        Assert.Equal("2000000.00", f.DataGridFile.Rows(4).Cells("Ch1 Count").Value)
+        Assert.Equal("1414213.56", f.DataGridFile.Rows(5).Cells("Ch1 Count").Value)
+    End Sub
+
+    <Fact>
+    Public Sub RecordPanel_ShowsPmOfLowerChannels()
+        Dim f = MainForm
+        f.ReadCsv(WriteCsv(TempFolder()))
+        f.AddSummaryStats()
+        f.DataRecordUpdate(0)
+
+        ' Sums run from the largest channel down. Channel 1 holds 1e6 counts in 1 min at 0.1 CFM, midpoint 0.4 um: 29.59 ug/m3 below 0.5 um.
+        Assert.Equal("-----", f.DataGridRecord.Rows(0).Cells("PM").Value)
+        Assert.Equal("29.59", f.DataGridRecord.Rows(1).Cells("PM").Value)
+        Assert.Equal(1002000, CInt(f.DataGridRecord.Rows(0).Cells("sum").Value))
+        Assert.Equal("Room A", f.LabelLocation.Text)
+        Assert.Equal("OK", f.LabelLaserOk.Text)
+        ' The second channel's alarm colours its row.
+        Assert.Equal(Color.OrangeRed, f.DataGridRecord.Rows(1).Cells("delta").Style.BackColor)
+    End Sub
+
+    <Fact>
+    Public Sub SaveCsv_WritesHeaderLinesColumnsAndRows()
+        Dim f = MainForm
+        Dim folder = TempFolder()
+        f.ReadCsv(WriteCsv(folder))
+        Dim saved = Path.Combine(folder, "saved.csv")
+
+        Assert.True(CsvHelpers.Table_To_CSV(DataRecords.DataTableRecords, saved, {New String() {"Model", "PX-2"}, New String() {"Serial #", "0102110305"}, New String() {"Last Cal", "1/2/2024"}, New String() {"Channel Count", "2"}}, True))
+
+        Dim lines = IO.File.ReadAllLines(saved)
+        Assert.Equal(7, lines.Length)
+        Assert.Equal("Channel Count,2", lines(3))
+        Assert.StartsWith(Header, lines(4))
+        Assert.StartsWith("1/3/2024,10:01:00,Room A,note,60,0.1,", lines(6))
+        ' The saved file opens again with the same records.
+        f.ReadCsv(saved)
+        Assert.Equal(2, DataRecords.DataTableRecords.Rows.Count)
+        Assert.Equal("3000000", DataRecords.DataTableRecords.Rows(1)("Ch1 Count"))
+    End Sub
+End Class
