@@ -13,6 +13,7 @@ Public Class FormClockAdjust
     Friend WithEvents NumericUpDownCalValue As New NumericUpDown
     Friend WithEvents ButtonSetCal As New Button
     Friend WithEvents ButtonClose As New Button
+    Friend WithEvents LabelStatus As New Label
 
     Public Sub New()
         Text = "Date/Time Clock Calibration"
@@ -39,8 +40,9 @@ Public Class FormClockAdjust
         ButtonClose.Text = "Close"
         ButtonClose.SetBounds(240, 150, 105, 28)
         ButtonClose.DialogResult = DialogResult.Cancel
+        LabelStatus.SetBounds(12, 156, 220, 20)
         CancelButton = ButtonClose
-        Controls.AddRange(New Control() {DateTimePickerDate, DateTimePickerTime, ButtonUsePcTime, ButtonSetClock, CheckBoxCalSub, NumericUpDownCalValue, ButtonSetCal, ButtonClose})
+        Controls.AddRange(New Control() {DateTimePickerDate, DateTimePickerTime, ButtonUsePcTime, ButtonSetClock, CheckBoxCalSub, NumericUpDownCalValue, ButtonSetCal, ButtonClose, LabelStatus})
     End Sub
 
     ''' <summary>
@@ -65,19 +67,11 @@ Public Class FormClockAdjust
 
     Private Sub ButtonSetClock_Click(sender As Object, e As EventArgs) Handles ButtonSetClock.Click
         NetUsb.rtccSetTime = ChosenTime()
-        If FormUploadFirmware.SendCommandWait(NetUsb.MESSAGES.DCMD_RTCC_SET, NetUsb.NET_NODES.UCID_HHPWR, 10, 500) Then
-            MessageBox.Show("Clock Set", "Date/Time")
-        Else
-            MessageBox.Show("No Response from Instrument", "Date/Time")
-        End If
+        LabelStatus.Text = If(FormUploadFirmware.SendCommandWait(NetUsb.MESSAGES.DCMD_RTCC_SET, NetUsb.NET_NODES.UCID_HHPWR, 10, 500), "Clock Set", "No Response from Instrument")
     End Sub
 
     Private Sub ButtonSetCal_Click(sender As Object, e As EventArgs) Handles ButtonSetCal.Click
         PwrCal.SetCalRegValue(CByte(NumericUpDownCalValue.Value + If(CheckBoxCalSub.Checked, 128, 0)))
-        If FormUploadFirmware.SendCommandWait(NetUsb.MESSAGES.DCMD_PWRCAL_SET, NetUsb.NET_NODES.UCID_HHPWR, 10, 500) Then
-            MessageBox.Show("Clock Calibration Set", "Date/Time")
-        Else
-            MessageBox.Show("No Response from Instrument", "Date/Time")
-        End If
+        LabelStatus.Text = If(FormUploadFirmware.SendCommandWait(NetUsb.MESSAGES.DCMD_PWRCAL_SET, NetUsb.NET_NODES.UCID_HHPWR, 10, 500), "Clock Calibration Set", "No Response from Instrument")
     End Sub
 End Class

@@ -157,7 +157,7 @@ Public Class FormCommunicationSetup
             End Using
             ButtonRead_Click(Nothing, Nothing)
         Else
-            MessageBox.Show("No Response from Instrument", "Communication Setup")
+            LabelStatus.Text = "No Response from Instrument"
         End If
     End Sub
 

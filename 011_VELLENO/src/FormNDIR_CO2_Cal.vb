@@ -12,6 +12,7 @@ Public Class FormNDIR_CO2_Cal
     Friend WithEvents LabelSpan As New Label
     Friend WithEvents ButtonSet As New Button
     Friend WithEvents ButtonClose As New Button
+    Friend WithEvents LabelStatus As New Label
     Friend zeroValue As DevValue.DevValueStruct
     Friend spanValue As DevValue.DevValueStruct
     Private haveZero, haveSpan As Boolean
@@ -35,13 +36,14 @@ Public Class FormNDIR_CO2_Cal
         ButtonClose.Text = "Close"
         ButtonClose.SetBounds(290, 110, 80, 28)
         ButtonClose.DialogResult = DialogResult.Cancel
+        LabelStatus.SetBounds(12, 116, 140, 20)
         CancelButton = ButtonClose
-        Controls.AddRange(New Control() {ButtonReadZero, LabelZero, ButtonReadSpan, LabelSpan, ButtonSet, ButtonClose})
+        Controls.AddRange(New Control() {ButtonReadZero, LabelZero, ButtonReadSpan, LabelSpan, ButtonSet, ButtonClose, LabelStatus})
     End Sub
 
     Private Function ReadValues() As Boolean
         If FormUploadFirmware.SendCommandWait(MESSAGES.DCMD_DEVVALUE_GET, NET_NODES.UCID_EXT, 10, 500) Then Return True
-        MessageBox.Show("Connect a Sensor", "Sensor Not Detected")
+        LabelStatus.Text = "Sensor Not Detected"
         Return False
     End Function
 
@@ -73,8 +75,9 @@ Public Class FormNDIR_CO2_Cal
     Private Sub ButtonSet_Click(sender As Object, e As EventArgs) Handles ButtonSet.Click
         ApplyCalibration()
         If FormUploadFirmware.SendCommandWait(MESSAGES.DCMD_DEVSTATS_SET, NET_NODES.UCID_EXT, 10, 500) Then
-            MsgBox("CO2 Calibration Set")
-            Close()
+            LabelStatus.Text = "CO2 Calibration Set"
+        Else
+            LabelStatus.Text = "Sensor Not Detected"
         End If
     End Sub
 End Class

@@ -13,6 +13,7 @@ Public Class FormPID_VOC_Cal
     Friend WithEvents NumericUpDownSpanPpb As New NumericUpDown
     Friend WithEvents ButtonSet As New Button
     Friend WithEvents ButtonClose As New Button
+    Friend WithEvents LabelStatus As New Label
     Friend zeroValue As DevValue.DevValueStruct
     Friend spanValue As DevValue.DevValueStruct
     Private haveZero, haveSpan As Boolean
@@ -42,13 +43,14 @@ Public Class FormPID_VOC_Cal
         ButtonClose.Text = "Close"
         ButtonClose.SetBounds(290, 140, 80, 28)
         ButtonClose.DialogResult = DialogResult.Cancel
+        LabelStatus.SetBounds(12, 146, 140, 20)
         CancelButton = ButtonClose
-        Controls.AddRange(New Control() {ButtonReadZero, LabelZero, lbl, NumericUpDownSpanPpb, ButtonReadSpan, LabelSpan, ButtonSet, ButtonClose})
+        Controls.AddRange(New Control() {ButtonReadZero, LabelZero, lbl, NumericUpDownSpanPpb, ButtonReadSpan, LabelSpan, ButtonSet, ButtonClose, LabelStatus})
     End Sub
 
     Private Function ReadValues() As Boolean
         If FormUploadFirmware.SendCommandWait(MESSAGES.DCMD_DEVVALUE_GET, NET_NODES.UCID_EXT, 10, 500) Then Return True
-        MessageBox.Show("Connect a Sensor", "Sensor Not Detected")
+        LabelStatus.Text = "Sensor Not Detected"
         Return False
     End Function
 
@@ -80,8 +82,9 @@ Public Class FormPID_VOC_Cal
     Private Sub ButtonSet_Click(sender As Object, e As EventArgs) Handles ButtonSet.Click
         ApplyCalibration()
         If FormUploadFirmware.SendCommandWait(MESSAGES.DCMD_DEVSTATS_SET, NET_NODES.UCID_EXT, 10, 500) Then
-            MsgBox("TVOC Calibration Set")
-            Close()
+            LabelStatus.Text = "TVOC Calibration Set"
+        Else
+            LabelStatus.Text = "Sensor Not Detected"
         End If
     End Sub
 End Class

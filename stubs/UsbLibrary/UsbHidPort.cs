@@ -1,6 +1,7 @@
 // Stand-in for UsbLibrary's UsbHidPort (USB HID device component): the members VELLENO calls.
 // A plain device stand-in: no device is ever attached, so SpecifiedDevice stays null and no
-// arrival, removal or data event is raised by the port itself.
+// arrival, removal or data event is raised by the port itself. A test may set SpecifiedDevice to
+// a device of its own.
 using System;
 using System.ComponentModel;
 using System.Windows.Forms;
@@ -28,7 +29,7 @@ namespace UsbLibrary
 
         public int VendorId { get; set; }
         public int ProductId { get; set; }
-        public SpecifiedDevice SpecifiedDevice { get; private set; }
+        public SpecifiedDevice SpecifiedDevice { get; set; }
 
         public event EventHandler OnSpecifiedDeviceArrived;
         public event EventHandler OnSpecifiedDeviceRemoved;

@@ -5,28 +5,10 @@ Imports VELLENO
 ''' </summary>
 Public Class CsvTests
 
-    Private Const Header As String = "Date,Time,Location,Annotation,Sample Duration,Flow Rate,Laser OK,Flow OK,Temp OK,RH OK,Temp,RH,CO2,VOC,BP,Ch1 Size,Ch1 Count,Ch1 Alarm,Ch2 Size,Ch2 Count,Ch2 Alarm"
-
-    ''' <summary>
-    ''' Two channels (0.3 and 0.5 um), one minute at 0.1 CFM per record.
-    ''' </summary>
-    Private Function WriteCsv(ByVal folder As String) As String
-        Dim file = Path.Combine(folder, "records.csv")
-        IO.File.WriteAllLines(file, {
-            "Model,PX-2",
-            "Serial #,0102110305",
-            "Last Cal,1/2/2024",
-            "Channel Count,2",
-            Header,
-            "1/3/2024,10:00:00,Room A,,60,0.1,1,1,1,1,23.5,45,800,100,101.3,0.3,1000000,0,0.5,2000,1",
-            "1/3/2024,10:01:00,Room A,note,60,0.1,1,1,1,1,24.5,47,900,120,101.2,0.3,3000000,0,0.5,4000,0"})
-        Return file
-    End Function
-
     <Fact>
     Public Sub OpenCsv_FillsTableWithDerivedCountsAndSummaryRows()
         Dim f = MainForm
-        f.ReadCsv(WriteCsv(TempFolder()))
+        f.ReadCsv(CsvFiles.WriteCsv(TempFolder()))
         f.AddSummaryStats()
 
         Dim t = DataRecords.DataTableRecords
@@ -49,7 +31,7 @@ Public Class CsvTests
     <Fact>
     Public Sub RecordPanel_ShowsPmOfLowerChannels()
         Dim f = MainForm
-        f.ReadCsv(WriteCsv(TempFolder()))
+        f.ReadCsv(CsvFiles.WriteCsv(TempFolder()))
         f.AddSummaryStats()
         f.DataRecordUpdate(0)
 
@@ -67,7 +49,7 @@ Public Class CsvTests
     Public Sub SaveCsv_WritesHeaderLinesColumnsAndRows()
         Dim f = MainForm
         Dim folder = TempFolder()
-        f.ReadCsv(WriteCsv(folder))
+        f.ReadCsv(CsvFiles.WriteCsv(folder))
         Dim saved = Path.Combine(folder, "saved.csv")
 
         Assert.True(CsvHelpers.Table_To_CSV(DataRecords.DataTableRecords, saved, {New String() {"Model", "PX-2"}, New String() {"Serial #", "0102110305"}, New String() {"Last Cal", "1/2/2024"}, New String() {"Channel Count", "2"}}, True))
@@ -75,7 +57,7 @@ Public Class CsvTests
         Dim lines = IO.File.ReadAllLines(saved)
         Assert.Equal(7, lines.Length)
         Assert.Equal("Channel Count,2", lines(3))
-        Assert.StartsWith(Header, lines(4))
+        Assert.StartsWith(CsvFiles.Header, lines(4))
         Assert.StartsWith("1/3/2024,10:01:00,Room A,note,60,0.1,", lines(6))
         ' The saved file opens again with the same records.
         f.ReadCsv(saved)

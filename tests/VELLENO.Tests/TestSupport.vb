@@ -67,3 +67,66 @@ Module TestSupport
         Return b
     End Function
 End Module
+
+''' <summary>
+''' An instrument on the USB port for a test: it keeps every frame the program sends and answers
+''' the commands it was given an answer for, as the HID port would deliver the reply.
+''' </summary>
+Public Class FakeInstrument
+    Inherits UsbLibrary.SpecifiedDevice
+    Implements IDisposable
+
+    Public ReadOnly Frames As New List(Of Byte())
+    Private ReadOnly answers As New Dictionary(Of Integer, Byte())
+    Private ReadOnly pending As New List(Of Byte)
+
+    Public Sub New()
+        MainForm.UsbDevice.SpecifiedDevice = Me
+    End Sub
+
+    Public Sub Answer(ByVal node As NetUsb.NET_NODES, ByVal cmd As NetUsb.MESSAGES, Optional ByVal payload As Byte() = Nothing)
+        answers(CInt(node) * 256 + cmd) = If(payload, New Byte() {})
+    End Sub
+
+    Public Function LastFrame(ByVal cmd As NetUsb.MESSAGES) As Byte()
+        Return Frames.Last(Function(f) f(3) = cmd)
+    End Function
+
+    Public Overrides Sub SendData(ByVal data As Byte())
+        pending.AddRange(data.Skip(1))
+        Dim len As Integer = pending(1) Or (CInt(pending(2)) << 8)
+        If pending.Count < len Then Exit Sub
+        Dim frame = pending.Take(len).ToArray
+        pending.Clear()
+        Frames.Add(frame)
+        Dim reply As Byte() = Nothing
+        If answers.TryGetValue(CInt(frame(0)) * 256 + frame(3), reply) Then Feed(frame(0), frame(3), reply)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        MainForm.UsbDevice.SpecifiedDevice = Nothing
+    End Sub
+End Class
+
+''' <summary>
+''' A record file as the instrument writes it.
+''' </summary>
+Public Module CsvFiles
+    Public Const Header As String = "Date,Time,Location,Annotation,Sample Duration,Flow Rate,Laser OK,Flow OK,Temp OK,RH OK,Temp,RH,CO2,VOC,BP,Ch1 Size,Ch1 Count,Ch1 Alarm,Ch2 Size,Ch2 Count,Ch2 Alarm"
+
+    ''' <summary>
+    ''' Two channels (0.3 and 0.5 um), one minute at 0.1 CFM per record.
+    ''' </summary>
+    Public Function WriteCsv(ByVal folder As String) As String
+        Dim file = Path.Combine(folder, "records.csv")
+        IO.File.WriteAllLines(file, {
+            "Model,PX-2",
+            "Serial #,0102110305",
+            "Last Cal,1/2/2024",
+            "Channel Count,2",
+            Header,
+            "1/3/2024,10:00:00,Room A,,60,0.1,1,1,1,1,23.5,45,800,100,101.3,0.3,1000000,0,0.5,2000,1",
+            "1/3/2024,10:01:00,Room A,note,60,0.1,1,1,1,1,24.5,47,900,120,101.2,0.3,3000000,0,0.5,4000,0"})
+        Return file
+    End Function
+End Module
