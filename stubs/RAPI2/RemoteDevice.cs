@@ -58,14 +58,31 @@ namespace System.Devices
 
         public string Name { get { return Path.GetFileName(Folder.TrimEnd(Path.DirectorySeparatorChar)); } }
 
-        /// <summary>Maps a device path (backslashes, rooted at the device) to the local file system.</summary>
+        /// <summary>
+        /// Maps a device path (backslashes, rooted at the device) to the local file system. Names match
+        /// without regard to case, as on the device.
+        /// </summary>
         internal string Local(string devicePath)
         {
-            string p = (devicePath ?? "").Replace('\\', Path.DirectorySeparatorChar).Replace('/', Path.DirectorySeparatorChar);
-            p = p.TrimStart(Path.DirectorySeparatorChar);
-            string full = Path.GetFullPath(Path.Combine(Folder, p));
-            if (!full.StartsWith(Folder, StringComparison.Ordinal))
-                throw new RapiException("Path outside the device: " + devicePath);
+            string full = Folder;
+            foreach (string part in (devicePath ?? "").Split('\\', '/'))
+            {
+                if (part.Length == 0 || part == ".") continue;
+                if (part == "..") throw new RapiException("Path outside the device: " + devicePath);
+                string next = Path.Combine(full, part);
+                if (!File.Exists(next) && !Directory.Exists(next) && Directory.Exists(full))
+                {
+                    foreach (string entry in Directory.GetFileSystemEntries(full))
+                    {
+                        if (string.Equals(Path.GetFileName(entry), part, StringComparison.OrdinalIgnoreCase))
+                        {
+                            next = entry;
+                            break;
+                        }
+                    }
+                }
+                full = next;
+            }
             return full;
         }
 
