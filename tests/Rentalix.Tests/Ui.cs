@@ -20,6 +20,8 @@ namespace Rentalix.Tests
         static readonly BlockingCollection<Action> Work = new BlockingCollection<Action>();
         static readonly List<KeyValuePair<Func<Form, bool>, Action<Form>>> Pending = new List<KeyValuePair<Func<Form, bool>, Action<Form>>>();
         public static readonly List<string> Messages = new List<string>();
+        /// <summary>The answers given to the next message boxes, in turn; OK once they run out.</summary>
+        public static readonly Queue<DialogResult> MessageAnswers = new Queue<DialogResult>();
         const BindingFlags BF = BindingFlags.NonPublic | BindingFlags.Instance;
 
         static Ui()
@@ -46,7 +48,7 @@ namespace Rentalix.Tests
                 {
                     try { action(); }
                     catch (Exception ex) { error = ex; }
-                    finally { Pending.Clear(); done.Set(); }
+                    finally { Pending.Clear(); MessageAnswers.Clear(); done.Set(); }
                 });
                 done.Wait();
             }
@@ -83,8 +85,7 @@ namespace Rentalix.Tests
                 {
                     Seen.Add(f);
                     Messages.Add(string.Join(" ", f.Controls.Cast<Control>().Select(c => c.Text)) + " " + f.GetType().GetField("msgbox_text", BF)?.GetValue(f));
-                    f.DialogResult = DialogResult.OK;
-                    f.Close();
+                    f.DialogResult = MessageAnswers.Count > 0 ? MessageAnswers.Dequeue() : DialogResult.OK;
                     continue;
                 }
                 int i = Pending.FindIndex(p => p.Key(f));
