@@ -74,6 +74,29 @@ namespace Rentalix.Tests
                 }));
         }
 
+        /// <summary>The next folder browser is answered with path.</summary>
+        public static void OnFolderDialog(string path)
+        {
+            Pending.Add(new KeyValuePair<Func<Form, bool>, Action<Form>>(
+                f => f.GetType().Name == "DialogForm" && f.GetType().GetField("owner", BF).GetValue(f) is FolderBrowserDialog,
+                f =>
+                {
+                    FolderBrowserDialog d = (FolderBrowserDialog)f.GetType().GetField("owner", BF).GetValue(f);
+                    d.SelectedPath = path;
+                    typeof(FolderBrowserDialog).GetMethod("OnClickOKButton", BF).Invoke(d, new object[] { null, EventArgs.Empty });
+                }));
+        }
+
+        /// <summary>The controls of c and of its children, depth first.</summary>
+        public static IEnumerable<Control> All(Control c)
+        {
+            foreach (Control child in c.Controls)
+            {
+                yield return child;
+                foreach (Control g in All(child)) yield return g;
+            }
+        }
+
         static readonly HashSet<Form> Seen = new HashSet<Form>();
 
         static void Answer()
