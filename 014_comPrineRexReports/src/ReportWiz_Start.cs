@@ -32,7 +32,8 @@ namespace com.PrineRex.Reports
 			InitializeComponent();
 			FormsRelated.StandardFormSettings(this);
 			listTemplates.Items.AddRange(ReportTemplateManager.GetTemplates());
-			listTemplates.DisplayMember = "desc";
+			listTemplates.FormattingEnabled = true;
+			listTemplates.Format += delegate(object s, ListControlConvertEventArgs e) { e.Value = ((ReportTemplateInfo)e.ListItem).desc; };
 		}
 
 		public StartActions Action
