@@ -122,7 +122,7 @@ namespace com.PrineRex.Analysis
                             parsedresult += line;
                             parsedresult += "\n";
 
-                            _expdata.Warnings.Add("Error", line);
+                            _expdata.Warnings.AddWarning(ExpDataStore.WarningLabels.Error, line);
                         }
 
                         _expdata.Warnings.AddWarning(ExpDataStore.WarningLabels.Fatal,

@@ -168,13 +168,13 @@ namespace com.PrineRex.Graph
 			chart1.ChartFX7Object.AxesY[0].Grids.InterlacedColor = _configuration.GRAPHOPTIONS.Interlace_Color;
 			chart1.SerLegBox = false;
 
-			if(_configuration.GRAPHOPTIONS.ShowLegend == GraphOptions.LegendMode.ShowAll)
+			if(_configuration.GRAPHOPTIONS.ShowLegend == GraphOptions.LegendMode.Auto)
 			{
-				// ShowAll still hides the legend for a single bar.
+				// Auto still hides the legend for a single bar.
 				if(rows >1)
 					chart1.SerLegBox = true;
 			}
-			else if(_configuration.GRAPHOPTIONS.ShowLegend == GraphOptions.LegendMode.ShowNever)
+			else if(_configuration.GRAPHOPTIONS.ShowLegend == GraphOptions.LegendMode.Always)
 			{
 				chart1.SerLegBox = true;
 			}
@@ -503,7 +503,7 @@ namespace com.PrineRex.Graph
 					{
 						a.Add(ref chart1, ref _constantlinecount,ref _striplinecount);
 					}
-					if(a.AddType == AddAlarm.AxisAddType.AutoAdd)
+					if(a.AddType == AddAlarm.AxisAddType.AddPreset)
 					{
 						AutoAddAlarms(a.PresetPath);
 					}

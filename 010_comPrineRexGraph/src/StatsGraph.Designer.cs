@@ -210,6 +210,7 @@ namespace com.PrineRex.Graph {
             this.chart2.Titles.AddRange(new ChartFX.WinForms.TitleDockable[] {
             title1});
             this.chart2.PostPaint += new ChartFX.WinForms.CustomPaintEventHandler(this.chart2_PostPaint);
+            this.Closing += new System.ComponentModel.CancelEventHandler(this.StatsGraph_Closing);
             // 
             // StatsGraph
             // 

@@ -206,19 +206,19 @@ namespace com.PrineRex.Graph {
         /// Print the Graph
         /// </summary>
         private void menuItemFilePrint_Click(object sender, EventArgs e) {
-            com.PrineRex.Utilities.chartUtils.Print(ref chart2, false, this.Logger);
+            chartUtils.Print(ref chart2, false, this.Logger);
         }
         /// <summary>
         /// Print Preview
         /// </summary>
         private void menuItemFilePrintPreview_Click(object sender, EventArgs e) {
-            com.PrineRex.Utilities.chartUtils.Print(ref chart2, true, this.Logger);
+            chartUtils.Print(ref chart2, true, this.Logger);
         }
         /// <summary>
         /// Print Setup
         /// </summary>
         private void menuItemFilePrintSetup_Click(object sender, EventArgs e) {
-            com.PrineRex.Utilities.chartUtils.PrintSetup(ref chart2, this.Logger);
+            chartUtils.PrintSetup(ref chart2, this.Logger);
         }
         /// <summary>
         /// Close the Graph
@@ -227,6 +227,10 @@ namespace com.PrineRex.Graph {
             this.Close();
         }
         #endregion
+
+        private void StatsGraph_Closing(object sender, System.ComponentModel.CancelEventArgs e) {
+            CheckDirty();
+        }
 
         /// <summary>
         /// Check for the graph getting closed and the graph being dirty (changed)

@@ -958,7 +958,7 @@ namespace com.PrineRex.Graph
 					{
 						dlg.Add( ref this.chart1, ref this._constantlinecount, ref this._striplinecount );
 					}
-					if( dlg.AddType == AddAlarm.AxisAddType.AutoAdd )
+					if( dlg.AddType == AddAlarm.AxisAddType.AddPreset )
 					{
 						AutoAddAlarms( dlg.PresetPath, out OAMessage );
 					}
@@ -1344,7 +1344,7 @@ namespace com.PrineRex.Graph
 		{
 			if( CanUseVentCal() == false ) return;
 			if( _analysisstartdate ==  DateTime.MinValue ||
-				_analysisenddate == DateTime.MinValue )
+				_analysisenddate == DateTime.MaxValue )
 			{
 				MessageBox.Show( "Please select a range to analyze before choosing VentCal", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error );
 				return;
@@ -1400,7 +1400,7 @@ namespace com.PrineRex.Graph
 		{
 			if( CanUseVentCal() == false ) return;
 			if( _analysisstartdate ==  DateTime.MinValue ||
-				_analysisenddate == DateTime.MinValue )
+				_analysisenddate == DateTime.MaxValue )
 			{
 				if( System.Windows.Forms.DialogResult.Cancel== MessageBox.Show( 
 				"You did not choose a specific range on the graph, the entire graph will be analyzed.", 
@@ -1617,7 +1617,7 @@ namespace com.PrineRex.Graph
 		private void menuRangeStats_Click(object sender, System.EventArgs e)
 		{
 			if( _analysisstartdate ==  DateTime.MinValue ||
-				_analysisenddate == DateTime.MinValue )
+				_analysisenddate == DateTime.MaxValue )
 			{
 				if( System.Windows.Forms.DialogResult.Cancel== MessageBox.Show( 
 					"You did not choose a specific range on the graph, the entire graph will be analyzed.", 

@@ -180,6 +180,7 @@ namespace C1.Win.C1FlexGrid
 						else if (key == "Name") Cols[idx].Name = val;
 						else if (key == "Caption") Cols[idx].Caption = val;
 						else if (key == "Visible") Cols[idx].Visible = val != "False";
+						else if (key == "AllowEditing") Cols[idx].AllowEditing = val != "False";
 					}
 				}
 			}

@@ -222,6 +222,7 @@ namespace ChartFX.WinForms
 					: new LineObj(cl.Color, 0, cl.Value, 1, cl.Value);
 				line.Location.CoordinateFrame = cl.IsX ? CoordType.XScaleYChartFraction : CoordType.XChartFractionYScale;
 				line.Line.Width = Math.Max(1, cl.Width);
+				line.Line.IsVisible = cl.Width > 0;
 				line.IsClippedToChartRect = true;
 				line.ZOrder = ZOrder.D_BehindAxis;
 				gp.GraphObjList.Add(line);

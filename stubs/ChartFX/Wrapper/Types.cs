@@ -140,6 +140,7 @@ namespace SoftwareFX.ChartFX.Wrapper
 		public double To { get; set; }
 		public Color Color { get; set; } = Color.LightYellow;
 		public AxisItem Axis { get; set; }
+		public int Series { get; set; }
 		internal bool IsX { get { return Axis == AxisItem.X || Axis == AxisItem.AxisX; } }
 	}
 

@@ -1,0 +1,194 @@
+using System;
+using System.Collections.Generic;
+using System.Data;
+using System.Drawing;
+using System.IO;
+using System.Linq;
+using System.Windows.Forms;
+using Xunit;
+using com.PrineRex.Graph;
+using com.PrineRex.Utilities;
+using com.PrineRex.FileLocation;
+using com.PrineRex.Shared.Location;
+using Shared.Tests;
+using Core = ChartFX.WinForms;
+
+namespace Graph.Tests
+{
+    /// <summary>The graph windows on tables and location files the tests write; run under Xvfb.</summary>
+    public class GraphTests
+    {
+        static readonly ErrorLogger Log = new ErrorLogger(false);
+
+        static DataTable LocationTable(TempDir d, out string loc)
+        {
+            double[] co2 = new double[40], temp = new double[40];
+            for (int i = 0; i < 40; i++) { co2[i] = 450 + 300 * Math.Sin(i / 6.0); temp[i] = 20 + i * 0.1; }
+            loc = d.WriteXmlLocation("Office.loc", co2, temp);
+            return new Location().SafeReadSingleDataTable(loc);
+        }
+
+        /// <summary>Points the alarm standards and the sensor lists at the test's folder.</summary>
+        static void UseFolder(TempDir d)
+        {
+            RegistryRelated.WriteRENTALIXRegistryItem("Directory:Axes", d.Path + Path.DirectorySeparatorChar);
+            RegistryRelated.WriteRENTALIXRegistryItem("Directory:Sensors", d.Path + Path.DirectorySeparatorChar);
+        }
+
+        static Core.Chart FindChart(Control c)
+        {
+            if (c is Core.Chart) return (Core.Chart)c;
+            foreach (Control child in c.Controls)
+            {
+                Core.Chart found = FindChart(child);
+                if (found != null) return found;
+            }
+            return null;
+        }
+
+        /// <summary>Pixels of the first series' colour in a bitmap.</summary>
+        static int SeriesPixels(Bitmap b, Color c)
+        {
+            int n = 0;
+            for (int x = 0; x < b.Width; x++)
+                for (int y = 0; y < b.Height; y++)
+                    if (b.GetPixel(x, y).ToArgb() == c.ToArgb()) n++;
+            return n;
+        }
+
+        /// <summary>Shows the window and counts the first series' pixels in the chart it exports.</summary>
+        static int ShownSeriesPixels(Form f)
+        {
+            f.Show();
+            Application.DoEvents();
+            Core.Chart c = FindChart(f);
+            using (MemoryStream m = new MemoryStream())
+            {
+                c.Export(Core.FileFormat.Bmp, m);
+                m.Position = 0;
+                using (Bitmap b = new Bitmap(m))
+                    return SeriesPixels(b, c.Series[0].Color);
+            }
+        }
+
+        static void ClickMenu(Form f, string text)
+        {
+            Stack<Menu> menus = new Stack<Menu>();
+            menus.Push(f.Menu);
+            while (menus.Count > 0)
+                foreach (MenuItem m in menus.Pop().MenuItems)
+                {
+                    if (m.Text == text) { m.PerformClick(); return; }
+                    menus.Push(m);
+                }
+            throw new ArgumentException(text);
+        }
+
+        /// <summary>Runs act on the dialog of type T once it is open.</summary>
+        static void OnDialog<T>(Action<T> act) where T : Form
+        {
+            EventHandler h = null;
+            h = delegate
+            {
+                T dlg = Application.OpenForms.OfType<T>().FirstOrDefault(x => x.Visible);
+                if (dlg == null) return;
+                Application.Idle -= h;
+                act(dlg);
+            };
+            Application.Idle += h;
+        }
+
+        static void Click(Form f, string button) { ((Button)f.Controls.Find(button, true)[0]).PerformClick(); }
+
+        [Fact]
+        public void TrendGraphOfALocationSavesAGraphNoteShowingItsData()
+        {
+            using (TempDir d = new TempDir())
+            {
+                UseFolder(d);
+                string loc;
+                DataTable t = LocationTable(d, out loc);
+                // The program names files with backslashes (MONO_IOMAP maps them).
+                Notes notes = new Notes(loc.Replace('/', '\\'));
+                XYGraph g = new XYGraph(Log, t, new int[] { 0 }, new int[] { 1 }, "Office", notes, RenderModeType.Normal);
+                g.Show();
+                Application.DoEvents();
+                ClickMenu(g, "&Save to Graph File");
+                Assert.True(notes.HasType(Notes.NoteType.Graph));
+                using (FileStream fs = File.OpenRead(notes.FindGraphNotes().Single()))
+                using (Bitmap b = new Bitmap(fs))
+                    Assert.True(SeriesPixels(b, g.Chart.Series[0].Color) > 50);
+                g.Close();
+            }
+        }
+
+        [Fact]
+        public void ManualAlarmLineIsAddedToTheTrendGraph()
+        {
+            using (TempDir d = new TempDir())
+            {
+                UseFolder(d);
+                string loc;
+                XYGraph g = new XYGraph(Log, LocationTable(d, out loc), new int[] { 0 }, new int[0], "Office", null, RenderModeType.Normal);
+                g.Show();
+                OnDialog<AddAlarm>(a => { a.Controls.Find("textBoxValue", true)[0].Text = "600"; Click(a, "buttonOK"); });
+                ClickMenu(g, "&Add Alarms...");
+                Assert.Equal(1, g.Chart.ConstantLines.Count);
+                Assert.Equal(600, g.Chart.ConstantLines[0].Value);
+                g.IgnoreChanges();
+                g.Close();
+            }
+        }
+
+        [Fact]
+        public void StripGraphShowsEachColumn()
+        {
+            using (TempDir d = new TempDir())
+            {
+                string loc;
+                StripGraph g = new StripGraph(Log, LocationTable(d, out loc), "Office", null, RenderModeType.Normal);
+                Assert.True(ShownSeriesPixels(g) > 50);
+                Assert.Equal(2, g.Chart.ChartFX7Object.Panes.Count);
+                g.Close();
+            }
+        }
+
+        [Fact]
+        public void BarChartShowsOneBarPerRow()
+        {
+            DataTable t = new DataTable();
+            t.Columns.Add("Location", typeof(string));
+            t.Columns.Add("CO2", typeof(double));
+            t.ExtendedProperties["Sensor_CO2"] = "4";
+            t.Rows.Add("Office", 800.0);
+            t.Rows.Add("Lab", 450.0);
+            BarChart g = new BarChart(Log, t, "CO2", "Averages", null, RenderModeType.Normal);
+            Assert.True(ShownSeriesPixels(g) > 200);
+            g.Close();
+        }
+
+        [Fact]
+        public void ScatterGraphShowsOneColumnAgainstAnother()
+        {
+            using (TempDir d = new TempDir())
+            {
+                string loc;
+                NoTimeXYGraph g = new NoTimeXYGraph(Log, LocationTable(d, out loc), 0, 1, "Office", null, RenderModeType.Normal);
+                Assert.True(ShownSeriesPixels(g) > 50);
+                g.Close();
+            }
+        }
+
+        [Fact]
+        public void StatsGraphShowsDailyStatistics()
+        {
+            DataTable t = new DataTable("CO2");
+            foreach (string c in new[] { "Min", "Max", "Avg", "Median" }) t.Columns.Add(c, typeof(double));
+            t.Columns.Add("Date", typeof(DateTime));
+            for (int i = 0; i < 7; i++) t.Rows.Add(400 + i * 10, 900 - i * 20, 600, 610, new DateTime(2024, 1, 15).AddDays(i));
+            StatsGraph g = new StatsGraph(Log, t, "line", "CO2", "Week", null, RenderModeType.Normal);
+            Assert.True(ShownSeriesPixels(g) > 50);
+            g.Close();
+        }
+    }
+}
