@@ -99,8 +99,7 @@ namespace com.PrineRex.RENTALIX
 				MessageBox.Show("Please select a column and enter a number for the K-factor.", "K-Factor", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
 				return;
 			}
-			_equation = new com.PrineRex.Analysis.MultiEquation();
-			_equation.AddEquation(new com.PrineRex.Analysis.Equation(0, k, 0));
+			_equation = new com.PrineRex.Analysis.MultiEquation(0, k, 0);
 			this.DialogResult = DialogResult.OK;
 		}
 	}
