@@ -1699,7 +1699,8 @@ namespace com.PrineRex.RENTALIX
                 if (System.IO.File.Exists(sss))
                 {
                     _logger.Add("TRY ADDING " + sss,ErrorLogger.ErrorType.Info,"MAINFORM");  
-                    SmartOpenFiles(sss);
+                    if (!SmartOpenFiles(sss))
+                        AddLocationForm(sss);
                 }
                 else
                 {

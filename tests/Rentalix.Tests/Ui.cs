@@ -112,6 +112,13 @@ namespace Rentalix.Tests
                     continue;
                 }
                 int i = Pending.FindIndex(p => p.Key(f));
+                if (i < 0 && f.Modal && f.GetType().Name == "OneTimeBox")
+                {
+                    // Instruction boxes nobody waits for are read and closed.
+                    Seen.Add(f);
+                    f.DialogResult = DialogResult.OK;
+                    continue;
+                }
                 if (i < 0) continue;
                 Seen.Add(f);
                 Action<Form> act = Pending[i].Value;
