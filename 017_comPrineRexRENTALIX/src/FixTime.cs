@@ -6,8 +6,8 @@ using com.PrineRex.Utilities;
 namespace com.PrineRex.RENTALIX
 {
 	/// <summary>
-	/// Shows the table's first time and asks what it should have been; SelectedSpan is the
-	/// difference, which DataRelated.AdjustTime adds to every row.
+	/// Shows the table's first time and asks what it should have been; SelectedSpan is how far the
+	/// recorded time is ahead, which DataRelated.AdjustTime takes off every row.
 	/// </summary>
 	public class FixTime : System.Windows.Forms.Form
 	{
@@ -31,7 +31,7 @@ namespace com.PrineRex.RENTALIX
 
 		public TimeSpan SelectedSpan
 		{
-			get { return pickerCorrect.Value - _first; }
+			get { return _first - pickerCorrect.Value; }
 		}
 
 		private void InitializeComponent()

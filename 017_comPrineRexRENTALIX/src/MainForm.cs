@@ -1214,7 +1214,7 @@ namespace com.PrineRex.RENTALIX
             }
                 // Standard open file
 
-                int pos = filename.LastIndexOf("\\");
+                int pos = filename.LastIndexOfAny(new char[] { '\\', '/' });
                 // The last path is the text up to the final backslash. For example,
                 // "C:\Data\Site1\room.loc" stores "C:\Data\Site1".
                 string path = filename.Substring(0, pos);

@@ -60,6 +60,7 @@ namespace C1.Win.C1FlexGrid
 	public partial class C1FlexGrid
 	{
 		private bool _formatting;
+		private CellRange _selectedrange = new CellRange(-1, -1, -1, -1);
 		private object _datasource;
 		private OwnerDrawCellEventHandler _ownerdraw;
 		private ValidateEditEventHandler _validateedit;
@@ -136,6 +137,7 @@ namespace C1.Win.C1FlexGrid
 		/// <summary>Selects every cell of the range (in grid rows and columns).</summary>
 		public void Select(CellRange range)
 		{
+			_selectedrange = range;
 			_view.ClearSelection();
 			for (int r = Math.Max(range.TopRow - Rows.Fixed, 0); r <= range.BottomRow - Rows.Fixed && r < _view.RowCount; r++)
 				for (int c = Math.Max(range.LeftCol, 0); c <= range.RightCol && c < _view.ColumnCount; c++)
@@ -148,6 +150,11 @@ namespace C1.Win.C1FlexGrid
 			get
 			{
 				CellRange s = Selection;
+				// A range selected with Select may take in the fixed rows, which the view cannot select.
+				CellRange sr = _selectedrange;
+				if (sr.IsValid && sr.TopRow < Rows.Fixed && s.LeftCol == sr.LeftCol && s.RightCol == sr.RightCol
+					&& s.TopRow == Rows.Fixed && s.BottomRow == sr.BottomRow)
+					s = sr;
 				StringBuilder b = new StringBuilder();
 				for (int r = s.TopRow; r >= 0 && r <= s.BottomRow; r++)
 				{

@@ -50,7 +50,8 @@ namespace Rentalix.Tests
                     catch (Exception ex) { error = ex; }
                     finally { Pending.Clear(); MessageAnswers.Clear(); done.Set(); }
                 });
-                done.Wait();
+                if (!done.Wait(90000))
+                    throw new TimeoutException("UI thread still busy; open forms: " + string.Join(", ", Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + " '" + f.Text + "'")) + "; messages: " + string.Join(" | ", Messages));
             }
             if (error != null) throw new Exception("UI thread: " + error.Message, error);
         }
@@ -123,7 +124,8 @@ namespace Rentalix.Tests
                 Seen.Add(f);
                 Action<Form> act = Pending[i].Value;
                 Pending.RemoveAt(i);
-                act(f);
+                // Run outside the timer tick, so a dialog the handler opens is answered in turn.
+                f.BeginInvoke((Action)(() => act(f)));
             }
         }
 
