@@ -64,7 +64,7 @@ namespace com.PrineRex.Utilities
             string ret = "";
             try
             {
-                int i = filename.LastIndexOf('\\');
+                int i = filename.LastIndexOfAny(new char[] { '\\', '/' });
                 if (i > 0)
                 {
                     ret = filename.Substring(i + 1);
@@ -81,7 +81,7 @@ namespace com.PrineRex.Utilities
             string ret = "";
             try
             {
-                int i = filename.LastIndexOf('\\');
+                int i = filename.LastIndexOfAny(new char[] { '\\', '/' });
                 if (i > 0)
                 {
                     ret = filename.Substring(0, i + 1);
@@ -98,7 +98,7 @@ namespace com.PrineRex.Utilities
                 while (path.EndsWith(@"\"))
                     path = path.Substring(0, path.Length - 1);
 
-                int i = path.LastIndexOf('\\');
+                int i = path.LastIndexOfAny(new char[] { '\\', '/' });
                 if (i > 0)
                 {
                     path = path.Substring(0, i);
@@ -154,7 +154,7 @@ namespace com.PrineRex.Utilities
             string ret = "";
             try
             {
-                int i = filename.LastIndexOf('\\');
+                int i = filename.LastIndexOfAny(new char[] { '\\', '/' });
                 if (i > 0)
                 {
                     ret = filename.Substring(i + 1);
@@ -171,7 +171,7 @@ namespace com.PrineRex.Utilities
                 while (path.EndsWith(@"\"))
                     path = path.Substring(0, path.Length - 1);
 
-                int i = path.LastIndexOf('\\');
+                int i = path.LastIndexOfAny(new char[] { '\\', '/' });
                 if (i > 0)
                 {
                     path = path.Substring(i + 1);

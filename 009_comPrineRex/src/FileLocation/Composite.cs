@@ -125,18 +125,12 @@ namespace com.PrineRex.FileLocation
                 if (end == start) {
                     return -1;
                 }
-                // The recursion keeps bisect inside the next range, so it stops once the span is
-                // two rows or fewer, and at most one of them has been probed.
-                if (range <= 1) {
-                    return -1;
+                // The probed row is left out of the next range, so every row can be reached.
+                if (target > datac) {
+                    return BinarySearch(target, bisect + 1, end, table, threshold, nodate);
                 }
                 else {
-                    if (target > datac) {
-                        return BinarySearch(target, bisect, end, table, threshold, nodate);
-                    }
-                    else {
-                        return BinarySearch(target, start, bisect, table, threshold, nodate);
-                    }
+                    return BinarySearch(target, start, Math.Max(start, bisect - 1), table, threshold, nodate);
                 }
             }
             catch {

@@ -73,8 +73,30 @@ namespace com.PrineRex.Shared.Location
             return FileRelated.IsEmptyFile(path);
         }
 
+        /// <summary>The number of readings, counted without building the table where the format allows it.</summary>
         public int PeekNumRows(string path)
         {
+            try
+            {
+                string ext = Path.GetExtension(path).ToLower();
+                if (ext == LJHFileLocation.LOCJSONEXT || ext == LJHFileLocation.LOCJSONCSV)
+                {
+                    int n = 0;
+                    foreach (string line in File.ReadLines(Path.ChangeExtension(path, LJHFileLocation.LOCJSONCSV)))
+                        if (line.Length > 2) n++;
+                    return n;
+                }
+                if (ext != ".lcz")
+                    using (XmlReader r = XmlReader.Create(path))
+                        if (r.ReadToFollowing("header") && r.ReadToFollowing("data"))
+                        {
+                            int n = 0, depth = r.Depth;
+                            while (r.Read() && r.Depth > depth)
+                                if (r.NodeType == XmlNodeType.Element && r.Depth == depth + 1) n++;
+                            return n;
+                        }
+            }
+            catch { }
             DataTable t = SafeReadSingleDataTable(path);
             return t == null ? 0 : t.Rows.Count;
         }
