@@ -7,15 +7,11 @@ namespace com.PrineRex.Utilities
     public class FormsRelated
     {
         /// <summary>
-        /// The settings every dialog of the programs shares: the standard font, the program's icon,
-        /// a fixed frame without maximize, centred on its owner.
+        /// The settings every window of the programs shares: the program's own icon, shown in the
+        /// task bar. Size, frame and font stay as each form's designer set them.
         /// </summary>
         public static void StandardFormSettings(Form form)
         {
-            form.Font = FontManager.GetFont(FontManager.FontSize.Small);
-            form.FormBorderStyle = FormBorderStyle.FixedDialog;
-            form.MaximizeBox = false;
-            form.StartPosition = FormStartPosition.CenterParent;
             try
             {
                 string exe = Application.ExecutablePath;

@@ -107,17 +107,22 @@ namespace Shared.Tests
         }
 
         [Fact]
-        public void NotesListsATextNote()
+        public void NotesAttachesAndListsNotes()
         {
             using (TempDir d = new TempDir())
             {
                 string loc = d.WriteXmlLocation("Office.loc", new double[] { 400, 410, 420 }, new double[] { 21, 21.5, 22 });
+                File.WriteAllText(d.File("memo.txt"), "Window open\r\nall day");
+                File.WriteAllText(d.File("door.jpg"), "jpeg");
                 Notes n = new Notes(loc);
                 Assert.False(n.HasType(Notes.NoteType.Text));
-                File.WriteAllText(n.Path(Notes.NoteType.Text), "Window open\r\nall day");
-                Assert.True(n.HasType(Notes.NoteType.Text));
-                Assert.Contains(n.GetAllNoteTagData().Cast<NoteTagData>(), o => o.Type == Notes.NoteType.Text);
+                Assert.True(n.AttachNote(Notes.NoteType.TEXT, d.File("memo.txt")));
+                Assert.True(n.AttachPhoto(d.File("door.jpg")));
+                NoteTagData[] notes = n.GetAllNotesAndFileNames();
+                Assert.Contains(notes, o => o.Type == Notes.NoteType.Text);
+                Assert.Contains(notes, o => o.Type == Notes.NoteType.Photos && o.NotePath.EndsWith("Office_photo1.jpg"));
                 Assert.Equal("Window open all day", n.GetNoteAsString(Notes.NoteType.Text, true));
+                Assert.True(n.IsFromLocation(n.Path(Notes.NoteType.Text)));
             }
         }
 
