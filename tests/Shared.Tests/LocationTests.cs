@@ -134,6 +134,22 @@ namespace Shared.Tests
             }
         }
 
+        [Fact]
+        public void RecursiveSiteTableCarriesTextNotes()
+        {
+            using (TempDir d = new TempDir())
+            {
+                string a = d.WriteXmlLocation("Office.loc", Co2, Temp);
+                string b = d.WriteXmlLocation("Sub" + Path.DirectorySeparatorChar + "Lab.loc", new double[] { 600 }, new double[] { 19 });
+                File.WriteAllText(new Notes(b).Path(Notes.NoteType.Text), "Fume hood on");
+                DataTable st = new Site(d.Path, "Site").CreateRecursiveSiteTable(new[] { a, b }, d.Path, "Site", true);
+                Assert.Equal(2, st.Rows.Count);
+                DataRow lab = st.Select("Location = 'Lab'")[0];
+                Assert.Equal("Fume hood on", lab["Text Note"]);
+                Assert.Equal(600.0, (double)lab["CO2 (1)"]);
+            }
+        }
+
         static string[] ColumnNames(DataTable t)
         {
             string[] n = new string[t.Columns.Count];
