@@ -98,7 +98,7 @@ namespace com.PrineRex.Utilities
 				_log = System.IO.File.AppendText(_errorlogfile);
 				if(_log != null)
 				{
-					_log.WriteLine(type.ToString());
+					_log.WriteLine(StringRelated.EnumName(type));
 					_log.WriteLine(s);
 					_log.WriteLine("Source: " + source);				
                    _log.WriteLine(System.DateTime.Now.ToLongTimeString());
@@ -123,7 +123,7 @@ namespace com.PrineRex.Utilities
                 _log = System.IO.File.AppendText(_errorlogfile);
 				if(_log != null)
 				{
-					_log.WriteLine(type.ToString());
+					_log.WriteLine(StringRelated.EnumName(type));
 					_log.WriteLine(s);
 					_log.WriteLine("Source: " + source);				
 					_log.WriteLine(System.DateTime.Now.ToLongTimeString());

@@ -1,7 +1,6 @@
 using System;
 using System.Collections;
 using System.IO;
-using System.Reflection;
 using com.PrineRex.Utilities;
 
 namespace com.PrineRex.FileLocation
@@ -12,9 +11,7 @@ namespace com.PrineRex.FileLocation
         /// <summary>The kind's own name (the first declared), not one of the other names callers use for it.</summary>
         public static string NoteName(NoteType nt)
         {
-            foreach (FieldInfo f in typeof(NoteType).GetFields(BindingFlags.Public | BindingFlags.Static))
-                if ((NoteType)f.GetValue(null) == nt) return f.Name;
-            return nt.ToString();
+            return StringRelated.EnumName(nt);
         }
 
         public string FullLocationName

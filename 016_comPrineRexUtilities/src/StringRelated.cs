@@ -810,6 +810,17 @@ namespace com.PrineRex.Utilities
             return startname;
         }
 
+        /// <summary>
+        /// An enum value's own name (the first declared), where callers also use other names for
+        /// the same value; ToString may give any of them.
+        /// </summary>
+        public static string EnumName(Enum value)
+        {
+            foreach (System.Reflection.FieldInfo f in value.GetType().GetFields(System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.Static))
+                if (f.GetValue(null).Equals(value)) return f.Name;
+            return value.ToString();
+        }
+
         // From 007's copy of this class (merged here: one copy is built).
         public static string MakeSafeName(string name)
         {

@@ -357,7 +357,7 @@ namespace com.PrineRex.Utilities
                     AutoCleanUp();
                     _cleaner = 1000;
                 }
-                string text = level.ToString();
+                string text = StringRelated.EnumName(level);
                 text = text + ": @" + DateTime.Now.ToString("dd-MMM HH:mm:ss");
                 text = text + " (" + _system + ") ";
                 text = text + message;
