@@ -83,7 +83,12 @@ namespace com.PrineRex.Utilities
 			Warn,
 			Error,
 			Fatal,
-			Debug
+			Debug,
+			Info,
+			// The names callers use, each on the level it means.
+			Warning = Warn, Minor = Warn, Low = Warn, LOW = Warn, MEDIUM = Warn,
+			Exception = Error, Unexpected = Error, Unknown = Error, High = Error, Major = Error,
+			Critical = Fatal, Information = Info, Message = Info
 		}
 
 		public void Add(string s, Exception e, ErrorType type, string source)
@@ -93,7 +98,7 @@ namespace com.PrineRex.Utilities
 				_log = System.IO.File.AppendText(_errorlogfile);
 				if(_log != null)
 				{
-					_log.WriteLine(type.ToString());
+					_log.WriteLine(StringRelated.EnumName(type));
 					_log.WriteLine(s);
 					_log.WriteLine("Source: " + source);				
                    _log.WriteLine(System.DateTime.Now.ToLongTimeString());
@@ -118,7 +123,7 @@ namespace com.PrineRex.Utilities
                 _log = System.IO.File.AppendText(_errorlogfile);
 				if(_log != null)
 				{
-					_log.WriteLine(type.ToString());
+					_log.WriteLine(StringRelated.EnumName(type));
 					_log.WriteLine(s);
 					_log.WriteLine("Source: " + source);				
 					_log.WriteLine(System.DateTime.Now.ToLongTimeString());

@@ -5,8 +5,6 @@ using System.Collections;
 using System.Collections.Specialized;
 using System.Windows.Forms;
 using System.Xml;
-using LAP;
-using LAP.Enums;
 using System.Runtime.InteropServices;
 using com.PrineRex.Shared.Location;
 
@@ -244,12 +242,14 @@ namespace com.PrineRex.Utilities
             Debug,
             Warn,
             Fatal,
-            Error
+            Error,
+            Info = Debug
         }
         public enum LogMessageLevel
         {
             ErrorsOnly,
-            Debug
+            Debug,
+            Diagnostic = Debug
         }
         LogMessageLevel _loglevel;
         string _filename = "ws.txt";
@@ -357,7 +357,7 @@ namespace com.PrineRex.Utilities
                     AutoCleanUp();
                     _cleaner = 1000;
                 }
-                string text = level.ToString();
+                string text = StringRelated.EnumName(level);
                 text = text + ": @" + DateTime.Now.ToString("dd-MMM HH:mm:ss");
                 text = text + " (" + _system + ") ";
                 text = text + message;
@@ -448,6 +448,7 @@ namespace com.PrineRex.Utilities
 
     }
 
+#if UTILITIES_EVENTS // one copy is built: com.PrineRex.FileLocation.Events (009) is the fuller one
 	public class Events
 	{
 		private string[] _textlines;
@@ -627,6 +628,7 @@ namespace com.PrineRex.Utilities
 		}
 		
 	}
+#endif
     public class ExternalPhotoVideoManager
     {
         public enum ImageMode

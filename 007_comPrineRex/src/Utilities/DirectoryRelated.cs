@@ -64,7 +64,7 @@ namespace com.PrineRex.Utilities
             string ret = "";
             try
             {
-                int i = filename.LastIndexOf('\\');
+                int i = filename.LastIndexOfAny(new char[] { '\\', '/' });
                 if (i > 0)
                 {
                     ret = filename.Substring(i + 1);
@@ -81,7 +81,7 @@ namespace com.PrineRex.Utilities
             string ret = "";
             try
             {
-                int i = filename.LastIndexOf('\\');
+                int i = filename.LastIndexOfAny(new char[] { '\\', '/' });
                 if (i > 0)
                 {
                     ret = filename.Substring(0, i + 1);
@@ -98,7 +98,7 @@ namespace com.PrineRex.Utilities
                 while (path.EndsWith(@"\"))
                     path = path.Substring(0, path.Length - 1);
 
-                int i = path.LastIndexOf('\\');
+                int i = path.LastIndexOfAny(new char[] { '\\', '/' });
                 if (i > 0)
                 {
                     path = path.Substring(0, i);
@@ -154,7 +154,7 @@ namespace com.PrineRex.Utilities
             string ret = "";
             try
             {
-                int i = filename.LastIndexOf('\\');
+                int i = filename.LastIndexOfAny(new char[] { '\\', '/' });
                 if (i > 0)
                 {
                     ret = filename.Substring(i + 1);
@@ -171,7 +171,7 @@ namespace com.PrineRex.Utilities
                 while (path.EndsWith(@"\"))
                     path = path.Substring(0, path.Length - 1);
 
-                int i = path.LastIndexOf('\\');
+                int i = path.LastIndexOfAny(new char[] { '\\', '/' });
                 if (i > 0)
                 {
                     path = path.Substring(i + 1);
@@ -283,6 +283,14 @@ namespace com.PrineRex.Utilities
             string path = GetTempFolder(false, null);
             if (name.IndexOf('.') < 0) name += ".tmp";  // if no ext given give default ... to prevent them all overwritting globally similarity named files
             return path + "\\" + name;
+        }
+
+        public static string MakeTempFile(string name, string sub, bool cleanfirst)
+        {
+            string path = GetTempFolder(cleanfirst, sub);
+            if (name.IndexOf('.') < 0) name += ".tmp";
+            if (!path.EndsWith(@"\")) path += @"\";
+            return path + name;
         }
 
         public static string MakeTempFile()
