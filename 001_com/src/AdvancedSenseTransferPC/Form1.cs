@@ -677,8 +677,7 @@ namespace AdvancedSenseTransferPC
 
 		public static string COMM_GETFILELIST(SerialPort port)
 		{
-			// The static _transferport is checked, not the port argument.
-			if ( _transferport == null ) return null;
+			if ( port == null ) return null;
 			try
 			{
 				byte[] buffer = new byte[PROTOCOL_BUFFERSIZE];
@@ -734,7 +733,7 @@ namespace AdvancedSenseTransferPC
 		{
 			destinationfileandpath = null;
 
-			if ( _transferport == null ) return false;
+			if ( port == null ) return false;
 			try
 			{
 				byte[] buffer = new byte[PROTOCOL_BUFFERSIZE];
@@ -775,12 +774,12 @@ namespace AdvancedSenseTransferPC
 						return false;
 					}
 					string string_subpath = null;
-					// The +10 below is the length of the matched marker including its backslash,
+					// The +9 below is the length of the matched marker including its backslash,
 					// so the prefix ends with the separator. A match at index 0 is ignored.
 					int garreliopos = filename.ToLower().IndexOf("garrelio\\");
 					if ( garreliopos > 0 )
 					{
-						string_subpath = filename.Substring(0, garreliopos+10);
+						string_subpath = filename.Substring(0, garreliopos+9);
 					}
 
 					if ( GetTheFile(port, PROTOCOL_CMD_GETFILE, string_tempfilename, buffer) )
@@ -791,7 +790,7 @@ namespace AdvancedSenseTransferPC
 						// name is used.
 						if ( string_subpath != null && string_subpath.Length > 0 )
 						{
-							string string_rootless = DirectoryRelated.RemoveRootPath(filename, string_subpath);
+							string string_rootless = StringRelated.RemoveRootPath(filename, string_subpath);
 							string string_destinationbase = _destinationfolder;
 							if ( !string_destinationbase.EndsWith(@"\") ) string_destinationbase += @"\";
 							string_destinationfile = string_destinationbase + string_rootless;
@@ -830,6 +829,7 @@ namespace AdvancedSenseTransferPC
 							 tempfileinfo.Extension.ToLower().CompareTo(".cal") == 0  ||
 							 tempfileinfo.Extension.ToLower().CompareTo(".lsx") == 0 )
 						{
+							destinationinfo.Refresh();	// Mono keeps the "not there" it read before the copy
 							destinationinfo.Attributes = tempfileinfo.Attributes = FileAttributes.ReadOnly;
 						}
 
@@ -850,9 +850,9 @@ namespace AdvancedSenseTransferPC
 			string root = folder ?? "";
 			if ( !root.EndsWith(@"\") ) root += @"\";
 			string rootfull = Path.GetFullPath(root);
-			if ( !rootfull.EndsWith(@"\") ) rootfull += @"\";
+			if ( !rootfull.EndsWith(Path.DirectorySeparatorChar.ToString()) ) rootfull += Path.DirectorySeparatorChar;
 			string pathfull = Path.GetFullPath(path);
-			// Both sides are fully resolved and the root always ends in a backslash. This means
+			// Both sides are fully resolved and the root always ends in a separator. This means
 			// C:\Data2\x does not count as inside C:\Data, and the folder itself is rejected
 			// because the path must be strictly longer.
 			return pathfull.StartsWith(rootfull, StringComparison.OrdinalIgnoreCase) && pathfull.Length > rootfull.Length;
@@ -1145,7 +1145,7 @@ namespace AdvancedSenseTransferPC
 						string name = DirectoryRelated.RemovePath(fd.path);
 						AddResult("Getting '"+name+"'", UpdateType.Append);
 						todo = COMM_GETAFILE(_transferport, fd.index, fd.path, out destfileandpath);
-						AddResult("Got '"+name+"'", UpdateType.Replace);
+						if ( todo ) AddResult("Got '"+name+"'", UpdateType.Replace);
 						_lastfileopened = destfileandpath;
 					}
 
@@ -1156,7 +1156,7 @@ namespace AdvancedSenseTransferPC
 							string name = DirectoryRelated.RemovePath(sfd.path);
 							AddResult("Getting '"+name+"'", UpdateType.Append);
 							todo = COMM_GETAFILE(_transferport, sfd.index, sfd.path, out destfileandpath);
-							AddResult("Got '"+name+"'", UpdateType.Replace);
+							if ( todo ) AddResult("Got '"+name+"'", UpdateType.Replace);
 						}
 					}
 				}
