@@ -38,7 +38,9 @@ namespace com.PrineRex.Reports
                     string loc = Site.TruePath(l);
 
                     Notes locnotes = new Notes(loc);
-                    string txt = locnotes.GetNoteAsString(Notes.NoteType.CALIBRATIONTEXT);
+                    // Locations keep no calibration text note (Notes has no such type), so these
+                    // note passes find nothing and the .clx summary below carries the calibration.
+                    string txt = locnotes.GetNoteAsString(Notes.NoteType.None);
 
                     if (txt != null && txt.Length>0)
                     {
@@ -56,7 +58,7 @@ namespace com.PrineRex.Reports
                     foreach (string l in locations)
                     {
                         Notes locnotes = new Notes(Site.TruePath(l));
-                        string txt = locnotes.GetNoteAsString(Notes.NoteType.CALIBRATION);
+                        string txt = locnotes.GetNoteAsString(Notes.NoteType.None);
                         if (txt != null && txt.Length > 0)
                         {
                             // This heading uses the raw list entry l, while the first pass used
@@ -233,7 +235,7 @@ namespace com.PrineRex.Reports
                 {
                     // Notes is opened on the raw list entry here, without TruePath.
                     Notes info = new Notes(l);
-                    string val = info.GetNoteAsString(Notes.NoteType.CALIBRATION);
+                    string val = info.GetNoteAsString(Notes.NoteType.None);
                     if (val != null && val.Length > 0)
                     {
                         values += val;

@@ -57,7 +57,7 @@ namespace com.PrineRex.Reports
 		private void buttonNext_Click(object sender, EventArgs e)
 		{
 			string path = textBoxPath.Text.Trim();
-			if (path.Length == 0 || Site.SourceType(path) == Site.DataSourceType.Unknown)
+			if (path.Length == 0 || com.PrineRex.FileLocation.Site.SourceType(path) == com.PrineRex.FileLocation.Site.DataSourceType.Unknown)
 			{
 				MessageBox.Show("Please select a Site folder or a Location file.", "Data Source", MessageBoxButtons.OK, MessageBoxIcon.Information);
 				return;

@@ -84,6 +84,15 @@ namespace com.PrineRex.Reports
 		/// Trial processing of the report.
 		/// </summary>
 		Trial		= 1,
+		/// <summary>
+		/// Not yet known (before the generator hands its mode on).
+		/// </summary>
+		Unknown		= 2,
+		/// <summary>
+		/// Free processing, as the generator starts.
+		/// </summary>
+		Free		= 3,
+		None		= Free,
 	}
 
 	/// <summary>

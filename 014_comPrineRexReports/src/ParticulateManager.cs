@@ -1,7 +1,6 @@
 using System;
 using System.IO;
 using com.PrineRex.Utilities;
-using com.PrineRex.Properties;
 
 
 namespace com.PrineRex.Reports

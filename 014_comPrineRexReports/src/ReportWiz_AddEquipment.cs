@@ -513,7 +513,7 @@ namespace com.PrineRex.Reports
         {
             // The first log whose equipment text yields a known platform decides. If none does,
             // the result is Custom.
-            string[] logpaths = com.PrineRex.FileLocation.Site.LocationList(reppath);
+            System.Collections.Specialized.StringCollection logpaths = com.PrineRex.FileLocation.Site.LocationList(reppath);
             foreach (string lp in logpaths)
             {
                 string truelogpath = com.PrineRex.FileLocation.Site.TruePath(lp);

@@ -3,7 +3,6 @@ using System.Drawing;
 using System.ComponentModel;
 using System.Windows.Forms;
 using com.PrineRex.Utilities;
-using com.PrineRex.Schema;
 using System.Collections.Generic;
 
 

@@ -8,7 +8,6 @@ using com.PrineRex.Shared.Location;
 using com.PrineRex.Shared.Sensors;
 using com.PrineRex.FileLocation;
 using System.Resources;
-using com.PrineRex.Properties;     
 
 namespace com.PrineRex.Reports
 {

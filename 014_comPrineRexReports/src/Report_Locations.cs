@@ -156,19 +156,19 @@ namespace com.PrineRex.Reports
 					int numpoints;
 					RenderLocationTable(loc, doc, out numpoints);
 					if(_storage.textnotes)
-						RenderNotes(loc, com.PrineRex.FileLocation.Notes.NoteType.TextNote, doc);
+						RenderNotes(loc, com.PrineRex.FileLocation.Notes.NoteType.Text, doc);
 					if(_storage.wordnotes)
-						RenderNotes(loc, com.PrineRex.FileLocation.Notes.NoteType.FieldForm, doc);
+						RenderNotes(loc, com.PrineRex.FileLocation.Notes.NoteType.Report, doc);
 					if(_storage.statistics && numpoints > 1)
-						RenderNotes(loc, com.PrineRex.FileLocation.Notes.NoteType.Statistics, doc);
+						RenderNotes(loc, com.PrineRex.FileLocation.Notes.NoteType.Stats, doc);
 					if(_storage.events)
-						RenderNotes(loc, com.PrineRex.FileLocation.Notes.NoteType.EventNote, doc);
+						RenderNotes(loc, com.PrineRex.FileLocation.Notes.NoteType.Event, doc);
 					if(_storage.photonotes)
-						RenderNotes(loc, com.PrineRex.FileLocation.Notes.NoteType.PhotoNote, doc);
+						RenderNotes(loc, com.PrineRex.FileLocation.Notes.NoteType.Photos, doc);
 					if(_storage.drawingnotes)
-						RenderNotes(loc, com.PrineRex.FileLocation.Notes.NoteType.DrawingNote, doc);
+						RenderNotes(loc, com.PrineRex.FileLocation.Notes.NoteType.Drawing, doc);
 					if(_storage.graphnotes)
-						RenderNotes(loc, com.PrineRex.FileLocation.Notes.NoteType.GraphFile, doc);
+						RenderNotes(loc, com.PrineRex.FileLocation.Notes.NoteType.Graph, doc);
 					if(_storage.chart)
 						RenderGraph(loc, -1, doc);
 				}
@@ -249,7 +249,7 @@ namespace com.PrineRex.Reports
 
 			// Text Notes
 			foreach(string one in txtnotes)
-				RenderNotes(one, com.PrineRex.FileLocation.Notes.NoteType.TextNote, doc);
+				RenderNotes(one, com.PrineRex.FileLocation.Notes.NoteType.Text, doc);
 			
 			// Photonotes	
 			foreach(string one in phonotes)
@@ -260,12 +260,12 @@ namespace com.PrineRex.Reports
 			// Drawing notes
 			foreach(string one in drwnotes)
 			{
-				RenderNotes(one, com.PrineRex.FileLocation.Notes.NoteType.DrawingNote, doc);
+				RenderNotes(one, com.PrineRex.FileLocation.Notes.NoteType.Drawing, doc);
 			}
 			// Drawing notes
 			foreach(string one in bmphotes)
 			{
-				RenderNotes(one, com.PrineRex.FileLocation.Notes.NoteType.DrawingNote, doc);
+				RenderNotes(one, com.PrineRex.FileLocation.Notes.NoteType.Drawing, doc);
 			}
 			// Word notes
 			foreach(string one in wordnotes)
@@ -283,13 +283,13 @@ namespace com.PrineRex.Reports
 				string stext = "";
 
 				// print text note if it has one
-				if(Notes.NoteType.TextNote == type && ourNotes.HasType(Notes.NoteType.TextNote))
+				if(Notes.NoteType.Text == type && ourNotes.HasType(Notes.NoteType.Text))
 				{
 					stext = ourNotes.GetNoteAsString(type);
 					if(stext.Length > 0)
 						doc.AddSection(stext, "Text Note " + locname, FontType.Heading16);
 				}
-				if(Notes.NoteType.FieldForm == type && ourNotes.HasType(Notes.NoteType.FieldForm))
+				if(Notes.NoteType.Report == type && ourNotes.HasType(Notes.NoteType.Report))
 				{
 					doc.AddHeading("Field Form " + locname, FontType.Heading16);
 
@@ -298,7 +298,7 @@ namespace com.PrineRex.Reports
 						doc.AddSectionFile(form, null, FontType.Normal);
 					}
 				}
-				if(Notes.NoteType.Statistics == type)
+				if(Notes.NoteType.Stats == type)
 				{
 					DataTable SourceTable = (new Location()).SafeReadSingleDataTable(path); 
 					if(SourceTable != null)
@@ -309,7 +309,7 @@ namespace com.PrineRex.Reports
 						doc.AddTable(statisticstable, null, footer);
 					}
 				}
-				if(Notes.NoteType.PhotoNote == type && ourNotes.HasType(Notes.NoteType.PhotoNote))
+				if(Notes.NoteType.Photos == type && ourNotes.HasType(Notes.NoteType.Photos))
 				{
 					doc.AddHeading("Photo " + locname, FontType.Heading16);
 
@@ -327,7 +327,7 @@ namespace com.PrineRex.Reports
 						}
 					}
 				}
-				if(Notes.NoteType.DrawingNote == type && ourNotes.HasType(Notes.NoteType.DrawingNote))
+				if(Notes.NoteType.Drawing == type && ourNotes.HasType(Notes.NoteType.Drawing))
 				{
 					doc.AddHeading("Drawing " + locname, FontType.Heading16);
 					System.Drawing.Image drawing = ourNotes.GetDrawingNote();
@@ -338,7 +338,7 @@ namespace com.PrineRex.Reports
 					}
 				}
 				// Report Graphs
-				if(Notes.NoteType.GraphFile == type && ourNotes.HasType(Notes.NoteType.GraphFile))
+				if(Notes.NoteType.Graph == type && ourNotes.HasType(Notes.NoteType.Graph))
 				{
 					try
 					{
@@ -355,7 +355,7 @@ namespace com.PrineRex.Reports
 					}
 					catch { }
 				}
-				if(Notes.NoteType.EventNote == type && ourNotes.HasType(Notes.NoteType.EventNote))
+				if(Notes.NoteType.Event == type && ourNotes.HasType(Notes.NoteType.Event))
 				{
 					stext = ourNotes.GetNoteAsString(type);
 					if(stext.Length > 0)
@@ -382,7 +382,7 @@ namespace com.PrineRex.Reports
 				GraphOptions.LegendMode oldlegend = dispcfg.GRAPHOPTIONS.ShowLegend;
 				dispcfg.GRAPHOPTIONS.Show_Markers = _storage.markers;
 				dispcfg.GRAPHOPTIONS.Three_Dimensional_Effect = _storage.threed;
-				dispcfg.GRAPHOPTIONS.ShowLegend = GraphOptions.LegendMode.Disabled;
+				dispcfg.GRAPHOPTIONS.ShowLegend = GraphOptions.LegendMode.Never;
 				
 				if(SourceTable != null && SourceTable.Rows.Count > 5)
 				{
@@ -403,7 +403,7 @@ namespace com.PrineRex.Reports
 							DataTable datatable = DataRelated.CleanUp_NA_Data(tab, false);
 						
 							captions.Add(locname);
-							StripGraph newchart = new StripGraph(newlogger, datatable, locname, ourNotes, RenderModeType.File);
+							StripGraph newchart = new StripGraph(newlogger, datatable, locname, ourNotes, RenderModeType.FromARG);
 							newchart.Show();
 							newchart.Chart.Dock = DockStyle.None;
 							newchart.Chart.Size = GraphSize.StripChartSize;
@@ -461,7 +461,7 @@ namespace com.PrineRex.Reports
 							catch{}
 
 							captions.Add(lx);
-							XYGraph newchart = new XYGraph(newlogger, datatable, axis, plotlines, locname, ourNotes, RenderModeType.File);
+							XYGraph newchart = new XYGraph(newlogger, datatable, axis, plotlines, locname, ourNotes, RenderModeType.FromARG);
 							newchart.Show();
 							newchart.Chart.Dock = DockStyle.None;
 							newchart.Chart.Size = GraphSize.TrendChartSize;

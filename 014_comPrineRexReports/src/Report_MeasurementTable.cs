@@ -155,7 +155,7 @@ namespace com.PrineRex.Reports
 				{
 					bars.Rows.Add(r[0], r[1]);
 				}
-				BarChart chart = new BarChart(new ErrorLogger(false), bars, param, param, null, RenderModeType.File);
+				BarChart chart = new BarChart(new ErrorLogger(false), bars, param, param, null, RenderModeType.FromARG);
 				chart.Show();
 				chart.Chart.Dock = System.Windows.Forms.DockStyle.None;
 				chart.Chart.Size = GraphSize.BarChartSize;

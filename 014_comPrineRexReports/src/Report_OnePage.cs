@@ -53,9 +53,9 @@ namespace com.PrineRex.Reports
 				detail.RenderLocationTable(loc, doc, out numpoints);
 				if (numpoints > 1)
 				{
-					detail.RenderNotes(loc, Notes.NoteType.Statistics, doc);
+					detail.RenderNotes(loc, Notes.NoteType.Stats, doc);
 				}
-				detail.RenderNotes(loc, Notes.NoteType.TextNote, doc);
+				detail.RenderNotes(loc, Notes.NoteType.Text, doc);
 				detail.RenderGraph(loc, -1, doc);
 				doc.ForcePageBreak();
 			}

@@ -151,7 +151,7 @@ namespace com.PrineRex.Reports
             Site.DataSourceType type = Site.SourceType(this.Storage.DataPath);
             StringCollection loclist = Site.LocationList(this.Storage.DataPath);
             StringCollection sites = new StringCollection();
-            if (type == Site.DataSourceType.SitePath)
+            if (type == Site.DataSourceType.Site)
             {
                 Site.SiteList(_storage.sitepath, ref sites);
             }
@@ -188,7 +188,7 @@ namespace com.PrineRex.Reports
                 string nam = Site.SiteName(_storage.DataPath, sites[siten]);
 
                 Site sit = new Site(sites[siten], null);
-                sit.DateFormat = Site.DateSpanFormats.Long;
+                sit.DateFormat = Site.DateSpanFormats.SingleLine;
                 string name = "";
                 // The heading names every site up to and including this one, so each heading shows
                 // the chain so far, for example "A B C ".
@@ -204,7 +204,7 @@ namespace com.PrineRex.Reports
 
                 DataTable[] dtt;
 
-                if(type == Site.DataSourceType.SitePath)
+                if(type == Site.DataSourceType.Site)
                 {
                     // A table that fails to build is skipped so the site's notes still render.
                     try
@@ -251,7 +251,7 @@ namespace com.PrineRex.Reports
                 {
                     if (_storage.textnotes)
                     {
-                        RenderNotes(path, Notes.NoteType.text, doc, nam);
+                        RenderNotes(path, Notes.NoteType.Text, doc, nam);
                     }
                 }
 
@@ -269,7 +269,7 @@ namespace com.PrineRex.Reports
                 {
                     if (_storage.drawingnotes)
                     {
-                        RenderNotes(path, Notes.NoteType.drawing, doc, nam);
+                        RenderNotes(path, Notes.NoteType.Drawing, doc, nam);
                     }
                 }
                 foreach (string path in wordnotes)
@@ -290,9 +290,9 @@ namespace com.PrineRex.Reports
         {
             Notes n = new Notes(path);
             string note = "";
-            if (Notes.NoteType.text == type)
+            if (Notes.NoteType.Text == type)
             {
-                if (n.HasType(Notes.NoteType.text))
+                if (n.HasType(Notes.NoteType.Text))
                 {
                     note = n.GetNoteAsString(type);
                     if (note.Length > 0)
@@ -302,9 +302,9 @@ namespace com.PrineRex.Reports
                 }
             }
 
-            if (Notes.NoteType.drawing == type)
+            if (Notes.NoteType.Drawing == type)
             {
-                if (n.HasType(Notes.NoteType.drawing))
+                if (n.HasType(Notes.NoteType.Drawing))
                 {
                     doc.AddHeading("Site Drawing " + shortname, FontType.head3);
                     System.Drawing.Image b = n.GetDrawingNote();

@@ -9,7 +9,6 @@ using System.Xml.Serialization;
 using System.IO;
 
 using com.PrineRex.FileLocation;
-using com.PrineRex.Shared.Graph;
 using com.PrineRex.Utilities;
 
 using com.PrineRex.Shared.Location;
@@ -153,7 +152,7 @@ public IReportData Storage
 
                 if (outdoordata != null)
                 {
-                    StringCollection s = DataRelated.Statistics(outdoordata);
+                    string[] s = DataRelated.Statistics(outdoordata);
                     foreach (string h in s)
                     {
                         hs += h;
@@ -673,7 +672,7 @@ public IReportData Storage
                 Configuration config = new Configuration(null);
                 bool oldmarker = config.GRAPHOPTIONS.Show_Markers;
                 bool old3d = config.GRAPHOPTIONS.Three_Dimensional_Effect;
-                bool oldshowlegend = config.GRAPHOPTIONS.ShowLegend;
+                com.PrineRex.Utilities.GraphOptions.LegendMode oldshowlegend = config.GRAPHOPTIONS.ShowLegend;
 
                 config.GRAPHOPTIONS.Show_Markers = false;
                 config.GRAPHOPTIONS.Three_Dimensional_Effect = true;
@@ -730,7 +729,7 @@ public IReportData Storage
                             doc.AddHeading("Outdoor Trend Graph for " + name, FontType.SubHeading);
                             doc.AddHeading(title, FontType.SubHeading);
 
-                            XYGraph lg = new XYGraph(e, split, single, multiple, name, n, RenderModeType.InBackground);
+                            XYGraph lg = new XYGraph(e, split, single, multiple, name, n, RenderModeType.FromARG);
                             lg.Show();
                             lg.Chart.Dock = DockStyle.None;
                             lg.Chart.Size = GraphSize.TrendChartSize;

@@ -1,7 +1,6 @@
 using System;
 using System.Windows.Forms;
 
-using DocumentInterface;
 
 namespace com.PrineRex.Reports
 {

@@ -2,7 +2,6 @@ using System;
 using System.Windows.Forms;
 using com.PrineRex.Reports;
 using com.PrineRex.Graph;
-using com.PrineRex.Graph.DataAcqControls;
 using com.PrineRex.Utilities;
 
 namespace com.PrineRex.Reports

@@ -13,7 +13,14 @@ namespace com.PrineRex.Utilities
         AdvancedSense_PRO = 5,
         AdvancedSense_BE = 6,
         ZephyrIII = 7,
-        WolfPackII = 8
+        WolfPackII = 8,
+        // equipment platforms the report generator matches against model numbers
+        Custom = 9,
+        Laptop = 10,
+        ADS1000 = 11,
+        ADS1000_BE = 12,
+        ADS1000_Pro = 13,
+        WolfPack = 14
     };
 
     public enum Brand

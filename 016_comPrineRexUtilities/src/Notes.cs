@@ -862,14 +862,15 @@ namespace com.PrineRex.FileLocation
             return null;
         }
 
-        public System.Drawing.Image[] GetPhotoNotes()
+        public PhotoNotePack[] GetPhotoNotes()
         {
             string[] photoPaths = FindPhotoNotes();
             
-            Image[] photos = new Image[photoPaths.Length];
+            PhotoNotePack[] photos = new PhotoNotePack[photoPaths.Length];
             for (int i = 0; i < photoPaths.Length; i++)
             {
-                photos[i] = new Bitmap(photoPaths[i]);
+                photos[i].image = new Bitmap(photoPaths[i]);
+                photos[i].timestamp = File.GetLastWriteTime(photoPaths[i]);
             }
             return photos;
         }
