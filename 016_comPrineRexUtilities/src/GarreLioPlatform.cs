@@ -14,13 +14,8 @@ namespace com.PrineRex.Utilities
         AdvancedSense_BE = 6,
         ZephyrIII = 7,
         WolfPackII = 8,
-        // equipment platforms the report generator matches against model numbers
-        Custom = 9,
-        Laptop = 10,
-        ADS1000 = 11,
-        ADS1000_BE = 12,
-        ADS1000_Pro = 13,
-        WolfPack = 14
+        // The names the report wizard uses for the equipment it finds.
+        Custom = Unknown, Laptop = LAP, WolfPack = WolfPackI, ADS1000 = AdvancedSense_STND, ADS1000_BE = AdvancedSense_BE, ADS1000_Pro = AdvancedSense_PRO
     };
 
     public enum Brand
