@@ -86,7 +86,8 @@ namespace com.PrineRex.DocumentInterface
 		/// <returns>Success</returns>
 		public bool Save(string filename)
 		{
-			File.WriteAllText(filename, RTF, Encoding.Default);
+			// every character past ASCII is escaped
+			File.WriteAllText(filename, RTF, Encoding.ASCII);
 			return true;
 		}
 

@@ -281,7 +281,7 @@ namespace Aspose.Words
         /// <summary>Loads an RTF file (also a .doc this stand-in wrote) or plain text.</summary>
         public Document(string fileName) : this()
         {
-            string text = File.ReadAllText(fileName, System.Text.Encoding.Default);
+            string text = File.ReadAllText(fileName);
             Body body = Sections[0].Body;
             body.Children.Clear();
             if (text.TrimStart().StartsWith(@"{\rtf"))
@@ -316,8 +316,11 @@ namespace Aspose.Words
 
         public void Save(string fileName, SaveFormat format)
         {
-            string text = format == SaveFormat.Text ? TextWriter.Write(this) : RtfWriter.Write(this);
-            File.WriteAllText(fileName, text, System.Text.Encoding.Default);
+            // RTF escapes every character past ASCII; text is UTF-8 without a byte order mark.
+            if (format == SaveFormat.Text)
+                File.WriteAllText(fileName, TextWriter.Write(this), new System.Text.UTF8Encoding(false));
+            else
+                File.WriteAllText(fileName, RtfWriter.Write(this), System.Text.Encoding.ASCII);
         }
 
         internal override Node CloneTo(Document doc) { throw new NotSupportedException(); }
