@@ -1761,6 +1761,8 @@ namespace com.PrineRex.Reports
 			if (raire.RunQuestionaire(qpath))
 			{
 				String path = raire.ReportTemplateName;
+				if (_reportfile.Load(path))
+					UpdateReportList();
 			}
 		}
 
