@@ -161,7 +161,7 @@ namespace com.PrineRex.Utilities
             string result = "";
             // Strips directories and everything from the first dot, so "a.b.loc" gives "a", not
             // "a.b".
-            string[] parts = locname.Split('\\');
+            string[] parts = locname.Split('\\', '/');
             int last = (parts.Length - 1);
             if (last > 0)
                 result = parts[last];

@@ -64,7 +64,7 @@ namespace com.PrineRex.Utilities
             string ret = "";
             try
             {
-                int i = filename.LastIndexOf('\\');
+                int i = filename.LastIndexOfAny(new char[] { '\\', '/' });
                 if (i > 0)
                 {
                     ret = filename.Substring(i + 1);
@@ -81,7 +81,7 @@ namespace com.PrineRex.Utilities
             string ret = "";
             try
             {
-                int i = filename.LastIndexOf('\\');
+                int i = filename.LastIndexOfAny(new char[] { '\\', '/' });
                 if (i > 0)
                 {
                     ret = filename.Substring(0, i + 1);
@@ -154,7 +154,7 @@ namespace com.PrineRex.Utilities
             string ret = "";
             try
             {
-                int i = filename.LastIndexOf('\\');
+                int i = filename.LastIndexOfAny(new char[] { '\\', '/' });
                 if (i > 0)
                 {
                     ret = filename.Substring(i + 1);
