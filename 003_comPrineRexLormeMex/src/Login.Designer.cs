@@ -31,6 +31,7 @@ namespace com.PrineRex.LormeMex
             this.label2 = new System.Windows.Forms.Label();
             this.txtPassword = new System.Windows.Forms.TextBox();
             this.btnLogin = new System.Windows.Forms.Button();
+            this.btnCancel = new System.Windows.Forms.Button();
             this.cbKeepLoggedIn = new System.Windows.Forms.CheckBox();
             this.linkLabelAdvert = new System.Windows.Forms.LinkLabel();
             this.label3 = new System.Windows.Forms.Label();
@@ -87,6 +88,14 @@ namespace com.PrineRex.LormeMex
             this.btnLogin.Text = "Login";
             this.btnLogin.UseVisualStyleBackColor = true;
             this.btnLogin.Click += new System.EventHandler(this.btnLogin_Click);
+            // 
+            // btnCancel
+            // 
+            this.btnCancel.Location = new System.Drawing.Point(583, 96);
+            this.btnCancel.Name = "btnCancel";
+            this.btnCancel.Size = new System.Drawing.Size(100, 30);
+            this.btnCancel.Text = "Cancel";
+            this.btnCancel.Click += new System.EventHandler(this.Cancel_Click);
             // 
             // cbKeepLoggedIn
             // 
@@ -167,11 +176,13 @@ namespace com.PrineRex.LormeMex
             this.Controls.Add(this.linkLabelAdvert);
             this.Controls.Add(this.cbKeepLoggedIn);
             this.Controls.Add(this.btnLogin);
+            this.Controls.Add(this.btnCancel);
             this.Controls.Add(this.txtPassword);
             this.Controls.Add(this.label2);
             this.Controls.Add(this.txtUser);
             this.Controls.Add(this.label1);
             this.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog;
+            this.CancelButton = this.btnCancel;
             this.Icon = ((System.Drawing.Icon)(resources.GetObject("$this.Icon")));
             this.Margin = new System.Windows.Forms.Padding(4);
             this.MaximizeBox = false;
@@ -190,6 +201,7 @@ namespace com.PrineRex.LormeMex
         private System.Windows.Forms.Label label2;
         private System.Windows.Forms.TextBox txtPassword;
         private System.Windows.Forms.Button btnLogin;
+        private System.Windows.Forms.Button btnCancel;
         private System.Windows.Forms.CheckBox cbKeepLoggedIn;
         private System.Windows.Forms.LinkLabel linkLabelAdvert;
         private System.Windows.Forms.Label label3;

@@ -88,15 +88,7 @@ namespace com.PrineRex.LormeMex
                 return;
             }
 
-            string aap = "";
-            if (sel == 0)
-                aap = "PM";
-
-            if (sel == 1)
-                aap = "US";
-
-            if (sel == 2)
-                aap = "CN";
+            string aap = PrineRexLiveRegions.RegionCodes()[sel];
 
             PrineRexPCRegistry _reg = new PrineRexPCRegistry("LormeMex");
             _reg.WriteRegistryItem("Endpoint", aap);

@@ -9,11 +9,13 @@ namespace com.PrineRex.LormeMex
         /// The main entry point for the application.
         /// </summary>
         [STAThread]
-        static void Main()
+        static void Main(string[] args)
         {
+            // under Mono a WCF call made on the UI thread can wait forever on the WinForms synchronization context
+            WindowsFormsSynchronizationContext.AutoInstall = false;
             Application.EnableVisualStyles();
             Application.SetCompatibleTextRenderingDefault(false);
-            Application.Run(new VELMELIXTransfer());
+            Application.Run(new VELMELIXTransfer(args.Length > 0 ? args[0] : ""));
         }
     }
 }

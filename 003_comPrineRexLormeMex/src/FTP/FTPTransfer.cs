@@ -40,6 +40,12 @@ namespace com.PrineRex.LormeMex.FTP
                     return false;
                 }
 
+                if (_login == null)
+                {
+                    _errorlog.Add("No FTP Credentials.", ErrorLogger.ErrorType.Warning, "GWLTRANS:FTP");
+                    return false;
+                }
+
                 _FTPSession = new Ftp();
                 _FTPSession.Connect(_login.host);
 
@@ -116,9 +122,9 @@ namespace com.PrineRex.LormeMex.FTP
         {
             try
             {
-                _FTPSession.Disconnect();
                 if (_FTPSession != null)
                 {
+                    _FTPSession.Disconnect();
                     _FTPSession.Dispose();
                 }
 

@@ -16,6 +16,9 @@ namespace com.PrineRex.LormeMex.ZIP
         private string _tempPath;
         private string _locName;
         private string _projectGUID;
+
+        public event EventHandler Completed;   // after the extracted files are moved; Succeeded tells how it went
+        public bool Succeeded { get; private set; }
         
 
         public ZIPTransfer(ErrorLogger errlog, string projectGUID, string desPath, string tempPath, string locName)
@@ -32,17 +35,19 @@ namespace com.PrineRex.LormeMex.ZIP
             _archive.ExtractCompleted += new EventHandler<ZipExtractCompletedEventArgs>(ExtractCompleted);
         }
 
-        public void ExtractZip(string projectGUID)
+        public bool ExtractZip(string projectGUID)
         {
             string projzip = _tempPath + projectGUID + ".zip";
             if (File.Exists(projzip))
             {
                 OpenArchive(projzip);
                 ExtractFiles(new FileSet("\\", "*"), _tempPath);
+                return true;
             }
             else
             {
                 _errorlog.Add("Zip file not found "+projzip, ErrorLogger.ErrorType.Warning, "GWLTRANS");
+                return false;
             }
         }
         
@@ -142,7 +147,10 @@ namespace com.PrineRex.LormeMex.ZIP
             }
           
             CloseArchive();
-            MoveFiles();
+            bool moved = MoveFiles();
+            Succeeded = moved && !e.Cancelled && e.Error == null;
+            if (Completed != null)
+                Completed(this, EventArgs.Empty);
         }
 
         public static string GetExt(string filename)
