@@ -67,5 +67,19 @@ namespace LormeMex.Tests
                 }
             }
         }
+
+        [Fact]
+        public void Login_CancelClosesTheDialog()
+        {
+            using (Cloud cloud = new Cloud())
+            {
+                Ui.SetRegistry("US", cloud);
+                using (Login login = new Login(cloud.User, "", false))
+                using (Ui.Answer(f => { if (f == login) Ui.Get<Button>(f, "btnCancel").PerformClick(); }))
+                {
+                    Assert.Equal(DialogResult.Cancel, login.ShowDialog());
+                }
+            }
+        }
     }
 }
