@@ -51,7 +51,7 @@ namespace com.PrineRex.Reports
             // Display names are reduced from the standard file paths. For example, a path ending
             // in "alarms_office.xml" shows as "office". Replace removes every "alarms_" in the
             // name, not only a leading one.
-            foreach (string s in AutoAxisStandards.GetStandards())
+            foreach (string s in AutoAxisStandards.GetStandards() ?? new string[0])
             {
                 string ss = s;
                 ss = DirectoryRelated.RemovePath(ss);

@@ -94,7 +94,7 @@ namespace C1.Win.C1FlexGrid
 		/// <summary>The text of the column's first fixed row.</summary>
 		public string Caption
 		{
-			get { return Grid.Rows.Fixed > 0 ? Convert.ToString(Grid.Rows[0][Index]) : _caption; }
+			get { return Grid.Rows.Fixed > 0 && Grid.Rows.Count > 0 ? Convert.ToString(Grid.Rows[0][Index]) : _caption; }
 			set { _caption = value; if (Grid.Rows.Fixed > 0) Grid.Rows[0][Index] = value; else Grid.Rebuild(); }
 		}
 		internal string HeaderText { get { return Caption ?? Name ?? ""; } }
