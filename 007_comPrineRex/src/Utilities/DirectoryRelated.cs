@@ -98,7 +98,7 @@ namespace com.PrineRex.Utilities
                 while (path.EndsWith(@"\"))
                     path = path.Substring(0, path.Length - 1);
 
-                int i = path.LastIndexOf('\\');
+                int i = path.LastIndexOfAny(new char[] { '\\', '/' });
                 if (i > 0)
                 {
                     path = path.Substring(0, i);
@@ -171,7 +171,7 @@ namespace com.PrineRex.Utilities
                 while (path.EndsWith(@"\"))
                     path = path.Substring(0, path.Length - 1);
 
-                int i = path.LastIndexOf('\\');
+                int i = path.LastIndexOfAny(new char[] { '\\', '/' });
                 if (i > 0)
                 {
                     path = path.Substring(i + 1);
