@@ -37,6 +37,10 @@ namespace Reports.Tests
             }
             doc.Complete();
             Assert.True(doc.Save(rf.WordName, OutputType.Rtf));
+            // The writer makes no PDF, and says so.
+            string pdf = Path.ChangeExtension(rf.WordName, "pdf");
+            Assert.False(doc.Save(pdf, OutputType.Pdf));
+            Assert.False(File.Exists(pdf));
             doc.Close();
             return File.ReadAllText(rf.WordName);
         }
@@ -97,6 +101,8 @@ namespace Reports.Tests
                 Assert.StartsWith("{\\rtf1", rtf);
                 Assert.Contains("Readings were taken for Acme.", rtf);
                 Assert.Contains("Location detail for Office", rtf);
+                // the site summary averages CO2 over the site's location
+                Assert.Contains("519", rtf);
                 Assert.Contains("610", rtf);
                 Assert.Contains("23.3", rtf);
             }
@@ -198,6 +204,20 @@ namespace Reports.Tests
                 {
                     File.Delete(recovery);
                 }
+            }
+        }
+
+        [Fact]
+        public void UpgradeKeepsLegacyTextItCannotRead()
+        {
+            using (ReportTestData d = new ReportTestData())
+            {
+                Assert.True(TextManager.CreateCategory("Findings"));
+                string legacy = d.File("Text/Findings/Old.txe");
+                File.WriteAllText(legacy, "not an encrypted text block");
+                UpgradeToRTF.ConvertText();
+                Assert.True(File.Exists(legacy));
+                Assert.False(File.Exists(d.File("Text/Findings/Old.rtf")));
             }
         }
     }
