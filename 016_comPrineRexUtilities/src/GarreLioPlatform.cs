@@ -14,8 +14,9 @@ namespace com.PrineRex.Utilities
         AdvancedSense_BE = 6,
         ZephyrIII = 7,
         WolfPackII = 8,
-        // The names the report wizard uses for the equipment it finds.
-        Custom = Unknown, Laptop = LAP, WolfPack = WolfPackI, ADS1000 = AdvancedSense_STND, ADS1000_BE = AdvancedSense_BE, ADS1000_Pro = AdvancedSense_PRO
+        // The names the report wizard uses for the equipment it finds: values of their own, as the
+        // wizard matches these names (ToString) against equipment model numbers.
+        Custom = 9, Laptop = 10, WolfPack = 11, ADS1000 = 12, ADS1000_BE = 13, ADS1000_Pro = 14
     };
 
     public enum Brand
