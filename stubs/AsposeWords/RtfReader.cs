@@ -53,7 +53,6 @@ namespace Aspose.Words
             };
 
             int i = 0;
-            bool starred = false;
             while (i < rtf.Length)
             {
                 char c = rtf[i];
@@ -62,7 +61,6 @@ namespace Aspose.Words
                     flush();
                     stack.Push(st);
                     st = st.Copy();
-                    starred = false;
                     i++;
                 }
                 else if (c == '}')
@@ -77,7 +75,7 @@ namespace Aspose.Words
                     if (i >= rtf.Length) break;
                     char n = rtf[i];
                     if (n == '\\' || n == '{' || n == '}') { add(n); i++; continue; }
-                    if (n == '*') { starred = true; st.Skip = true; i++; continue; }
+                    if (n == '*') { st.Skip = true; i++; continue; }
                     if (n == '~') { add(' '); i++; continue; }
                     if (n == '-' || n == '_') { i++; continue; }
                     if (n == '\r' || n == '\n') { if (!st.Skip) endpara(); i++; continue; }
