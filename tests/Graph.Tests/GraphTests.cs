@@ -13,6 +13,9 @@ using com.PrineRex.Shared.Location;
 using Shared.Tests;
 using Core = ChartFX.WinForms;
 
+// The windows share one UI thread: the tests run one at a time.
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
 namespace Graph.Tests
 {
     /// <summary>The graph windows on tables and location files the tests write; run under Xvfb.</summary>
@@ -31,8 +34,9 @@ namespace Graph.Tests
         /// <summary>Points the alarm standards and the sensor lists at the test's folder.</summary>
         static void UseFolder(TempDir d)
         {
-            RegistryRelated.WriteRENTALIXRegistryItem("Directory:Axes", d.Path + Path.DirectorySeparatorChar);
-            RegistryRelated.WriteRENTALIXRegistryItem("Directory:Sensors", d.Path + Path.DirectorySeparatorChar);
+            string folder = d.Path.Replace('/', '\\') + "\\";
+            RegistryRelated.WriteRENTALIXRegistryItem("Directory:Axes", folder);
+            RegistryRelated.WriteRENTALIXRegistryItem("Directory:Sensors", folder);
         }
 
         static Core.Chart FindChart(Control c)
@@ -137,6 +141,53 @@ namespace Graph.Tests
                 Assert.Equal(600, g.Chart.ConstantLines[0].Value);
                 g.IgnoreChanges();
                 g.Close();
+            }
+        }
+
+        [Fact]
+        public void AlarmSetIsSavedReadBackAndAddedAsAPreset()
+        {
+            using (TempDir d = new TempDir())
+            {
+                UseFolder(d);
+                AutoAxisStandards set = new AutoAxisStandards();
+                set.Add("Carbon Dioxide ppm", "co2 ppm", "CO2 limit", "red", double.MinValue, 1000, "Measured");
+                set.Save("Office", AutoAxisStandards.CreatePath("Office"));
+                AutoAxisStandards read = new AutoAxisStandards(AutoAxisStandards.CreatePath("Office"));
+                Assert.Equal(new[] { "Carbon Dioxide ppm" }, read.Names);
+                Assert.Equal(1000, read.Maximums[0]);
+
+                AutoAxisStandards.SetDefaultStandard("Office");
+                string loc;
+                XYGraph g = new XYGraph(Log, LocationTable(d, out loc), new int[] { 0 }, new int[0], "Office", null, RenderModeType.Normal);
+                g.Show();
+                OnDialog<AddAlarm>(a => Click(a, "buttonAddPreset"));
+                ClickMenu(g, "&Add Alarms...");
+                Assert.Equal(1000, g.Chart.ConstantLines[0].Value);
+                g.IgnoreChanges();
+                g.Close();
+            }
+        }
+
+        [Fact]
+        public void GraphOptionsAreSavedAndReadBack()
+        {
+            using (TempDir d = new TempDir())
+            {
+                UseFolder(d);
+                File.WriteAllText(d.File("sensorcodes.xml"), "<sensors><s num=\"4\" name=\"CO2\"/></sensors>");
+                bool area = new Configuration(Log).GRAPHOPTIONS.AreaChart;
+                GraphOptionsForm f = new GraphOptionsForm(Log);
+                f.Show();
+                ((CheckBox)f.Controls.Find("checkBoxAreaGraph", true)[0]).Checked = !area;
+                C1.Win.C1FlexGrid.C1FlexGrid grid = (C1.Win.C1FlexGrid.C1FlexGrid)f.Controls.Find("c1FlexGridParamColors", true)[0];
+                grid.Rows[1][1] = "Tomato";
+                Click(f, "buttonOK");
+                Assert.Equal(!area, new Configuration(Log).GRAPHOPTIONS.AreaChart);
+                new Configuration(Log).GRAPHOPTIONS.AreaChart = area;
+                com.PrineRex.Shared.Sensors.Sensors sensors = new com.PrineRex.Shared.Sensors.Sensors();
+                Assert.Equal(Color.Tomato.ToArgb(), sensors.GetSensorColor(4, false).ToArgb());
+                f.Close();
             }
         }
 

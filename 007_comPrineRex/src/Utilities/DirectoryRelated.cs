@@ -154,7 +154,7 @@ namespace com.PrineRex.Utilities
             string ret = "";
             try
             {
-                int i = filename.LastIndexOf('\\');
+                int i = filename.LastIndexOfAny(new char[] { '\\', '/' }); // Mono lists folder files after a '/'
                 if (i > 0)
                 {
                     ret = filename.Substring(i + 1);
