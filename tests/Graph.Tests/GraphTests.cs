@@ -144,20 +144,41 @@ namespace Graph.Tests
             }
         }
 
+        static void SaveOfficeAlarmSet()
+        {
+            AutoAxisStandards set = new AutoAxisStandards();
+            set.Add("Carbon Dioxide ppm", "co2 ppm", "CO2 limit", "red", double.MinValue, 1000, "Measured");
+            set.Save("Office", AutoAxisStandards.CreatePath("Office"));
+            AutoAxisStandards.SetDefaultStandard("Office");
+        }
+
         [Fact]
-        public void AlarmSetIsSavedReadBackAndAddedAsAPreset()
+        public void AlarmSetIsEditedSavedAndReadBack()
         {
             using (TempDir d = new TempDir())
             {
                 UseFolder(d);
-                AutoAxisStandards set = new AutoAxisStandards();
-                set.Add("Carbon Dioxide ppm", "co2 ppm", "CO2 limit", "red", double.MinValue, 1000, "Measured");
-                set.Save("Office", AutoAxisStandards.CreatePath("Office"));
+                SaveOfficeAlarmSet();
+                EditAlarm f = new EditAlarm(null);
+                f.Show();
+                C1.Win.C1FlexGrid.C1FlexGrid grid = (C1.Win.C1FlexGrid.C1FlexGrid)f.Controls.Find("c1FlexGridAlarms", true)[0];
+                Assert.Equal("Carbon Dioxide ppm", grid.Rows[1][0]);
+                grid.Rows[1][2] = 1200.0;
+                Click(f, "buttonSave");
+                f.Close();
                 AutoAxisStandards read = new AutoAxisStandards(AutoAxisStandards.CreatePath("Office"));
                 Assert.Equal(new[] { "Carbon Dioxide ppm" }, read.Names);
-                Assert.Equal(1000, read.Maximums[0]);
+                Assert.Equal(1200, read.Maximums[0]);
+            }
+        }
 
-                AutoAxisStandards.SetDefaultStandard("Office");
+        [Fact]
+        public void PresetAlarmSetIsAddedToTheTrendGraph()
+        {
+            using (TempDir d = new TempDir())
+            {
+                UseFolder(d);
+                SaveOfficeAlarmSet();
                 string loc;
                 XYGraph g = new XYGraph(Log, LocationTable(d, out loc), new int[] { 0 }, new int[0], "Office", null, RenderModeType.Normal);
                 g.Show();
