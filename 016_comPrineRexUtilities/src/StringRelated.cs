@@ -161,7 +161,7 @@ namespace com.PrineRex.Utilities
             string result = "";
             // Strips directories and everything from the first dot, so "a.b.loc" gives "a", not
             // "a.b".
-            string[] parts = locname.Split('\\');
+            string[] parts = locname.Split('\\', '/');
             int last = (parts.Length - 1);
             if (last > 0)
                 result = parts[last];
@@ -808,6 +808,17 @@ namespace com.PrineRex.Utilities
                 return "Location1";
             }
             return startname;
+        }
+
+        /// <summary>
+        /// An enum value's own name (the first declared), where callers also use other names for
+        /// the same value; ToString may give any of them.
+        /// </summary>
+        public static string EnumName(Enum value)
+        {
+            foreach (System.Reflection.FieldInfo f in value.GetType().GetFields(System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.Static))
+                if (f.GetValue(null).Equals(value)) return f.Name;
+            return value.ToString();
         }
 
         // From 007's copy of this class (merged here: one copy is built).
