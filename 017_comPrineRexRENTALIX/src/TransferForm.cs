@@ -879,7 +879,7 @@ namespace com.PrineRex.RENTALIX
                         {
                             if (site.Length > 0)
                             {
-                                localpath = destroot + site;
+                                localpath = destroot + site + "\\";
                                 // The RAPI remote path has no extension, e.g. memory "My
                                 // Documents", site "North", file "L1" gives "\My
                                 // Documents\garrelio\North\L1".

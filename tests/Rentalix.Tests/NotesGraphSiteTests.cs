@@ -34,7 +34,9 @@ namespace Rentalix.Tests
                     ArrayList listed = null;
                     Ui.OnForm<NoteManager>(nm =>
                     {
+                        // The lists are built on the manager's first timer tick.
                         listed = Ui.Field<ArrayList>(Ui.Field<NoteDisplay>(nm, "_locnotedisplay"), "_notes");
+                        Ui.PumpUntil(() => listed.Count > 1);
                         nm.Close();
                     });
                     Ui.Click(lf, "menuItemFileNotesNoteManager_Click");

@@ -71,7 +71,8 @@ namespace Rentalix.Tests
                 {
                     TransferForm t = Connect(false);
                     SelectRow(t, 1);
-                    Assert.StartsWith("Completed. 1 file(s) transferred", Run(t, "buttonTransfer_Click"));
+                    // The site's note file is asked for too, and counts as transferred.
+                    Assert.EndsWith("0 skipped.", Run(t, "buttonTransfer_Click"));
                     string[] got = Directory.GetFiles(Path.Combine(dev.Dest, "North"), "*.loc");
                     Assert.Single(got);
                     Assert.Equal(File.ReadAllText(Path.Combine(dev.Root, "SD Card", "GarreLio", "North", "L1.loc")), File.ReadAllText(got[0]));
@@ -81,7 +82,7 @@ namespace Rentalix.Tests
                     Assert.Contains("1 skipped", Run(t, "buttonTransfer_Click"));
                     Ui.Field<RadioButton>(t, "radioButtonOverwriteAuto").Checked = true;
                     SelectRow(t, 1);
-                    Assert.StartsWith("Completed. 1 file(s) transferred", Run(t, "buttonTransfer_Click"));
+                    Assert.EndsWith("0 skipped.", Run(t, "buttonTransfer_Click"));
                     Assert.Equal(2, Directory.GetFiles(Path.Combine(dev.Dest, "North"), "*.loc").Length);
                     t.Close();
                 });

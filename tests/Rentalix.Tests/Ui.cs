@@ -20,12 +20,15 @@ namespace Rentalix.Tests
         static readonly BlockingCollection<Action> Work = new BlockingCollection<Action>();
         static readonly List<KeyValuePair<Func<Form, bool>, Action<Form>>> Pending = new List<KeyValuePair<Func<Form, bool>, Action<Form>>>();
         public static readonly List<string> Messages = new List<string>();
+        static readonly List<Exception> HandlerErrors = new List<Exception>();
         /// <summary>The answers given to the next message boxes, in turn; OK once they run out.</summary>
         public static readonly Queue<DialogResult> MessageAnswers = new Queue<DialogResult>();
         const BindingFlags BF = BindingFlags.NonPublic | BindingFlags.Instance;
 
         static Ui()
         {
+            // Mono's file dialogs start from the desktop folder and complain when it is missing.
+            System.IO.Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory));
             Thread t = new Thread(delegate ()
             {
                 System.Windows.Forms.Timer timer = new System.Windows.Forms.Timer { Interval = 50 };
@@ -48,7 +51,19 @@ namespace Rentalix.Tests
                 {
                     try { action(); }
                     catch (Exception ex) { error = ex; }
-                    finally { Pending.Clear(); MessageAnswers.Clear(); done.Set(); }
+                    finally
+                    {
+                        if (error == null && HandlerErrors.Count > 0) error = HandlerErrors[0];
+                        HandlerErrors.Clear();
+                        Pending.Clear();
+                        MessageAnswers.Clear();
+                        // Each test starts with no window of the one before left open.
+                        foreach (Form f in Application.OpenForms.Cast<Form>().Reverse().ToArray())
+                        {
+                            try { f.Dispose(); } catch { }
+                        }
+                        done.Set();
+                    }
                 });
                 if (!done.Wait(90000))
                     throw new TimeoutException("UI thread still busy; open forms: " + string.Join(", ", Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + " '" + f.Text + "'")) + "; messages: " + string.Join(" | ", Messages));
@@ -102,6 +117,7 @@ namespace Rentalix.Tests
 
         static void Answer()
         {
+            Seen.RemoveWhere(f => !f.Visible || f.IsDisposed);
             foreach (Form f in Application.OpenForms.Cast<Form>().ToArray())
             {
                 if (!f.Visible || Seen.Contains(f)) continue;
@@ -125,7 +141,11 @@ namespace Rentalix.Tests
                 Action<Form> act = Pending[i].Value;
                 Pending.RemoveAt(i);
                 // Run outside the timer tick, so a dialog the handler opens is answered in turn.
-                f.BeginInvoke((Action)(() => act(f)));
+                f.BeginInvoke((Action)(() =>
+                {
+                    try { act(f); }
+                    catch (Exception ex) { HandlerErrors.Add(ex); f.Close(); }
+                }));
             }
         }
 
