@@ -182,6 +182,7 @@ namespace Graph.Tests
                 string loc;
                 XYGraph g = new XYGraph(Log, LocationTable(d, out loc), new int[] { 0 }, new int[0], "Office", null, RenderModeType.Normal);
                 g.Show();
+                Assert.Contains(AutoAxisStandards.GetStandards(), f => f.EndsWith("alarms_Office.xml"));
                 OnDialog<AddAlarm>(a => Click(a, "buttonAddPreset"));
                 ClickMenu(g, "&Add Alarms...");
                 Assert.Equal(1000, g.Chart.ConstantLines[0].Value);

@@ -192,6 +192,44 @@ namespace ChartFX.WinForms
 			return colors[Math.Max(index, 0) % colors.Length];
 		}
 
+		/// <summary>Lets the user drag across the plot to zoom the X axis; turning it off restores the scale.</summary>
+		internal bool ZoomEnabled
+		{
+			get { return _zoomenabled; }
+			set
+			{
+				_zoomenabled = value;
+				if (!value) { ZoomMin = ZoomMax = double.NaN; Invalidate(); }
+			}
+		}
+		private bool _zoomenabled;
+		internal double ZoomMin = double.NaN, ZoomMax = double.NaN;
+		private int _dragstart = -1, _dragnow = -1;
+
+		protected override void OnMouseDown(MouseEventArgs e)
+		{
+			if (_zoomenabled && e.Button == MouseButtons.Left) _dragstart = _dragnow = e.X;
+			base.OnMouseDown(e);
+		}
+
+		protected override void OnMouseMove(MouseEventArgs e)
+		{
+			if (_dragstart >= 0) { _dragnow = e.X; Invalidate(); }
+			base.OnMouseMove(e);
+		}
+
+		protected override void OnMouseUp(MouseEventArgs e)
+		{
+			if (_dragstart >= 0 && Math.Abs(e.X - _dragstart) > 5 && AxisX.ShownScale != null)
+			{
+				ZoomMin = AxisX.PixelToValue(Math.Min(_dragstart, e.X));
+				ZoomMax = AxisX.PixelToValue(Math.Max(_dragstart, e.X));
+			}
+			_dragstart = -1;
+			Invalidate();
+			base.OnMouseUp(e);
+		}
+
 		protected override void OnPaint(PaintEventArgs e)
 		{
 			base.OnPaint(e);
@@ -200,6 +238,9 @@ namespace ChartFX.WinForms
 			try
 			{
 				Render(e.Graphics, ClientRectangle, true);
+				if (_dragstart >= 0)
+					using (Pen pen = new Pen(Color.Gray) { DashStyle = System.Drawing.Drawing2D.DashStyle.Dash })
+						e.Graphics.DrawRectangle(pen, Math.Min(_dragstart, _dragnow), 0, Math.Abs(_dragnow - _dragstart), Height - 1);
 				if (outer && PostPaint != null)
 					PostPaint(this, new CustomPaintEventArgs(e.Graphics, ClientRectangle));
 			}

@@ -117,6 +117,7 @@ namespace ChartFX.WinForms
 			gp.Legend.IsVisible = first && LegendBox.Visible;
 			gp.Legend.Position = LegendPosition;
 			SetupAxis(gp.XAxis, AxisX, last);
+			if (!double.IsNaN(ZoomMin)) { gp.XAxis.Scale.Min = ZoomMin; gp.XAxis.Scale.Max = ZoomMax; }
 			gp.XAxis.Scale.IsVisible = AxisX.Visible;
 
 			List<SeriesAttributes> series = Series.FindAll(s => s.Visible && s.Values.Count > 0 &&

@@ -71,7 +71,7 @@ namespace SoftwareFX.ChartFX.Wrapper
 		public ToolBarCommands ToolBarObj { get; private set; }
 		public ValueAccess Value { get; private set; }
 		public ValueAccess XValue { get; private set; }
-		public bool Zoom { get; set; }
+		public bool Zoom { get { return _core.ZoomEnabled; } set { _core.ZoomEnabled = value; } }
 		public string DesignTimeData { get; set; }
 		public short MarkerSize { get; set; }
 		public int NValues { get; set; }
