@@ -144,6 +144,29 @@ namespace Graph.Tests
             }
         }
 
+        [Fact]
+        public void ForceScaleSetsThePrimaryAxis()
+        {
+            using (TempDir d = new TempDir())
+            {
+                UseFolder(d);
+                string loc;
+                XYGraph g = new XYGraph(Log, LocationTable(d, out loc), new int[] { 0 }, new int[0], "Office", null, RenderModeType.Normal);
+                g.Show();
+                OnDialog<ForceScaleDlg>(f =>
+                {
+                    f.Controls.Find("textBoxMin", true)[0].Text = "100";
+                    f.Controls.Find("textBoxMax", true)[0].Text = "2000";
+                    Click(f, "buttonOK");
+                });
+                ClickMenu(g, "&Force Scale...");
+                Assert.Equal(100, g.Chart.Axis[0].Min);
+                Assert.Equal(2000, g.Chart.Axis[0].Max);
+                g.IgnoreChanges();
+                g.Close();
+            }
+        }
+
         static void SaveOfficeAlarmSet()
         {
             AutoAxisStandards set = new AutoAxisStandards();
