@@ -90,7 +90,7 @@ namespace com.PrineRex.Utilities
                         fname += ".gif";
                 }
 
-                img = new Bitmap(fname);
+                img = ImageRelated.Load(fname);
             }
             catch
             {

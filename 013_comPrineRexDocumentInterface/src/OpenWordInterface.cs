@@ -463,7 +463,7 @@ namespace com.PrineRex.DocumentInterface
         /// <param name="filename">Filename of image.</param>
         public void AddImage(string filename, bool addtodeletions, int forcescale)
         {
-            Image img = new Bitmap(filename);
+            Image img = ImageRelated.Load(filename);
             AddImage(img, forcescale);
             if (addtodeletions)
             {
@@ -473,7 +473,7 @@ namespace com.PrineRex.DocumentInterface
 
         public void AddImage(string filename, bool addtodeletions)
         {
-            Image img = new Bitmap(filename);
+            Image img = ImageRelated.Load(filename);
             this.AddImage(img);
             if (addtodeletions)
             {

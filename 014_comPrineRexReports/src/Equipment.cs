@@ -246,7 +246,7 @@ namespace com.PrineRex.Reports
 				string fullpath;
 				if(FindPathFor( model, ".jpg", out fullpath ))
 				{
-					Bitmap b = new Bitmap(fullpath);
+					Bitmap b = ImageRelated.Load(fullpath);
 					return b;
 				}
 
@@ -254,7 +254,7 @@ namespace com.PrineRex.Reports
 				// the extra part will typically be "-##" when that is really the version number.
 				if(FindPathFor( model, ".bmp", out fullpath ))
 				{	
-					Bitmap b = new Bitmap(fullpath);
+					Bitmap b = ImageRelated.Load(fullpath);
 					return b;
 				}
 			}

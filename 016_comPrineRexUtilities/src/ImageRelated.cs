@@ -1,6 +1,7 @@
 using System;
 using System.Drawing;
 using System.Drawing.Drawing2D;
+using System.IO;
 
 namespace com.PrineRex.Utilities
 {
@@ -28,12 +29,19 @@ namespace com.PrineRex.Utilities
             return bmp;
         }
 
+        /// <summary>Loads a picture file through the framework's file access (libgdiplus under Mono can't open the
+        /// backslash paths the code builds), without keeping the file open.</summary>
+        public static Bitmap Load(string path)
+        {
+            return new Bitmap(new MemoryStream(File.ReadAllBytes(path)));
+        }
+
         /// <summary>Loads a picture file as a thumbnail fitting maxw x maxh without keeping the file open; null if it can't be read.</summary>
         public static Image SmartThumbnail(string path, int maxw, int maxh)
         {
             try
             {
-                using (Image img = Image.FromFile(path))
+                using (Image img = Load(path))
                     return ScaleToMax(img, maxw, maxh);
             }
             catch { return null; }

@@ -811,7 +811,7 @@ namespace com.PrineRex.FileLocation
                 if (File.Exists(dwpath))
                 {
                     // Bitmap(path) keeps the file open for as long as the image lives.
-                    image = new Bitmap(dwpath);
+                    image = ImageRelated.Load(dwpath);
                     return image;
                 }
 
@@ -883,7 +883,7 @@ namespace com.PrineRex.FileLocation
             PhotoNotePack[] photos = new PhotoNotePack[photoPaths.Length];
             for (int i = 0; i < photoPaths.Length; i++)
             {
-                photos[i].image = new Bitmap(photoPaths[i]);
+                photos[i].image = ImageRelated.Load(photoPaths[i]);
                 photos[i].timestamp = File.GetLastWriteTime(photoPaths[i]);
             }
             return photos;
@@ -895,7 +895,7 @@ namespace com.PrineRex.FileLocation
             Image[] graphs = new Image[graphPaths.Length];
             for (int i = 0; i < graphPaths.Length; i++)
             {
-                graphs[i] = new Bitmap(graphPaths[i]);
+                graphs[i] = ImageRelated.Load(graphPaths[i]);
             }
             return graphs;
         }
@@ -907,7 +907,7 @@ namespace com.PrineRex.FileLocation
             // A negative index is not rejected, and reading with it throws.
             if (photoPaths.Length > 0 && i < photoPaths.Length)
             {
-                ret = new Bitmap(photoPaths[i]);
+                ret = ImageRelated.Load(photoPaths[i]);
             }
             return ret;
         }
@@ -1432,7 +1432,7 @@ namespace com.PrineRex.FileLocation
                 string thumbpath = ThumbnailPathFromVideo(vpath);
                 if (File.Exists(thumbpath))
                 {
-                    Bitmap bm = new Bitmap(thumbpath);
+                    Bitmap bm = ImageRelated.Load(thumbpath);
                     // Thumbnails larger than 200 pixels on either side are shrunk to fit within
                     // 150 x 150 and written back as JPEG, so later calls load the small file
                     // directly.

@@ -508,7 +508,7 @@ namespace com.PrineRex.RENTALIX
 					    {
 						    if (thumbs == true)
 						    {
-							    Bitmap tbmp = new Bitmap(ntd.NotePath); // pathname if change
+							    Bitmap tbmp = ImageRelated.Load(ntd.NotePath); // pathname if change
 
 							    Image tiny = ImageRelated.ScaleToMax(tbmp, 32, 32); // 32 x 32 has too many blanks
     			               
