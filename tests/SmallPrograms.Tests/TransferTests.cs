@@ -12,6 +12,8 @@ namespace SmallPrograms.Tests
     {
         static Form1 Connect(Meter meter, string destination)
         {
+            // WriteRegistryItem only opens the key; in a fresh HOME nothing has made it yet (Form1's constructor does).
+            RegistryRelated.CreateKey(Form1._KEY);
             RegistryRelated.WriteRegistryItem(Form1._KEY, Form1._SELPORT, meter.AppPort);
             RegistryRelated.WriteRegistryItem(Form1._KEY, Form1._SELECTEDFOLDER, destination);
             Form1 form = new Form1();
@@ -110,26 +112,27 @@ namespace SmallPrograms.Tests
         [Fact]
         public void GetFiles_ReportsAFailureWhenTheMeterStopsAnswering()
         {
-            Meter meter = new Meter();
-            meter.Add(@"Site1\old.loc", 600, new DateTime(2019, 9, 1, 8, 0, 0));
-            meter.Start();
-            string destination = Ui.TempFolder();
-            Form1 form = Connect(meter, destination);
-            try
+            using (Meter meter = new Meter())
             {
-                meter.StopStandIn();
-                ListView list = Ui.Field<ListView>(form, "listView1");
-                list.Items[0].Selected = true;
-                Application.DoEvents();
-                Ui.Field<Button>(form, "btnGetFiles").PerformClick();
-                Assert.True(Ui.Pump(() => Results(form).Contains("successfully") || Results(form).Contains("Unable")));
-                Assert.Contains("Unable to retrive files.", Results(form));
-                Assert.False(File.Exists(Path.Combine(destination, "Site1", "old.loc")));
-            }
-            finally
-            {
-                form.Close();
-                meter.Dispose();
+                meter.Add(@"Site1\old.loc", 600, new DateTime(2019, 9, 1, 8, 0, 0));
+                meter.Start();
+                string destination = Ui.TempFolder();
+                Form1 form = Connect(meter, destination);
+                try
+                {
+                    meter.StopStandIn();
+                    ListView list = Ui.Field<ListView>(form, "listView1");
+                    list.Items[0].Selected = true;
+                    Application.DoEvents();
+                    Ui.Field<Button>(form, "btnGetFiles").PerformClick();
+                    Assert.True(Ui.Pump(() => Results(form).Contains("successfully") || Results(form).Contains("Unable")));
+                    Assert.Contains("Unable to retrive files.", Results(form));
+                    Assert.False(File.Exists(Path.Combine(destination, "Site1", "old.loc")));
+                }
+                finally
+                {
+                    form.Close();
+                }
             }
         }
     }
