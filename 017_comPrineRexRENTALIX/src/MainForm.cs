@@ -317,7 +317,6 @@ namespace com.PrineRex.RENTALIX
 	    /// </summary>
 	    protected void InitForm()
 	    {
-            this.Controls.Add(new MdiClient());
             this.IsMdiContainer = true;
 	        // On first run the current directory becomes the stored application path, and it is
 	        // persisted for later starts.

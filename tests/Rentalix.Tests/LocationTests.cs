@@ -53,6 +53,7 @@ namespace Rentalix.Tests
                     MainForm m = Main(loc);
                     Assert.True(Ui.PumpUntil(() => Locs(m).Length == 1));
                     LocationForm lf = Locs(m)[0];
+                    Assert.Same(lf.Parent, m.GetChildAtPoint(new System.Drawing.Point(lf.Parent.Left + lf.Parent.Width / 2, lf.Parent.Top + lf.Parent.Height / 2))); // nothing covers the window's MDI area
                     Assert.Equal(40, lf.TheTable.Rows.Count);
                     Assert.Equal(601.0, (double)lf.TheTable.Rows[1][1]);
                     m.Close();
