@@ -319,12 +319,12 @@ namespace com.PrineRex.RENTALIX
 	    {
             this.Controls.Add(new MdiClient());
             this.IsMdiContainer = true;
-	        // On first run the current directory becomes the stored application path, and it is
-	        // persisted for later starts.
+	        // On first run the program's own folder becomes the stored application path, and it is
+	        // persisted for later starts; the other programs are started from there.
 	        string appdir = RegistryRelated.GetRENTALIXRegistryItem("Directory:ApplicationPath", "") as string;
 	        if (appdir.Length < 1)
 	        {
-	            appdir = Environment.CurrentDirectory;
+	            appdir = Application.StartupPath;
 	            RegistryRelated.WriteRENTALIXRegistryItem("Directory:ApplicationPath", appdir);
 	        }
 
