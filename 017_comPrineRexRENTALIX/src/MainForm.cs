@@ -317,7 +317,7 @@ namespace com.PrineRex.RENTALIX
 	    /// </summary>
 	    protected void InitForm()
 	    {
-            this.Controls.Add(new MdiClient());
+            // The form's own MDI client (made by IsMdiContainer) is the one the children and tiles use.
             this.IsMdiContainer = true;
 	        // On first run the program's own folder becomes the stored application path, and it is
 	        // persisted for later starts; the other programs are started from there.
@@ -330,8 +330,7 @@ namespace com.PrineRex.RENTALIX
 
             //find my client
             ClientControl = null;
-            // The MdiClient added above is found again by type, so the paint, resize and click
-            // handlers attach to it.
+            // The MdiClient is found by type, so the paint, resize and click handlers attach to it.
             foreach (Control c in this.Controls)
             {
                 ClientControl = c as MdiClient;
