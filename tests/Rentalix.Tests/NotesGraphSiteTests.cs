@@ -169,6 +169,7 @@ namespace Rentalix.Tests
                 });
                 Ui.Call(m, "SelectTimeFormat");
                 Assert.Equal(TimeFormat.TimeFormatType.a12Hour, TimeFormat.CurrentFormat());
+                Ui.Click(m, "menuItemTimeFormatDefault_Click");
 
                 Ui.OnForm<OneTimeBox>(f => f.Close());
                 Ui.OnForm<TextInput>(f =>
