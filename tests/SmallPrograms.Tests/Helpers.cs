@@ -2,6 +2,7 @@ using System;
 using System.Diagnostics;
 using System.IO;
 using System.Reflection;
+using System.Runtime.InteropServices;
 using System.Threading;
 using System.Windows.Forms;
 
@@ -11,6 +12,26 @@ namespace SmallPrograms.Tests
 {
     static class Ui
     {
+        [DllImport("libX11")]
+        static extern int XInitThreads();
+
+        [DllImport("libX11")]
+        static extern IntPtr XOpenDisplay(IntPtr name);
+
+        static IntPtr _display;
+
+        /// <summary>
+        /// Keeps one connection to the X server open for the rest of the run. Xvfb as xvfb-run starts it (without -noreset)
+        /// resets when its last client leaves, and Mono's Windows Forms opens and closes a first connection before it makes
+        /// its own; made while the server resets, that one is dropped and every form of the run fails with "Could not open display".
+        /// </summary>
+        public static void HoldDisplay()
+        {
+            if (_display != IntPtr.Zero) return;
+            XInitThreads();
+            _display = XOpenDisplay(IntPtr.Zero);
+        }
+
         public static T Field<T>(object o, string name)
         {
             return (T)o.GetType().GetField(name, BindingFlags.NonPublic | BindingFlags.Public | BindingFlags.Instance).GetValue(o);

@@ -10,6 +10,11 @@ namespace SmallPrograms.Tests
 {
     public class PlayerTests
     {
+        public PlayerTests()
+        {
+            Ui.HoldDisplay();
+        }
+
         static string Video()
         {
             string file = Path.Combine(Ui.TempFolder(), "clip.mp4");

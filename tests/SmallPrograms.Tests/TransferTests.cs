@@ -10,6 +10,11 @@ namespace SmallPrograms.Tests
 {
     public class TransferTests
     {
+        public TransferTests()
+        {
+            Ui.HoldDisplay();
+        }
+
         static Form1 Connect(Meter meter, string destination)
         {
             // WriteRegistryItem only opens the key; in a fresh HOME nothing has made it yet (Form1's constructor does).
