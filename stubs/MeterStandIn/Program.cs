@@ -51,6 +51,7 @@ namespace MeterStandIn
             while (true)
             {
                 int b = port.ReadByte();
+                if (b < 0) return 0;    // the other end of the pair is gone
                 if (got == 0 && b != SOH) continue;
                 frame[got++] = (byte)b;
                 if (got < frame.Length) continue;
