@@ -1,4 +1,5 @@
 using System;
+using Process = System.Diagnostics.Process;
 using System.IO;
 using System.Linq;
 using System.Windows.Forms;
@@ -39,6 +40,22 @@ namespace SmallPrograms.Tests
             return (string)item.Tag.GetType().GetField("path").GetValue(item.Tag);
         }
 
+        static Process Started(string exe, string file)
+        {
+            foreach (string proc in Directory.GetDirectories("/proc"))
+            {
+                try
+                {
+                    string cmdline = File.ReadAllText(proc + "/cmdline");
+                    if (cmdline.Contains(exe) && cmdline.Contains(file)) return Process.GetProcessById(int.Parse(Path.GetFileName(proc)));
+                }
+                catch
+                {   // a process that ended meanwhile, or a folder that is no process
+                }
+            }
+            return null;
+        }
+
         [Fact]
         public void Connect_ListsTheMeterLocationsNewestFirstWithTheirCompanionFiles()
         {
@@ -67,7 +84,7 @@ namespace SmallPrograms.Tests
         }
 
         [Fact]
-        public void GetFiles_RebuildsTheFilesUnderTheDestinationAndLeavesCalibrationCopiesReadOnly()
+        public void GetFiles_RebuildsTheFilesUnderTheDestinationLeavesCalibrationCopiesReadOnlyAndOpenLastFileStartsRENTALIX()
         {
             using (Meter meter = new Meter())
             {
@@ -91,6 +108,17 @@ namespace SmallPrograms.Tests
                     Assert.Equal(File.ReadAllBytes(clx), File.ReadAllBytes(gotclx));
                     Assert.False(new FileInfo(gotloc).IsReadOnly);
                     Assert.True(new FileInfo(gotclx).IsReadOnly);
+
+                    // Open Last File: with no program for .loc files here, RENTALIX opens it (its single-instance pipe kept apart).
+                    string tmp = Environment.GetEnvironmentVariable("TMPDIR"), viewertmp = Ui.TempFolder();
+                    Environment.SetEnvironmentVariable("TMPDIR", viewertmp);
+                    Ui.Field<Button>(form, "btnOpenLast").PerformClick();
+                    Environment.SetEnvironmentVariable("TMPDIR", tmp);
+                    Process viewer = null;
+                    Assert.True(Ui.Pump(() => (viewer = Started("RENTALIX.exe", gotloc)) != null));
+                    viewer.Kill();
+                    viewer.WaitForExit();
+                    Directory.Delete(viewertmp, true);
                 }
                 finally
                 {

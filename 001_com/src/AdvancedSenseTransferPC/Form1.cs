@@ -1215,7 +1215,7 @@ namespace AdvancedSenseTransferPC
 
 		/// <summary>
 		/// Tells the meter to shut down, closes the port, opens the last file with its associated
-		/// program, then exits.
+		/// program (RENTALIX where there is none), then exits.
 		/// </summary>
 		private void btnOpenLast_Click(object sender, System.EventArgs e)
 		{
@@ -1238,7 +1238,14 @@ namespace AdvancedSenseTransferPC
 
 			if ( _lastfileopened != null )
 			{
-				System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo{FileName = _lastfileopened});
+				try
+				{
+					System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo{FileName = _lastfileopened});
+				}
+				catch (Win32Exception)
+				{	// No program is associated with the file here (as under Mono): RENTALIX beside this program opens it
+					System.Diagnostics.Process.Start(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "RENTALIX.exe"), "\"" + _lastfileopened.Replace('\\', Path.DirectorySeparatorChar) + "\"");
+				}
 			}
 
 			System.Windows.Forms.Application.Exit();
