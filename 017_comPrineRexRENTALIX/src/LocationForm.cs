@@ -1152,11 +1152,11 @@ namespace com.PrineRex.RENTALIX
                         tmpbm1.Show();
                         return;
                     case Notes.NoteType.Text:
-                    case Notes.NoteType.Calibration:
                         TextFileForm tmpbm = new TextFileForm(_logger, fullpath);
                         tmpbm.MdiParent = _mainform; tmpbm.DisplayTitle = title;
                         tmpbm.Show();
                         return;
+                    case Notes.NoteType.Calibration:
                     case Notes.NoteType.CalibrationExplorer:
                         CalibrationExplorer cb = new CalibrationExplorer(fullpath, "Calibration");
                         cb.MdiParent = _mainform;
@@ -1843,8 +1843,16 @@ namespace com.PrineRex.RENTALIX
                 string selected = dlg.Selected;
                 if (selected != null && selected.Length > 0)
                 {
-                    // The chosen photo opens in the shell's default application for its file type.
-                    System.Diagnostics.Process.Start(selected);
+                    // The chosen photo opens in the shell's default application for its file type,
+                    // or in the program's own photo window where the system can't open it.
+                    try { System.Diagnostics.Process.Start(selected); }
+                    catch (Exception)
+                    {
+                        DrawingAndPhotoForm dwp = new DrawingAndPhotoForm(_logger, selected, true, true);
+                        dwp.MdiParent = _mainform;
+                        dwp.DisplayTitle = "Photo: " + _title;
+                        dwp.Show();
+                    }
                 }
             }
 
