@@ -1073,7 +1073,7 @@ namespace com.PrineRex.FileLocation
                 {
                     if (HasType(NoteType.Calibration))
                     {
-                        std = new NoteTagData(NoteType.Calibration, _locationname, GetNoteDescription(NoteType.Calibration), false);
+                        std = new NoteTagData(NoteType.Calibration, Path(NoteType.Calibration), GetNoteDescription(NoteType.Calibration), false);
                         stds.Add(std);
                     }
                 }
