@@ -184,12 +184,12 @@ namespace com.PrineRex.RENTALIX
 				foreach(int index in listViewExps.SelectedIndices)
 				{
 					string source = listViewExps.Items[index].Tag.ToString();
-					com.PrineRex.Utilities.DirectoryRelated.GetPath(source);
-					com.PrineRex.Utilities.DirectoryRelated.RemovePath(source);
+					string path = com.PrineRex.Utilities.DirectoryRelated.GetPath(source);
+					string filename = com.PrineRex.Utilities.DirectoryRelated.RemovePath(source);
 					com.PrineRex.Utilities.DirectoryRelated.RemoveExt(source);
 					// After any successful delete the list reloads 2 seconds later through the
 					// timer.
-					if(RAPI2Wrapper.rentalix_rapi_WipeRemote(source,""))numdeleted++;
+					if(RAPI2Wrapper.rentalix_rapi_WipeRemote(path,filename))numdeleted++;
 				}
 				if(numdeleted==0)
 				{
