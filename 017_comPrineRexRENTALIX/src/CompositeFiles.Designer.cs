@@ -301,7 +301,7 @@ namespace com.PrineRex.RENTALIX
 
                     DataRelated.TableDateAndSpan(tt, out t1, out t2, out span);
 
-                    int last = f1.LastIndexOf('\\');
+                    int last = f1.LastIndexOfAny(new char[] { '\\', '/' });
                     string path1 = f1.Substring(0, last);
 
                     string name1 = StringRelated.SensibleLocationName(f1);

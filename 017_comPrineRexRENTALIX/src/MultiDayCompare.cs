@@ -411,7 +411,7 @@ namespace com.PrineRex.RENTALIX
 				DataRelated.TableDateAndSpan(dt, out start, out end, out span);
 
 				// The folder is saved so the next file dialog opens where this file was.
-				int last = filename.LastIndexOf('\\');
+				int last = filename.LastIndexOfAny(new char[] { '\\', '/' });
 				string path = filename.Substring(0, last);
 
 				RegistryRelated.WriteRENTALIXRegistryItem("LastPath", path); //must use \\
