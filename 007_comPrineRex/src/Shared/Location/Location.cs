@@ -101,11 +101,12 @@ namespace com.PrineRex.Shared.Location
             return t == null ? 0 : t.Rows.Count;
         }
 
-        /// <summary>The location's table (the largest set of a multi-set file); null with Error/ErrorText set when it can't be read.</summary>
+        /// <summary>The location's table (the largest set of a multi-set file), kept as Read keeps it; null with Error/ErrorText set when it can't be read.</summary>
         public DataTable SafeReadSingleDataTable(string path)
         {
             LocationDataSet set = ReadDataTable(path);
-            return set == null ? null : set.ReturnLargest();
+            _table = set == null ? null : set.ReturnLargest();
+            return _table;
         }
 
         /// <summary>Every data set of the location; null with Error/ErrorText set when it can't be read.</summary>
