@@ -202,13 +202,21 @@ namespace Graph.Tests
             {
                 UseFolder(d);
                 SaveOfficeAlarmSet();
+                // A line 700 above the mean CO2 of the site's outdoor location (400, 410).
+                AutoAxisStandards set = new AutoAxisStandards(AutoAxisStandards.CreatePath("Office"));
+                set.Add("Carbon Dioxide ppm", "co2 ppm", "OA + 700", "red", double.MinValue, 700, "Above Outdoor Air");
+                set.Save("Office", AutoAxisStandards.CreatePath("Office"));
+                d.WriteXmlLocation("outdoor.loc", new double[] { 400, 410 }, new double[] { 5, 5 });
                 string loc;
-                XYGraph g = new XYGraph(Log, LocationTable(d, out loc), new int[] { 0 }, new int[0], "Office", null, RenderModeType.Normal);
+                DataTable table = LocationTable(d, out loc);
+                table.ExtendedProperties["DataPath"] = d.Path; // as a site's graph names its folder
+                XYGraph g = new XYGraph(Log, table, new int[] { 0 }, new int[0], "Office", null, RenderModeType.Normal);
                 g.Show();
                 Assert.Contains(AutoAxisStandards.GetStandards(), f => f.EndsWith("alarms_Office.xml"));
                 OnDialog<AddAlarm>(a => Click(a, "buttonAddPreset"));
                 ClickMenu(g, "&Add Alarms...");
                 Assert.Equal(1000, g.Chart.ConstantLines[0].Value);
+                Assert.Equal(1105, g.Chart.ConstantLines[1].Value);
                 g.IgnoreChanges();
                 g.Close();
             }
