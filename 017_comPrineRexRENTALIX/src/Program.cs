@@ -25,7 +25,8 @@ namespace com.PrineRex.RENTALIX
             // over several arguments, so pieces are joined with a space until the text names an
             // existing file.
             for (int I = 1; I < e.CommandLine.Count; I++) {
-                S += e.CommandLine[I]; S += " ";
+                if (S != "") S += " ";
+                S += e.CommandLine[I];
                 if (S.ToLower().Contains(".lcz") || S.ToLower().Contains(".loc") || S.ToLower().Contains(".lxx"))
                 {
                     if (File.Exists(S))
