@@ -253,6 +253,8 @@ namespace com.PrineRex.RENTALIX
                                 count--;
                                 if (count > 0)
                                     RegistryRelated.WriteRENTALIXRegistryItem("RegisterRemindCount", count);
+                                else
+                                    this.timerRegister.Enabled = true; // the count has run out: remind
                             }
                         }
                     }
