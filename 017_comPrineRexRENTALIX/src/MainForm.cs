@@ -2312,7 +2312,7 @@ namespace com.PrineRex.RENTALIX
                 string initialdir = RegistryRelated.GetRENTALIXRegistryItem("LastPath", docPath).ToString();
                 // The last used folder is passed as the only argument, as the initial folder for
                 // the transfer program.
-                Process.Start(path, initialdir);
+                Process.Start(path, "\"" + initialdir + "\""); // quoted: a folder name may hold spaces
             }
             catch (Exception ex)
             {
@@ -2343,7 +2343,7 @@ namespace com.PrineRex.RENTALIX
                 Assistant ast = new Assistant("help_pc4000set", (int)Assistant.MyPics.pages_prinerex_33);
                 ast.ShowDialog();
 
-                Process.Start(path, initialdir);
+                Process.Start(path, "\"" + initialdir + "\""); // quoted: a folder name may hold spaces
             }
             catch (Exception ex)
             {
@@ -2391,7 +2391,7 @@ namespace com.PrineRex.RENTALIX
                 docPath += "\\GarreLio";
                 string initialdir = RegistryRelated.GetRENTALIXRegistryItem("LastPath", docPath).ToString();
 
-                Process.Start(path, initialdir);
+                Process.Start(path, "\"" + initialdir + "\""); // quoted: a folder name may hold spaces
             }
             catch (Exception ex)
             {
@@ -2462,7 +2462,7 @@ namespace com.PrineRex.RENTALIX
                 docPath += "\\GarreLio";
                 string initialdir = RegistryRelated.GetRENTALIXRegistryItem("LastPath", docPath).ToString();
 
-                Process.Start(path, initialdir);
+                Process.Start(path, "\"" + initialdir + "\""); // quoted: a folder name may hold spaces
             }
             catch (Exception ex)
             {
@@ -2588,13 +2588,11 @@ namespace com.PrineRex.RENTALIX
             try
             {
                 string path = RegistryRelated.GetRENTALIXRegistryItem("Directory:ApplicationPath", "").ToString();
-                if (!path.EndsWith("\\"))
-                    path += "\\";
-                path += "LormeMex.exe";
+                path = Path.Combine(path, "LormeMex.exe"); // with the system's separator, so the child Mono finds its folder
                 string docPath = System.Environment.GetFolderPath(Environment.SpecialFolder.Personal);
                 docPath += "\\GarreLio";
                 string initialdir = RegistryRelated.GetRENTALIXRegistryItem("LastPath", docPath).ToString();
-                Process.Start(path, initialdir);
+                Process.Start(path, "\"" + initialdir + "\""); // quoted: a folder name may hold spaces
             }
             catch (Exception ex)
             {
@@ -3079,6 +3077,10 @@ namespace com.PrineRex.RENTALIX
                 // The calibration program's path is cached in the registry and reused only while
                 // that file still exists.
                 string path = RegistryRelated.GetRENTALIXRegistryItem("Directory:PC4000Cal", "").ToString();
+                // The suite's programs sit in RENTALIX's own folder: that copy is taken first.
+                string own = Path.Combine(RegistryRelated.GetRENTALIXRegistryItem("Directory:ApplicationPath", "").ToString(), "VELLENO.exe");
+                if (File.Exists(own))
+                    path = own;
                 if (path.Length == 0 || !File.Exists(path))
                 {
                     String inil = System.Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles);
@@ -3175,6 +3177,10 @@ namespace com.PrineRex.RENTALIX
                 // As with calibration, the transfer program's path is cached and searched for
                 // again only when missing or empty.
                 string path = RegistryRelated.GetRENTALIXRegistryItem("Directory:PROTRANSER", "").ToString();
+                // The suite's programs sit in RENTALIX's own folder: that copy is taken first.
+                string own = Path.Combine(RegistryRelated.GetRENTALIXRegistryItem("Directory:ApplicationPath", "").ToString(), "AdvancedSenseTransferPC.exe");
+                if (File.Exists(own))
+                    path = own;
                 if (path.Length == 0 || !File.Exists(path))
                 {
                     String inil = System.Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles);
