@@ -34,7 +34,7 @@ namespace com.PrineRex.Utilities
                     fname = autoname;
                 else
                     fname += autoname;
-                if (DirectoryRelated.GetExt(fname).Length <= 0)
+                if (DirectoryRelated.GetExt(autoname).Length <= 0)
                     fname += ".rtf";
                 rtfText = FileRelated.ReadAllTextFromFile(fname);
             }
@@ -56,7 +56,7 @@ namespace com.PrineRex.Utilities
                     fname = autoname;
                 else
                     fname += autoname;
-                if (DirectoryRelated.GetExt(fname).Length <= 0)
+                if (DirectoryRelated.GetExt(autoname).Length <= 0)
                     fname += ".txt";
                 txt = FileRelated.ReadTextFromFile(fname);
             }
@@ -80,7 +80,7 @@ namespace com.PrineRex.Utilities
                 else
                     fname += autoname;
 
-                if (DirectoryRelated.GetExt(fname).Length <= 0)
+                if (DirectoryRelated.GetExt(autoname).Length <= 0)
                 {
                     if (System.IO.File.Exists(fname + ".bmp"))
                         fname += ".bmp";
