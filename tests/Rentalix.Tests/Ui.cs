@@ -129,9 +129,9 @@ namespace Rentalix.Tests
                     continue;
                 }
                 int i = Pending.FindIndex(p => p.Key(f));
-                if (i < 0 && f.Modal && f.GetType().Name == "OneTimeBox")
+                if (i < 0 && f.Modal && (f.GetType().Name == "OneTimeBox" || f is com.PrineRex.RENTALIX.Register))
                 {
-                    // Instruction boxes nobody waits for are read and closed.
+                    // Instruction boxes and registration reminders nobody waits for are read and closed.
                     Seen.Add(f);
                     f.DialogResult = DialogResult.OK;
                     continue;
