@@ -35,13 +35,17 @@ namespace Rentalix.Tests
             }
         }
 
-        /// <summary>Runs job with the registry value name set to value, then puts the old value back.</summary>
+        /// <summary>Runs job with the registry value name set to value, then puts the old value back (or none).</summary>
         static void With(string name, string value, Action job)
         {
-            object old = RegistryRelated.GetRENTALIXRegistryItem(name, "");
+            object old = RegistryRelated.GetRENTALIXRegistryItem(name, null);
             RegistryRelated.WriteRENTALIXRegistryItem(name, value);
             try { job(); }
-            finally { RegistryRelated.WriteRENTALIXRegistryItem(name, old); }
+            finally
+            {
+                if (old == null) RegistryRelated.DeleteEntry(RegistryRelated.RENTALIXKEY, name);
+                else RegistryRelated.WriteRENTALIXRegistryItem(name, old);
+            }
         }
 
         [Fact]
