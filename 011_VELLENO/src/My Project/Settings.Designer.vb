@@ -13,8 +13,33 @@ Namespace My
 
         Private Shared defaultInstance As MySettings = CType(Global.System.Configuration.ApplicationSettingsBase.Synchronized(New MySettings()), MySettings)
 
+#Region "My.Settings Auto-Save Functionality"
+#If _MyType = "WindowsForms" Then
+        Private Shared addedHandler As Boolean
+
+        Private Shared addedHandlerLockObject As New Object
+
+        <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>
+        Private Shared Sub AutoSaveSettings(sender As Global.System.Object, e As Global.System.EventArgs)
+            If My.Application.SaveMySettingsOnExit Then
+                My.Settings.Save()
+            End If
+        End Sub
+#End If
+#End Region
+
         Public Shared ReadOnly Property [Default]() As MySettings
             Get
+#If _MyType = "WindowsForms" Then
+                If Not addedHandler Then
+                    SyncLock addedHandlerLockObject
+                        If Not addedHandler Then
+                            AddHandler My.Application.Shutdown, AddressOf AutoSaveSettings
+                            addedHandler = True
+                        End If
+                    End SyncLock
+                End If
+#End If
                 Return defaultInstance
             End Get
         End Property
@@ -129,13 +154,15 @@ Namespace My
 
         ''' <summary>
         ''' Host of the remote diagnostics server (RemoteCommon). It points at this machine unless
-        ''' set otherwise.
+        ''' set otherwise. Mono saves a setting left at its default as empty, so empty reads as
+        ''' this machine too.
         ''' </summary>
         <Global.System.Configuration.UserScopedSettingAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("127.0.0.1")>
         Public Property RemoteServerName() As String
             Get
-                Return CType(Me("RemoteServerName"), String)
+                Dim name As String = CType(Me("RemoteServerName"), String)
+                Return If(name = "", "127.0.0.1", name)
             End Get
             Set(value As String)
                 Me("RemoteServerName") = value
