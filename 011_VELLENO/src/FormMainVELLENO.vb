@@ -1081,6 +1081,8 @@ exit_here:
             drStats.Rows.Add(New Object)
 
             DataGridFile.DataSource = drStats
+            ' Under Mono the new binding makes new columns, shown again whatever was hidden.
+            ApplySelectedColumns()
 
             DataGridFile.Rows(DataGridFile.Rows.Count - 4).HeaderCell.Value = "Min"
             DataGridFile.Rows(DataGridFile.Rows.Count - 3).HeaderCell.Value = "Max"
