@@ -978,7 +978,7 @@ exit_here:
             DataGridFile.SelectAll()
             ' Copy to clipboard
 
-            If DataGridFile.GetCellCount(DataGridViewElementStates.Selected) > 0 Then
+            If DataGridFile.SelectedRows.Count > 0 Then
                 Clipboard.SetDataObject(DataGridFile.GetClipboardContent())
             End If
 

@@ -31,4 +31,19 @@ Public Class SettingsClipboardTests
             shutdown.Invoke(app, Nothing)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub CopyDataToClipboard_PutsTheTableOnTheClipboard()
+        Dim f = MainForm
+        f.ReadCsv(CsvFiles.WriteCsv(TempFolder()))
+        f.AddSummaryStats()
+        Clipboard.Clear()
+
+        f.CopyDataToClipboardToolStripMenuItem.PerformClick()
+
+        Dim text = Clipboard.GetText()
+        Assert.Contains("Room A", text)
+        Assert.Contains("note", text)
+        Assert.Contains("Avg", text)
+    End Sub
 End Class
