@@ -61,7 +61,7 @@ namespace com.PrineRex.Reports
 				return;
 			}
 			Equipment eq = new Equipment();
-			RichEditText ret = new RichEditText("Edit the equipment text", eq.GetDescription(model), model, false);
+			RichEditText ret = new RichEditText("Edit the equipment text", eq.GetDescription(model), null, false);
 			if (ret.ShowDialog() == DialogResult.OK)
 			{
 				eq.SetDescription(model, ret.EditedRTF);

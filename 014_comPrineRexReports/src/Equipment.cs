@@ -232,14 +232,14 @@ namespace com.PrineRex.Reports
 				// try to open the bmp and fall back to the JPEG type (see below)	
 				if(File.Exists(s+".bmp")) 
 				{
-					Bitmap b1 = new Bitmap(s + ".bmp");
+					Bitmap b1 = ImageRelated.Load(s + ".bmp");
 					return b1;
 				}
 
 				// try to open the jpeg
 				if(File.Exists(s+".jpg")) 
 				{
-					Bitmap b1 = new Bitmap(s + ".jpg");
+					Bitmap b1 = ImageRelated.Load(s + ".jpg");
 					return b1;
 				}
 

@@ -390,7 +390,7 @@ namespace com.PrineRex.Reports
 			if(realcategory.Length>0)
 			{
 				this._category = realcategory;
-				// Titles are shown and short file names are stored, so both calls must return the
+				// Titles are shown and the files' full paths are stored, so both calls must return the
 				// same items in the same order.
 				string[] titles = TextManager.GetTextInCategory(realcategory,false);
 				string[] shortfilenames = TextManager.GetTextInCategory(realcategory,true);
@@ -626,6 +626,8 @@ namespace com.PrineRex.Reports
 				TextManager.CreateTextFile(this._category,rte.EditedName,rte.EditedRTF);
 				int addedIndex = this.checkedListBox1.Items.Add(rte.EditedName);
 				this.checkedListBox1.SelectedIndex=addedIndex;
+				this._datavalues.Add(TextManager.GetPath(this._category,rte.EditedName));
+				this._skipvalues.Add(0);
 			}
 
 			if(_questiontype==QuestionType.Categories)
@@ -670,6 +672,8 @@ namespace com.PrineRex.Reports
 				{
 					int addedIndex = this.checkedListBox1.Items.Add(name);
 					this.checkedListBox1.SelectedIndex=addedIndex;
+					this._datavalues.Add(name);
+					this._skipvalues.Add(0);
 				}
 			}
 		}

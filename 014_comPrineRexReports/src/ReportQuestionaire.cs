@@ -144,8 +144,10 @@ namespace com.PrineRex.Reports
 					else
 					{
 						string category = MatchCategory(q.FirstChild.Attributes["category"].Value);
-						foreach (string name in items)
+						foreach (string path in items)
 						{
+							// the window stores the text files' full paths
+							string name = DirectoryRelated.RemoveExt(DirectoryRelated.RemovePath(path));
 							rf.Add(new Report_Text(TextManager.GetPath(category, name), name, FontType.Heading2, FontType.Normal, Report_Text_Storage.LinkTypes.Recurring));
 						}
 					}

@@ -64,7 +64,8 @@ namespace com.PrineRex.Reports
 			{
 				return true;
 			}
-			return Array.IndexOf(_storage.tips, parameter) >= 0;
+			// Column names ("CO2 (1)") are matched to the chosen names through the sensor aliases.
+			return Array.IndexOf(_storage.tips, parameter) >= 0 || Array.IndexOf(_storage.tips, AutoAxisStandards.FindKeyByAlias(Shared.Sensors.Sensors.NormalizeSensorName(parameter))) >= 0;
 		}
 
 		public void RenderTo(IARGDocument doc)

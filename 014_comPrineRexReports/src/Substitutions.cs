@@ -259,8 +259,6 @@ namespace com.PrineRex.Reports
                     {
                         String subname = text.Substring(startpos + 2, endpos - startpos - 2);
 
-                        pos = endpos;
-
                         // Remove the substitution from the text
                         text = text.Remove(startpos, subname.Length + 4);
 
@@ -277,6 +275,9 @@ namespace com.PrineRex.Reports
                             // Keyword not found.
                             text = text.Insert(startpos, "ERROR");
                         }
+
+                        // Go on after the inserted value
+                        pos = startpos + (strvalue != null ? strvalue.Length : "ERROR".Length);
                     }
                     else
                     {

@@ -1,6 +1,9 @@
 using System;
 using System.Collections;
+using System.Drawing;
+using System.Drawing.Imaging;
 using System.IO;
+using System.Linq;
 using System.Windows.Forms;
 using com.PrineRex.DocumentInterface;
 using com.PrineRex.Reports;
@@ -146,6 +149,7 @@ namespace Reports.Tests
             {
                 ReportFile rf = Template(new ErrorLogger(false));
                 rf.Add(new Report_Cover());
+                rf.Add(new Report_Text("air handler <<CLIENTNAME>>-<<REPORTTITLE>>", "Units", FontType.Heading2, FontType.Normal, Report_Text_Storage.LinkTypes.Static));
                 rf.ScanSubstitutions();
                 string[] found = rf.TextSubstitutions.GetList();
                 Assert.Contains("CLIENTNAME", found);
@@ -155,6 +159,8 @@ namespace Reports.Tests
                 rf.TextSubstitutions.AddOld("REPORTTITLE", "Indoor Air Survey");
                 rf.ReplaceSubstitutions();
                 Assert.Equal("Readings were taken for Acme.", ((Report_Text)rf.GetElement(0)).TextData);
+                // Both tags of one text are replaced, though the first value is shorter than its tag.
+                Assert.Equal("air handler Acme-Indoor Air Survey", ((Report_Text)rf.GetElement(4)).TextData);
                 Assert.Equal("Indoor Air Survey", ((Report_Cover_Storage)rf.FindType(typeof(Report_Cover)).Storage).title);
                 // A variable with no value is marked in the text.
                 Assert.Equal("ERROR", ((Report_Cover_Storage)rf.FindType(typeof(Report_Cover)).Storage).covertext);
@@ -218,6 +224,164 @@ namespace Reports.Tests
                 UpgradeToRTF.ConvertText();
                 Assert.True(File.Exists(legacy));
                 Assert.False(File.Exists(d.File("Text/Findings/Old.rtf")));
+            }
+        }
+    
+        /// <summary>Hands every open form to <paramref name="answer"/> five times a second while a call runs.</summary>
+        private static Timer Answer(Func<Form, bool> answer)
+        {
+            Timer t = new Timer();
+            t.Interval = 200;
+            // Answered outside the tick, so that a dialog the answer opens is answered in turn.
+            t.Tick += delegate { foreach (Form f in Application.OpenForms.Cast<Form>().ToList()) f.BeginInvoke((MethodInvoker)delegate { if (!f.IsDisposed) answer(f); }); };
+            t.Start();
+            return t;
+        }
+
+        private static Control Find(Control parent, Func<Control, bool> match)
+        {
+            foreach (Control c in parent.Controls)
+            {
+                Control found = match(c) ? c : Find(c, match);
+                if (found != null) return found;
+            }
+            return null;
+        }
+
+        private static void Click(Form f, string text)
+        {
+            ((Button)Find(f, c => c is Button && c.Text == text && c.Visible)).PerformClick();
+        }
+
+        private static ReportTestData EquipmentData()
+        {
+            ReportTestData d = new ReportTestData();
+            d.Set("Directory:Equipment", d.File("Equipment") + "\\");
+            Directory.CreateDirectory(d.File("Equipment"));
+            File.WriteAllText(d.File("Equipment/ABC1.rtf"), RTFConverter.StringToRTF("A CO2 meter."));
+            using (Bitmap b = new Bitmap(40, 30)) b.Save(d.File("Equipment/ABC1.jpg"), ImageFormat.Jpeg);
+            return d;
+        }
+
+        [Fact]
+        public void EquipmentPhotoShowsInEditorAndReport()
+        {
+            using (ReportTestData d = EquipmentData())
+            using (EditEquipment editor = new EditEquipment())
+            {
+                editor.Show();
+                ((ListBox)Find(editor, c => c is ListBox)).SelectedIndex = 0;
+                Assert.NotNull(((PictureBox)Find(editor, c => c is PictureBox)).Image);
+
+                ErrorLogger logger = new ErrorLogger(false);
+                ReportFile rf = new ReportFile(logger);
+                rf.WordName = d.File("Equipment.rtf");
+                Report_Equipment_Storage s = new Report_Equipment_Storage();
+                s.selectedequip = "ABC1,";
+                s.photos = true;
+                rf.Add(new Report_Equipment(s));
+                string rtf = Render(rf, logger);
+                Assert.Contains("A CO2 meter.", rtf);
+                Assert.Contains("\\pict", rtf);
+            }
+        }
+
+        [Fact]
+        public void EquipmentTextIsEditedWithoutAName()
+        {
+            using (ReportTestData d = EquipmentData())
+            using (EditEquipment editor = new EditEquipment())
+            {
+                editor.Show();
+                ((ListBox)Find(editor, c => c is ListBox)).SelectedIndex = 0;
+                bool prompted = false;
+                using (Answer(f =>
+                {
+                    if (f.GetType().FullName.Contains("MessageBoxForm")) { prompted = true; Click(f, "OK"); }
+                    else if (f is RichEditText) { Find(f, c => c is RichTextBox).Text = "Calibrated before use."; Click(f, prompted ? "Cancel" : "OK"); }
+                    return true;
+                }))
+                {
+                    Click(editor, "Edit Text...");
+                }
+                Assert.False(prompted);
+                Assert.Contains("Calibrated before use.", new Equipment().GetDescription("ABC1"));
+            }
+        }
+
+        [Fact]
+        public void MeasurementParameterAndOutdoorAirTablesFindTheirLocations()
+        {
+            using (ReportTestData d = new ReportTestData())
+            {
+                d.WriteLocation("Site1\\Office.loc", Co2, Temp);
+                d.WriteLocation("Site1\\Lab.loc", Co2, Temp);
+                d.WriteLocation("Site1\\Outdoor Air.loc", new double[] { 400, 410 }, new double[] { 5, 6 });
+                ErrorLogger logger = new ErrorLogger(false);
+                ReportFile rf = new ReportFile(logger);
+                rf.Add(new Report_MeasurementTable(new string[] { "Carbon Dioxide ppm" }, false));
+                rf.Add(new Report_OutdoorAirTable());
+                rf.DataPath = d.File("Site1") + "\\";
+                rf.WordName = d.File("Survey.rtf");
+                rf.FillSites();
+
+                string rtf = Render(rf, logger);
+                Assert.Contains("CO2 (1)", rtf);
+                Assert.Contains("Lab", rtf);
+                Assert.Contains("Outdoor air location: Outdoor Air", rtf);
+            }
+        }
+
+        [Fact]
+        public void GuidedWizardTextAnswersRenderTheirBlocks()
+        {
+            using (ReportTestData d = new ReportTestData())
+            {
+                d.Set("Directory:Questionaire", d.File("Q") + "\\");
+                d.Set("ASSIST:OneTime1", 1);
+                Directory.CreateDirectory(d.File("Q"));
+                File.WriteAllText(d.File("Q/questionaire.xml"), "<questions title=\"Guided\"><q title=\"Findings\" variable=\"FINDINGS\">" +
+                    "<text prompt=\"Pick\" category=\"Find\" promptedinstructs=\"Later\"/></q></questions>");
+                TextManager.CreateCategory("Findings");
+                TextManager.CreateTextFile("Findings", "Ventilation", RTFConverter.StringToRTF("Ventilation was adequate."));
+                d.WriteLocation("Site1\\Office.loc", Co2, Temp);
+
+                // Add a text block, tick both, NEXT.
+                bool added = false;
+                ReportQuestionaire q = new ReportQuestionaire(new ErrorLogger(false), LicenseType.IAQ);
+                using (Answer(f =>
+                {
+                    if (f is RichEditText)
+                    {
+                        Find(f, c => c is TextBox && c.Visible && !(c is RichTextBox)).Text = "Noise";
+                        Find(f, c => c is RichTextBox).Text = "Noise was low.";
+                        Click(f, "OK");
+                    }
+                    else if (f is ReportBuilderGenericWindow && !added) { added = true; Click(f, "Add"); }
+                    else if (f is ReportBuilderGenericWindow && Application.OpenForms.Count == 1)
+                    {
+                        CheckedListBox list = (CheckedListBox)Find(f, c => c is CheckedListBox);
+                        for (int i = 0; i < list.Items.Count; i++) list.SetItemChecked(i, true);
+                        Click(f, "NEXT >>");
+                    }
+                    return true;
+                }))
+                {
+                    Assert.True(q.RunQuestionaire(ReportQuestionaire.QuestionairePath + "questionaire.xml"));
+                }
+
+                ErrorLogger logger = new ErrorLogger(false);
+                ReportFile rf = new ReportFile(logger);
+                Assert.True(rf.Load(q.ReportTemplateName));
+                rf.DataPath = d.File("Site1") + "\\";
+                rf.WordName = d.File("Guided.rtf");
+                rf.FillSites();
+                // as the designer's DoWizard does before generating
+                foreach (Report_Text t in rf.GetTextElements()) t.Preload();
+                string rtf = Render(rf, logger);
+                Assert.Contains("Ventilation was adequate.", rtf);
+                Assert.Contains("Noise was low.", rtf);
+                Assert.DoesNotContain("ERROR!", rtf);
             }
         }
     }

@@ -884,23 +884,23 @@ namespace com.PrineRex.FileLocation
 		
 
 		/// <summary>
-		/// Looks only in this folder for a location whose file name starts with "out". The .loc
+		/// Looks only in this folder for a location whose file name starts with "out" (any case). The .loc
 		/// files are checked first, then .lxx, then .lcz.
 		/// </summary>
 		public static string FindOutdoorAirInSite(string site)
 		{
-			string [] matches=Directory.GetFiles(site,"out*.loc");
+			string [] matches=Array.FindAll(Directory.GetFiles(site,"*.loc"),f=>DirectoryRelated.RemovePath(f).ToLower().StartsWith("out"));
 			
 			if (matches.Length!=0)
 				return matches[0];
 			
 			
-			matches=Directory.GetFiles(site,"out*.lxx");
+			matches=Array.FindAll(Directory.GetFiles(site,"*.lxx"),f=>DirectoryRelated.RemovePath(f).ToLower().StartsWith("out"));
 			
 			if (matches.Length!=0)
 				return matches[0];
 			
-			matches=Directory.GetFiles(site,"out*.lcz");
+			matches=Array.FindAll(Directory.GetFiles(site,"*.lcz"),f=>DirectoryRelated.RemovePath(f).ToLower().StartsWith("out"));
 			
 			if (matches.Length!=0)
 				return matches[0];
