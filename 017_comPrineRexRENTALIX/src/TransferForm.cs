@@ -1214,8 +1214,9 @@ namespace com.PrineRex.RENTALIX
 		}
         /// <summary>
         /// name is the local path without datestamp or extension. Every file in that folder whose
-        /// name starts with the location name gets the datestamp inserted before its extension,
-        /// e.g. "L1.loc" with " (05-Mar-21)" becomes "L1 (05-Mar-21).loc". Only files with the data
+        /// name starts with the location name gets the datestamp inserted right after that name,
+        /// e.g. with " (05-Mar-21)" "L1.loc" becomes "L1 (05-Mar-21).loc" and the note file
+        /// "L1_photo1.jpg" becomes "L1 (05-Mar-21)_photo1.jpg", so it stays the location's. Only files with the data
         /// extension go into recent transfers. Any exception ends the renaming silently, and
         /// GetFiles still counts the file as transferred.
         /// </summary>
@@ -1242,8 +1243,7 @@ namespace com.PrineRex.RENTALIX
                     // it has the data extension.
                     if (!filename.Contains("(") && !filename.Contains(")"))
                     {
-                        string fileext = DirectoryRelated.GetExt(s);
-                        string newname = DirectoryRelated.RemoveExt(s) + datestamp + "." + fileext;
+                        string newname = s.Substring(0, s.Length - filename.Length + locname.Length) + datestamp + filename.Substring(locname.Length);
                         // Attributes are reset first so a read-only copy can be deleted; File.Move
                         // throws when the destination exists.
                         if (System.IO.File.Exists(newname))

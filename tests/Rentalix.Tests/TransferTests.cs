@@ -2,6 +2,7 @@ using System;
 using System.IO;
 using System.Linq;
 using System.Windows.Forms;
+using com.PrineRex.FileLocation;
 using com.PrineRex.RENTALIX;
 using com.PrineRex.Utilities;
 using Xunit;
@@ -66,7 +67,9 @@ namespace Rentalix.Tests
         {
             using (Device dev = new Device())
             {
-                dev.Loc("North", "L1", 20);
+                string loc = dev.Loc("North", "L1", 20);
+                File.WriteAllText(Path.ChangeExtension(loc, null) + "_photo1.jpg", "photo");
+                File.WriteAllText(Path.ChangeExtension(loc, null) + " Survey.xml", "<form/>");
                 Ui.Run(() =>
                 {
                     TransferForm t = Connect(false);
@@ -75,7 +78,11 @@ namespace Rentalix.Tests
                     Assert.EndsWith("0 skipped.", Run(t, "buttonTransfer_Click"));
                     string[] got = Directory.GetFiles(Path.Combine(dev.Dest, "North"), "*.loc");
                     Assert.Single(got);
-                    Assert.Equal(File.ReadAllText(Path.Combine(dev.Root, "SD Card", "GarreLio", "North", "L1.loc")), File.ReadAllText(got[0]));
+                    Assert.Equal(File.ReadAllText(loc), File.ReadAllText(got[0]));
+                    // The note files keep the location's dated name in front of their own suffix.
+                    Notes notes = new Notes(got[0]);
+                    Assert.EndsWith(")_photo1.jpg", Assert.Single(notes.FindPhotoNotes(false)));
+                    Assert.Equal(new[] { " Survey" }, notes.GetShortFormNames(true));
 
                     // Skip leaves the copy there, Auto adds a numbered one.
                     SelectRow(t, 1);
