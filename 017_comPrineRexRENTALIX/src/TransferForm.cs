@@ -1214,9 +1214,11 @@ namespace com.PrineRex.RENTALIX
 		}
         /// <summary>
         /// name is the local path without datestamp or extension. Every file in that folder whose
-        /// name starts with the location name gets the datestamp inserted right after that name,
-        /// e.g. with " (05-Mar-21)" "L1.loc" becomes "L1 (05-Mar-21).loc" and the note file
-        /// "L1_photo1.jpg" becomes "L1 (05-Mar-21)_photo1.jpg", so it stays the location's. Only files with the data
+        /// name starts with the location name gets the datestamp inserted right after the name of
+        /// the location it belongs to, the longest data file name it starts with: with " (05-Mar-21)"
+        /// "L1.loc" becomes "L1 (05-Mar-21).loc", the note file "L1_photo1.jpg" becomes
+        /// "L1 (05-Mar-21)_photo1.jpg", so it stays the location's, and "L10.loc" brought along
+        /// becomes "L10 (05-Mar-21).loc". Only files with the data
         /// extension go into recent transfers. Any exception ends the renaming silently, and
         /// GetFiles still counts the file as transferred.
         /// </summary>
@@ -1235,15 +1237,26 @@ namespace com.PrineRex.RENTALIX
                 string locname = DirectoryRelated.GetLocationName(name +
                     "." + ext);
                 string[] sitenames = System.IO.Directory.GetFiles(p, locname + "*.*");
+                // Names of the data files brought along; each file belongs to the longest one
+                // its name starts with, e.g. "L10_photo1.jpg" to "L10", not "L1".
+                string[] locnames = System.Array.ConvertAll(System.IO.Directory.GetFiles(p, locname + "*." + ext), System.IO.Path.GetFileNameWithoutExtension);
                 foreach (string s in sitenames)
                 {
                     string filename = System.IO.Path.GetFileName(s);
+                    string ownname = locname;
+                    foreach (string n in locnames)
+                    {
+                        if (filename.StartsWith(n) && n.Length > ownname.Length)
+                        {
+                            ownname = n;
+                        }
+                    }
                     // A parenthesis marks a file that already carries a datestamp from an earlier
                     // transfer, so it is left alone. It is still listed in recent transfers when
                     // it has the data extension.
                     if (!filename.Contains("(") && !filename.Contains(")"))
                     {
-                        string newname = s.Substring(0, s.Length - filename.Length + locname.Length) + datestamp + filename.Substring(locname.Length);
+                        string newname = s.Substring(0, s.Length - filename.Length + ownname.Length) + datestamp + filename.Substring(ownname.Length);
                         // Attributes are reset first so a read-only copy can be deleted; File.Move
                         // throws when the destination exists.
                         if (System.IO.File.Exists(newname))

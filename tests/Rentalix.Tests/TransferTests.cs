@@ -70,27 +70,33 @@ namespace Rentalix.Tests
                 string loc = dev.Loc("North", "L1", 20);
                 File.WriteAllText(Path.ChangeExtension(loc, null) + "_photo1.jpg", "photo");
                 File.WriteAllText(Path.ChangeExtension(loc, null) + " Survey.xml", "<form/>");
+                // The device get copies every "L1*" file, so L10 comes along and keeps its own name.
+                string l10 = dev.Loc("North", "L10", 5);
+                File.WriteAllText(Path.ChangeExtension(l10, null) + "_photo1.jpg", "photo");
                 Ui.Run(() =>
                 {
                     TransferForm t = Connect(false);
-                    SelectRow(t, 1);
+                    int row = Ui.Field<C1.Win.C1FlexGrid.C1FlexGrid>(t, "c1FlexGrid1")[1, 1].ToString() == "L1" ? 1 : 2;
+                    SelectRow(t, row);
                     // The site's note file is asked for too, and counts as transferred.
                     Assert.EndsWith("0 skipped.", Run(t, "buttonTransfer_Click"));
-                    string[] got = Directory.GetFiles(Path.Combine(dev.Dest, "North"), "*.loc");
+                    string[] got = Directory.GetFiles(Path.Combine(dev.Dest, "North"), "L1 (*.loc");
                     Assert.Single(got);
                     Assert.Equal(File.ReadAllText(loc), File.ReadAllText(got[0]));
                     // The note files keep the location's dated name in front of their own suffix.
                     Notes notes = new Notes(got[0]);
                     Assert.EndsWith(")_photo1.jpg", Assert.Single(notes.FindPhotoNotes(false)));
                     Assert.Equal(new[] { " Survey" }, notes.GetShortFormNames(true));
+                    string l10got = Assert.Single(Directory.GetFiles(Path.Combine(dev.Dest, "North"), "L10 (*.loc"));
+                    Assert.Single(new Notes(l10got).FindPhotoNotes(false));
 
                     // Skip leaves the copy there, Auto adds a numbered one.
-                    SelectRow(t, 1);
+                    SelectRow(t, row);
                     Assert.Contains("1 skipped", Run(t, "buttonTransfer_Click"));
                     Ui.Field<RadioButton>(t, "radioButtonOverwriteAuto").Checked = true;
-                    SelectRow(t, 1);
+                    SelectRow(t, row);
                     Assert.EndsWith("0 skipped.", Run(t, "buttonTransfer_Click"));
-                    Assert.Equal(2, Directory.GetFiles(Path.Combine(dev.Dest, "North"), "*.loc").Length);
+                    Assert.Equal(2, Directory.GetFiles(Path.Combine(dev.Dest, "North"), "L1 (*.loc").Length);
                     t.Close();
                 });
             }
