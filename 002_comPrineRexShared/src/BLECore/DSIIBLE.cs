@@ -283,8 +283,12 @@ namespace com.PrineRex.Shared.BLECore
                                 if (SensorChannel >= 0)
                                     ChannelQuery.Add(SensorChannel);
                             }
-                            // With no other sensors, finished2a is never set here, so this loop
-                            // depends on the groups filling to four to reach the break.
+                            else
+                            {
+                                finished2a = true;
+                            }
+                            // With no other sensors, finished2a is set at once, so this loop
+                            // ends when the other categories are finished.
                             if (!finished1 || !finished2a || !finished2b)
                                 continue;
                         }
@@ -1213,7 +1217,7 @@ namespace com.PrineRex.Shared.BLECore
                     }
                     else if (target == BLECharacteristic.Characteristics.SensorSTELs)
                     {
-                        if (bytes.Length != SENSORVALUEBYTELEN)
+                        if (bytes.Length != SENSORVALUEBYTELEN + 1)
                         {
                             return false;
                         }
@@ -1221,8 +1225,8 @@ namespace com.PrineRex.Shared.BLECore
                         if (chan == channel)
                         {
                             // STEL replies: byte 1 is the sample count and bytes 2-5 are a float.
-                            // This branch never returns true, so it always polls to the timeout
-                            // and then reports false, even after storing.
+                            // A channel without structure yields no STEL and is polled until the
+                            // timeout.
                             int samples = bytes[1];
                             data = GetChannelData(channel);
                             if (data != null)
@@ -1230,6 +1234,7 @@ namespace com.PrineRex.Shared.BLECore
                                 data.STEL = data.STEL = (float)BitConverter.ToSingle(bytes, 2);
                                 data.Samples = samples;
                                 StoreForLater(channel, data);
+                                return true;
                             }
                         }
                     }
