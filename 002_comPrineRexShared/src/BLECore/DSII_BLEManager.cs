@@ -733,6 +733,12 @@ namespace com.PrineRex.Shared.BLECore
                                 }
                             }
                         }
+                        // The timeout also applies when the target device is no longer in the list.
+                        if (_commandMode == CommandMode.WaitingForResponse && (DateTime.Now - _commandSentAt).TotalMilliseconds > 8100)
+                        {
+                            _commandMode = CommandMode.ResponseReceived;
+                            _CommandResponse = CommandResponseType.Timeout;
+                        }
                     }
                     #endregion
 
