@@ -207,14 +207,13 @@ namespace com.PrineRex.Analysis
                 catch 
                 {
                     // A parse failure marks both outputs "error", but later components keep
-                    // adding, and when any component is present the final formatting overwrites
-                    // the marks.
+                    // adding, and the final formatting leaves the marks in place.
                     avg = "error";
                     total = "error";
                 }
             }
             // With no component present both outputs stay "n/a".
-            if (count > 0)
+            if (count > 0 && avg.CompareTo("error")!=0)
             {
                 // Example: present components scoring 2, 0 and 1 give total "3" and average "1.0".
                 double dav = val/count;
@@ -873,45 +872,53 @@ namespace com.PrineRex.Analysis
             document.StartNewDocument(null);
             document.AddParagraph("NIOSH Dampness and Mold Assessment. ",DocumentInterface.FontType.Heading);
 
-            // Each table call overwrites the message, so only the last call's error remains, and a
-            // null table is still passed to the document.
-            DataTable tab = RoomTypesBySites(docs, NIOSHReportType.Count, out errormess);
+            // The first table error is kept in the message, and a table that could not be built is
+            // left out of the document.
+            string tabmess;
+            DataTable tab = RoomTypesBySites(docs, NIOSHReportType.Count, out tabmess);
+            if (errormess == null) errormess = tabmess;
             document.AddParagraph("The following table gives the count of Rooms assessed by room type for each School. ",DocumentInterface.FontType.Paragraph);
             document.AddParagraph("",DocumentInterface.FontType.Normal);
-            document.AddTable(tab, null, "");
+            if (tab != null) document.AddTable(tab, null, "");
 
-            tab = RoomTypesBySites(docs, NIOSHReportType.CountWithAnyProblem, out errormess);
+            tab = RoomTypesBySites(docs, NIOSHReportType.CountWithAnyProblem, out tabmess);
+            if (errormess == null) errormess = tabmess;
             document.AddParagraph("Rooms by School showing any problems and mold odor/visible mold/wet or damp.",DocumentInterface.FontType.Paragraph);
             document.AddParagraph("",DocumentInterface.FontType.Normal);
-            document.AddTable(tab, null, "");
+            if (tab != null) document.AddTable(tab, null, "");
 
-            tab = RoomTypesBySites(docs, NIOSHReportType.CountWithMoldOdor, out errormess);
+            tab = RoomTypesBySites(docs, NIOSHReportType.CountWithMoldOdor, out tabmess);
+            if (errormess == null) errormess = tabmess;
             document.AddParagraph("Rooms by School exhibiting mold odor.",DocumentInterface.FontType.HeadingSuper);
             document.AddParagraph("",DocumentInterface.FontType.Normal);
-            document.AddTable(tab, null, "");
+            if (tab != null) document.AddTable(tab, null, "");
 
-            tab = RoomTypesBySites(docs, NIOSHReportType.SumDamage, out errormess);
+            tab = RoomTypesBySites(docs, NIOSHReportType.SumDamage, out tabmess);
+            if (errormess == null) errormess = tabmess;
             document.AddParagraph("Rooms by School with cumulative damage scores.",DocumentInterface.FontType.HeadingSuper);
             document.AddParagraph("",DocumentInterface.FontType.Normal);
-            document.AddTable(tab, null, "");
+            if (tab != null) document.AddTable(tab, null, "");
 
-            tab = RoomTypesBySites(docs, NIOSHReportType.PercentWithAnyProblem, out errormess);
+            tab = RoomTypesBySites(docs, NIOSHReportType.PercentWithAnyProblem, out tabmess);
+            if (errormess == null) errormess = tabmess;
             document.AddParagraph("Percentage of Rooms by School with any problems.",DocumentInterface.FontType.HeadingSuper);
             document.AddParagraph("",DocumentInterface.FontType.Normal);
-            document.AddTable(tab, null, "");
+            if (tab != null) document.AddTable(tab, null, "");
 
-            tab = ComponentsBySites(docs, NIOSHReportType.Count, out errormess);
+            tab = ComponentsBySites(docs, NIOSHReportType.Count, out tabmess);
+            if (errormess == null) errormess = tabmess;
             document.AddParagraph("Components by School Counts.",DocumentInterface.FontType.HeadingSuper);
             document.AddParagraph("",DocumentInterface.FontType.Normal);
-            document.AddTable(tab, null, "");
+            if (tab != null) document.AddTable(tab, null, "");
 
             string[] scnames = NIOSHSchoolNames(docs);
             foreach (string sc in scnames)
             {
-                tab = NIOSHSchoolDamgeReport(docs, sc, out errormess);
+                tab = NIOSHSchoolDamgeReport(docs, sc, out tabmess);
+                if (errormess == null) errormess = tabmess;
                 document.AddParagraph("School Damage Report: " + sc,DocumentInterface.FontType.HeadingSuper);
                 document.AddParagraph("",DocumentInterface.FontType.Normal);
-                document.AddTable(tab, null, "");
+                if (tab != null) document.AddTable(tab, null, "");
             }
 
             document.Complete();
