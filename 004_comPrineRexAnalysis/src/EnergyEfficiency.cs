@@ -67,9 +67,13 @@ namespace com.PrineRex.Analysis
             ExpDataStore stor = ExperimentData.ExtractData(xmlinput);
             try
             {
-                // Validation problems are added to the collection by GetDouble, and an empty
+                // Validation problems are added to the collection, and an empty
                 // collection means the input was accepted.
-                _outdoor_co2 = stor.GetDouble("outdoor_co2",ref scoll);
+                double co2 = stor.GetDouble("outdoor_co2",ref scoll);
+                if (co2 != double.MinValue)
+                    _outdoor_co2 = co2;
+                else if (scoll.Count == 0)
+                    scoll.Add("Please enter the Outdoor Air CO2 concentration.");
                 return scoll;
             }
             catch (System.Exception e2) 
