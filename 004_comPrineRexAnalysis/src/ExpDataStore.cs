@@ -207,8 +207,8 @@ namespace com.PrineRex.Analysis
 		}
 
 		/// <summary>
-		/// The name, unit and value go into the XML without escaping, so a quote, '&lt;' or '&amp;'
-		/// in them makes the output unparseable. Any failure leaves the value as "error".
+		/// The name, type, unit and value are escaped for XML before they go into the output.
+		/// Any failure leaves the value as "error".
 		/// </summary>
 		public string XMLData(string name)
 		{
@@ -257,12 +257,12 @@ namespace com.PrineRex.Analysis
 			{
 			}
 
-			string xmldata = "<data name=\"" + name +
-				"\" type=\"" + type +
-				"\" unit=\"" + unit +
+			string xmldata = "<data name=\"" + System.Security.SecurityElement.Escape(name) +
+				"\" type=\"" + System.Security.SecurityElement.Escape(type) +
+				"\" unit=\"" + System.Security.SecurityElement.Escape(unit) +
 				"\">";
 
-			xmldata += d_str;
+			xmldata += System.Security.SecurityElement.Escape(d_str);
 
 			xmldata += "</data>";
 
