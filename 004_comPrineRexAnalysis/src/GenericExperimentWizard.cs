@@ -713,7 +713,7 @@ public class GenericExperimentWizard : System.Windows.Forms.Form
                     result += unit;
                     result += "\">";
 
-                    result += resultstring;
+                    result += System.Security.SecurityElement.Escape(resultstring);
 
 
                     result += "</data>";
