@@ -284,7 +284,7 @@ namespace com.PrineRex.Utilities
             return strType;
         }
 		/// <summary>
-		/// Every child of the first top-level node is read as a probe. Any parse error clears the
+		/// Every child of the root element is read as a probe. Any parse error clears the
 		/// whole list, so a result is all probes or none.
 		/// </summary>
 		public CalibrationDecode(string data)
@@ -294,9 +294,9 @@ namespace com.PrineRex.Utilities
 				XmlDocument doc = new XmlDocument();
 				doc.LoadXml(data);
 
-				// ChildNodes[0] has to be the root element. An XML declaration or comment placed
-				// before it would be taken as the root instead.
-				foreach(XmlNode n in doc.ChildNodes[0])
+				// DocumentElement is the root element, so an XML declaration or comment placed
+				// before it is skipped.
+				foreach(XmlNode n in doc.DocumentElement)
 				{
 					CalibrationProbeDecode item = new CalibrationProbeDecode(n);						
 					_probes.Add(item);					
