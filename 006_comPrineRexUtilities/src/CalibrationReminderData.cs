@@ -257,7 +257,24 @@ namespace com.PrineRex.Utilities
 		//being filled with a public variable.
 		public bool CanGiveUserCalReminders
 		{
-			set{_cangiveusercalreminders = value;}
+			set{_cangiveusercalreminders = value; CountReminders();}
+		}
+
+		private void CountReminders()
+		{
+			_factorywarningcount = 0;
+			_usercalwarnings = 0;
+			_infomessagecount = 0;
+			string retval1;
+			string retval2;
+			foreach (CalibrationReminderData caldata in _data)
+			{
+				CalibrationReminderData.CalibrationInterpretation t = caldata.Interpret(out retval1, out retval2, _cangiveusercalreminders);
+				if (t==CalibrationReminderData.CalibrationInterpretation.WarningUser) {_usercalwarnings++;};
+				if (t==CalibrationReminderData.CalibrationInterpretation.Good) {_infomessagecount++;};
+				if (t==CalibrationReminderData.CalibrationInterpretation.WarningFactory) {_infomessagecount++;};
+				if (t==CalibrationReminderData.CalibrationInterpretation.OverDue) {_factorywarningcount++;};
+			}
 		}
 
 		/// <summary>
