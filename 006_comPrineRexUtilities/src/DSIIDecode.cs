@@ -3,6 +3,7 @@ using System.Xml;
 using com.PrineRex.Shared.DSII;
 using com.PrineRex.Shared.Sensors;
 using System.Collections;
+using System.Globalization;
 using com.PrineRex.Shared;
 
 
@@ -191,7 +192,7 @@ namespace com.PrineRex.Utilities
 
                 //e.g.
                 //port="reload" date="08/25/2008" time="08:01:22" deadBattery="0"challalong="1" timeoff="89" valid="1" now="2008-10-08 18:54:38Z"
-                DateTime prtime = DateTime.Parse(node.Attributes["now"].Value);
+                DateTime prtime = DateTime.Parse(node.Attributes["now"].Value, null, DateTimeStyles.AdjustToUniversal);
               
                 DateTime dtlocal = prtime.ToLocalTime();
 
