@@ -1958,9 +1958,9 @@ namespace com.PrineRex.Utilities
                                 foreach (object key in dt.ExtendedProperties.Keys)
                                 {
                                     // This is a substring match, so a short column name can also
-                                    // copy entries of longer names that contain it. If a key was
-                                    // already added, Add throws and the whole call returns null.
-                                    if (key.ToString().Contains(colname))
+                                    // copy entries of longer names that contain it. A key that is
+                                    // already present keeps its first value.
+                                    if (key.ToString().Contains(colname) && !table.ExtendedProperties.ContainsKey(key))
                                     {
                                         table.ExtendedProperties.Add(key, dt.ExtendedProperties[key]);
                                     }
