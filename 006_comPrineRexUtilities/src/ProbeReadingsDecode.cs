@@ -292,9 +292,9 @@ namespace com.PrineRex.Utilities
             {
                 XmlDocument doc = new XmlDocument();
                 doc.LoadXml(x);
-                // Expects the root element to be the first child, so a leading XML declaration or
-                // comment would make a different node the root.
-                XmlNode firstnode = doc.ChildNodes[0];
+                // Uses the document element as the root, so a leading XML declaration or
+                // comment is skipped.
+                XmlNode firstnode = doc.DocumentElement;
                 _numreadings = firstnode.ChildNodes.Count;
                 _attachedsensorslist.Clear();
                 foreach (XmlNode n in firstnode)
