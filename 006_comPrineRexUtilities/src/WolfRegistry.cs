@@ -179,7 +179,7 @@ namespace com.PrineRex.Utilities
 		{
 			try
 			{
-				RegistryKey	key = GetKey();
+				using(RegistryKey	key = GetKey())
 				if(key!=null)
 				{
 					object item = key.GetValue(name);
@@ -215,7 +215,7 @@ namespace com.PrineRex.Utilities
 		{
 			try
 			{
-				RegistryKey	key = GetKey();
+				using(RegistryKey	key = GetKey())
 				if(key!=null)
 				{
 					key.SetValue(name, val);
@@ -232,7 +232,7 @@ namespace com.PrineRex.Utilities
 		{
 			try
 			{
-				RegistryKey	key = GetKey();
+				using(RegistryKey	key = GetKey())
 				if(key!=null)
 				{
 					string temp = d.ToString(Parser._USculture);
@@ -293,7 +293,7 @@ namespace com.PrineRex.Utilities
 		{
 
 			
-			RegistryKey	key = GetKey();
+			using(RegistryKey	key = GetKey())
 			if(key!=null)
 			{
 				return key.GetValueNames();
@@ -314,7 +314,7 @@ namespace com.PrineRex.Utilities
 				RegistryKey key2 = key1.OpenSubKey("PrineRex", true);				
 				if(key2 == null)
 				{
-					key1.CreateSubKey("PrineRex");
+					key1.CreateSubKey("PrineRex").Close();
 					key2 = key1.OpenSubKey("PrineRex", true);
 				}
 
@@ -324,7 +324,7 @@ namespace com.PrineRex.Utilities
 					key3 = key2.OpenSubKey(_PROGRAMKEY, true);
 					if(key3==null)
 					{
-						key2.CreateSubKey(_PROGRAMKEY);
+						key2.CreateSubKey(_PROGRAMKEY).Close();
 						key3 = key2.OpenSubKey(_PROGRAMKEY, true);	
 					}
 				}
@@ -333,7 +333,7 @@ namespace com.PrineRex.Utilities
 					key3 = key2.OpenSubKey("GarreLio20XX", true);
 					if(key3 == null)
 					{
-						key2.CreateSubKey("GarreLio20XX");
+						key2.CreateSubKey("GarreLio20XX").Close();
 						key3 = key2.OpenSubKey("GarreLio20XX", true);
 					}
 				}
@@ -341,11 +341,14 @@ namespace com.PrineRex.Utilities
 				RegistryKey key = key3.OpenSubKey(_subsystem, true);				
 				if(key == null)
 				{
-					key3.CreateSubKey(_subsystem);
+					key3.CreateSubKey(_subsystem).Close();
 					key = key3.OpenSubKey(_subsystem, true);
 				}
 
 				
+				key3.Close();
+				key2.Close();
+				key1.Close();
 				return key;
 			}
 			catch
@@ -379,7 +382,7 @@ namespace com.PrineRex.Utilities
 		{
 			try
 			{
-				RegistryKey key = GetKey();
+				using(RegistryKey key = GetKey())
 				if(key!=null)
 				{
 					string[] names = key.GetValueNames();
@@ -398,7 +401,7 @@ namespace com.PrineRex.Utilities
 		{
 			try
 			{
-				RegistryKey key = GetKey();
+				using(RegistryKey key = GetKey())
 				if(key!=null)
 				{
 					// A missing name is not an error because throwOnMissingValue is false.
