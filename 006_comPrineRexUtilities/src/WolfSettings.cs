@@ -79,7 +79,7 @@ namespace com.PrineRex.Utilities
                 // With no resolver, external DTDs and entities are not fetched while loading.
                 xml.XmlResolver = null;
 
-				// Errors are swallowed. If the probe load fails, the logger settings may already
+				// Errors are passed to the caller. If the probe load fails, the logger settings may already
 				// have been changed.
 				xml.Load(xmlfilename);
 				_loggersettings.Load(xml);
@@ -87,7 +87,7 @@ namespace com.PrineRex.Utilities
 				//LocationSelectionInfo must be handled slightly different because it is used in different applicaitons
 				// so we expose the FileListItem, that it contains, to the caller
 			}
-			catch{};
+			catch{ throw; };
 		}
 		public bool TestRegistry()
 		{
