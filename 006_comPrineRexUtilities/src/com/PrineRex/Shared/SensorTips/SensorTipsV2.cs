@@ -79,8 +79,8 @@ namespace com.PrineRex.Shared.SensorTips
 
                 foreach (XmlNode category in sensortipsindex.DocumentElement.ChildNodes)
                 {
-                    if (category.InnerXml != null)
-                        cats.Add(category.InnerXml.Trim());
+                    if (category.InnerText != null)
+                        cats.Add(category.InnerText.Trim());
                 }
                 // check for user tips
                 string usertipsindexpath = _tipspath + "usertips.xml";
@@ -92,8 +92,8 @@ namespace com.PrineRex.Shared.SensorTips
 
                     foreach (XmlNode category in usertipsindex.DocumentElement.ChildNodes)
                     {
-                        if (category.InnerXml != null)
-                            cats.Add(category.InnerXml.Trim());
+                        if (category.InnerText != null)
+                            cats.Add(category.InnerText.Trim());
                     }
 
                 }
