@@ -449,7 +449,8 @@ namespace com.PrineRex.Shared.Location
 
                 return null;
             }
-            catch (Exception) {                
+            catch (Exception e) {
+                errors = e.ToString();
             }
             return null;
         }
