@@ -80,7 +80,7 @@ namespace com.PrineRex.Shared.Location
 
             try {
                 for (int i = 0; i < this.Tables.Length; i++) {
-                    this.Tables[i].ExtendedProperties.Add("LCZ_PATH", filename);
+                    this.Tables[i].ExtendedProperties["LCZ_PATH"] = filename;
                 }
             } catch {
             }    
