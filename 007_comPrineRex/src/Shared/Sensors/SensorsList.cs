@@ -77,7 +77,7 @@ namespace com.PrineRex.Shared.Sensors
          {
             var xdoc = new System.Xml.XmlDocument();
             xdoc.Load(_path + "sensorcodes.xml");
-            foreach (XmlElement xel in xdoc.DocumentElement.ChildNodes)
+            foreach (XmlElement xel in xdoc.DocumentElement.SelectNodes("*"))
             {
                string num = xel.Attributes["num"].Value;
                string name = xel.Attributes["name"].Value;
