@@ -194,6 +194,8 @@ namespace com.PrineRex.Utilities
                 {
                     ret = filename.Substring(0, i);
                 }
+                else if (i < 0)
+                    ret = filename;
             }
             catch { }
             return ret;
