@@ -53,7 +53,7 @@ namespace com.PrineRex.Utilities
         public static double AutoSenseDouble(string s)
         {
             if(Contains(s, ",") && Contains(s,".")) // one can only assume that the , are thousands seps
-                return Double.Parse(s);
+                return Double.Parse(s, _USculture);
             
             if (Contains(s, ",") && s.Trim().Length < 4)  // we have a , which is unusual for US   but if its a 3 or less character string
                 return Double.Parse(s, _FRculture); // we can asume a , is used as the decmial separator in this location... no leading 0 either
