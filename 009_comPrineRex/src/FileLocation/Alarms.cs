@@ -83,14 +83,18 @@ namespace com.PrineRex.FileLocation
 
         public void Save(DataTable table, string path)
         {
+            FileStream fs = null;
             try {
-                FileStream fs = new FileStream(path, FileMode.Create);
+                fs = new FileStream(path, FileMode.Create);
                 // The schema is written with the data so Load can rebuild the column types without
                 // a separate definition.
                 table.WriteXml(fs, XmlWriteMode.WriteSchema);
                 fs.Close();
             }
             catch (Exception) {
+                if (fs != null)
+                    fs.Close();
+                throw;
             }
         }
     }
