@@ -109,8 +109,9 @@ namespace com.PrineRex.FileLocation
             _table.Columns.Add("Date/Time");
             _table.Columns.Add("Event");
             StringCollection sc = new StringCollection();
+            FileStream fs = null;
             try {
-                FileStream fs = File.OpenRead(_filename);
+                fs = File.OpenRead(_filename);
                 BinaryReader br = new BinaryReader(fs);
                 object[] valuearray = new object[2];
                 // Each record is a tag byte, a time, then a length-prefixed label. Any unknown tag
@@ -155,6 +156,9 @@ namespace com.PrineRex.FileLocation
                 return true;
             }
             catch (Exception) {
+                if (fs != null) {
+                    fs.Close();
+                }
                 // A file that is not valid binary, or is missing, is retried as JSON. An empty
                 // file succeeds with no rows.
                 return LoadJSON();
