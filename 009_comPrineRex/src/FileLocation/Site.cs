@@ -233,10 +233,9 @@ namespace com.PrineRex.FileLocation
 				else
 				{
 					DataTable data=loc.SafeReadSingleDataTable(path);
-					// An unreadable location ends the whole scan early, and the codes gathered so
-					// far are returned.
+					// An unreadable location is skipped, and the scan goes on with the next one.
 					if (data==null)
-						return hasht;
+						continue;
 				
 					int wolfunknowncount=0;
 					// Column 0 of the data table is skipped; sensor columns start at 1.
@@ -614,6 +613,9 @@ namespace com.PrineRex.FileLocation
 						string format=(string)stats[i].ExtendedProperties["Format_"+name];
 						string sensor=(string)stats[i].ExtendedProperties["Sensor_"+name];
 											
+						int sn;
+						if (!int.TryParse(sensor,out sn) || sn==-1)
+							sensor=name;
 						int position=_sitetable.Columns.IndexOf(sensor);
 						if (position>=0)
 						{
@@ -786,7 +788,8 @@ namespace com.PrineRex.FileLocation
 							
 							if (!_sitetable.Columns.Contains(sensor))
 							{
-								h.Add(s,name);
+								if (!h.ContainsKey(s))
+									h.Add(s,name);
 								_sitetable.Columns.Add(sensor,System.Type.GetType("System.Double"));
 								
 								try
