@@ -391,6 +391,13 @@ namespace com.PrineRex.Graph
                 return;
             }
 
+            double hi;
+            if (!_isline && !double.TryParse(textBoxAlarmHi.Text, out hi))
+            {
+                MessageBox.Show("Please enter a valid upper value for the alarm zone.", "Add Alarms", MessageBoxButtons.OK, MessageBoxIcon.Warning);
+                return;
+            }
+
             // The colour is stored only when a manual alarm is accepted, not on Cancel or a
             // preset.
             Utilities.RegistryRelated.WriteRENTALIXRegistryItem("AlarmColor", _color.ToArgb());
