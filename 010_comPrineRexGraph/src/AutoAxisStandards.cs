@@ -489,8 +489,11 @@ namespace com.PrineRex.Graph
 			// FindMatch returns the first match at or after startat. Any exception inside it, such
 			// as a colour or value-type name missing from the lookup tables, also returns false,
 			// which ends this loop.
-			while (FindMatch(startat++, mainkey, out desc, out color, out min, out max, out valuetype))
+			while (FindMatch(startat, mainkey, out desc, out color, out min, out max, out valuetype))
 			{
+                while (mainkey.ToLower().CompareTo(((String)_names[startat]).ToLower()) != 0)
+                    startat++;
+                startat++;
                 found = true;
                 bool dontdoit = false;
                 // Worked example: a stored max of 700 with outdoor air at 400 gives a line at
