@@ -113,7 +113,7 @@ namespace com.PrineRex.Graph
                 _chartannotations.EnableUI = true;
 
 
-				chart1.Gallery = SoftwareFX.ChartFX.Wrapper.Gallery.Lines;
+				chart1.Gallery = SoftwareFX.ChartFX.Wrapper.Gallery.Scatter;
 				chart1.Palette = GraphPalettes.PaletteName;
 				// Both value sets open with one series and one point per table row; they must be
 				// filled and closed before the axes are set up. With zero rows the chart opens
