@@ -188,7 +188,12 @@ namespace com.PrineRex.Graph {
         /// Saves the Picture Note
         /// </summary>
         private void menuItemGraphSaveNote_Click(object sender, EventArgs e) {
-            SaveGraphNote();
+            try {
+                SaveGraphNote();
+            }
+            catch (Exception ex) {
+                _errorlogger.Add("Unable to Save Graph Note", ex, ErrorLogger.ErrorType.Low, "STAT:SaveNote");
+            }
         }
         /// <summary>
         /// Copy Graph to Clipboard
