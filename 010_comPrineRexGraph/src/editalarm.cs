@@ -371,8 +371,9 @@ namespace com.PrineRex.Graph
 				// dirty and the next switch or close prompts again.
 				_isdirty = false;
 			}
-			catch (Exception )
+			catch (Exception ex)
 			{
+				MessageBox.Show("The alarm set could not be saved.\n"+ex.Message,"Save",MessageBoxButtons.OK,MessageBoxIcon.Error);
 			}
 		}
 
@@ -385,7 +386,15 @@ namespace com.PrineRex.Graph
 			int index = comboBoxAlarmSet.SelectedIndex;
 			if (index >= 0)
 			{	
+				string target = (string)this.comboBoxAlarmSet.Items[index];
 				CheckChanges();
+				int newindex = this.comboBoxAlarmSet.Items.IndexOf(target);
+				if (newindex != this.comboBoxAlarmSet.SelectedIndex)
+				{
+					if (newindex >= 0)
+						this.comboBoxAlarmSet.SelectedIndex = newindex;
+					return;
+				}
 				
 				this._shortstandardname = (string)this.comboBoxAlarmSet.Items[index];
 				this._currentstandardname = AutoAxisStandards.CreatePath(this._shortstandardname);
@@ -613,6 +622,7 @@ namespace com.PrineRex.Graph
 			{
 				int index = c1FlexGridAlarms.Selection.TopRow;
 				c1FlexGridAlarms.Rows.RemoveRange(index,count);
+				_isdirty = true;
 			}
 		}
 	}
