@@ -426,6 +426,7 @@ internal sealed class BerBuffer
 		else
 		{
 			ContentLength = lengthByte;
+			IsIndefinite = false;
 		}
 		if (ContentLength < 0)
 		{
@@ -590,7 +591,7 @@ internal sealed class BerBuffer
 	}
 	internal void WriteOidWithTag(string oid, int tag)
 	{
-		WriteOidComponents(ParseOid(oid), 6);
+		WriteOidComponents(ParseOid(oid), tag);
 	}
 	internal void WriteOid(string oid)
 	{
