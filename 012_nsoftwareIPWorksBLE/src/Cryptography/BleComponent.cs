@@ -90,13 +90,13 @@ internal class BleComponent: ComponentBase {
 			MessagePump.G();
 		}
 		if (timeout > 0) {
-			// On a thread with a synchronization context, the thread yields in place so the
-			// continuation stays on that thread; otherwise the task yields to the scheduler.
+			// On a thread with a synchronization context, the wait resumes on that context so the
+			// continuation stays on that thread; otherwise the task resumes on the scheduler.
 			if (System.Threading.SynchronizationContext.Current != null) {
-				System.Threading.Thread.Yield();
+				await Task.Delay(timeout);
 			}
 			else {
-				await Task.Yield();
+				await Task.Delay(timeout).ConfigureAwait(false);
 			}
 		}
 		J();
