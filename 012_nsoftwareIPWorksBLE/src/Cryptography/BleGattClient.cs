@@ -995,9 +995,6 @@ internal sealed partial class BleGattClient : ComponentBase, IGattOperations, ID
         foreach (GattDeviceService pGattService in pDiscoveredGattServices) {
           pDisoveredServices.Add(AddService(pGattService, m));
         }
-        // Popped only on success. On failure the entry stays until DiscoverIncludedServices clears
-        // the stack at its next start.
-        if(autoDiscoverIncluded) includeChain.Pop();
         LogInfo(string.Format("Finished discovering services included by service ID \"{0}\".", m.G), "Discovery");
         LogVerbose(string.Format("Discovered {0} services included by service ID \"{1}\".", pDiscoveredGattServices.Count, m.G), "Discovery");
 
@@ -1006,6 +1003,9 @@ internal sealed partial class BleGattClient : ComponentBase, IGattOperations, ID
       } catch (System.Exception ex) {
         ReportError(ex, 1, string.Format("Error while discovering services included by service ID \"{0}\".", m.G), "Discovery", 608);
         return pDisoveredServices;
+      } finally {
+        // Popped whether the walk succeeds or fails, so each call removes only its own entry.
+        if(autoDiscoverIncluded) includeChain.Pop();
       }
     }
   }
