@@ -827,8 +827,8 @@ namespace nsoftware.IPWorksBLE.Cryptography
             else if (sigalg.ToLower().Equals("sha256")) algo = "1.2.840.113549.1.1.11";
             else if (sigalg.ToLower().Equals("sha384")) algo = "1.2.840.113549.1.1.12";
             else if (sigalg.ToLower().Equals("sha512")) algo = "1.2.840.113549.1.1.13";
-            // These arguments feed BuildCertInfo's serial, start-day and end-day parameters.
-            CERT_INFO certInfo = this.BuildCertInfo(reqInfo.Subject, StartDate, NumDays, minKeyLength, algo);
+            // These arguments feed BuildCertInfo's start-day and end-day parameters. A zero serial makes it generate one.
+            CERT_INFO certInfo = this.BuildCertInfo(reqInfo.Subject, 0, StartDate, NumDays, algo);
             certInfo.SubjectPublicKeyInfo = reqInfo.SubjectPublicKeyInfo;
             byte[] outCertBlob = this.SignWithIssuer(certInfo);
             byte[] outCertpem = DataUtil.H(outCertBlob, "CERTIFICATE");
