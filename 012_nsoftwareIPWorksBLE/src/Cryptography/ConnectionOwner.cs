@@ -562,8 +562,12 @@ internal partial class ConnectionOwner : WebServerHandle {
         }
       }
       this.FireConnected((string) connectionId, statusCode, description);
-      if (statusCode != 0 && this.bky.ContainsKey(connectionId)) {
-        this.bky.Remove(connectionId);
+      if (statusCode != 0) {
+        lock (this.crr) {
+          if (this.bky.ContainsKey(connectionId)) {
+            this.bky.Remove(connectionId);
+          }
+        }
       }
     }
   }
