@@ -473,7 +473,7 @@ namespace nsoftware.IPWorksBLE.Cryptography {
 		}
 		public static BigNumber[] GenerateRandomBigIntegerPair(BigNumber generator, BigNumber prime, int bits) {
 			// In FIPS or CNG mode, the pair comes from the Diffie-Hellman helper. Otherwise the
-			// private value is bits/8 random bytes, which are always nonzero, and pair[1] is
+			// private value is bits/8 random bytes, and pair[1] is
 			// computed from it with generator.Y.
 			if(CryptoFacade.IsFipsMode() || CryptoFacade.IsCngProvider()) {
 				return DiffieHellmanHelper.GenerateDhKeyPair(generator, prime, bits);
@@ -494,8 +494,8 @@ namespace nsoftware.IPWorksBLE.Cryptography {
 			}
 		}
 		/// <summary>
-		/// Draws only nonzero bytes, so every random source in this class yields bytes 1 to 255 and
-		/// never 0. A null buffer or a zero count returns without drawing.
+		/// Draws only nonzero bytes, yielding bytes 1 to 255 and never 0. A null buffer or a zero
+		/// count returns without drawing.
 		/// </summary>
 		public void FillNonZeroRandomBytes(byte[] buffer, int offset, int count) {
 			if(buffer == null || count == 0) return;
@@ -510,6 +510,13 @@ namespace nsoftware.IPWorksBLE.Cryptography {
 				RandomGenerator().GetNonZeroBytes(temp);
 				Array.Copy(temp, 0, buffer, offset, count);
 			}
+		}
+		private void FillRandomRange(byte[] buffer, int offset, int count) {
+			if(buffer == null || count == 0) return;
+			count = Math.Min(count, buffer.Length - offset);
+			byte[] temp = new byte[count];
+			RandomGenerator().GetBytes(temp);
+			Array.Copy(temp, 0, buffer, offset, count);
 		}
 		public void InitializeRandom(string algorithm) {
 			// Set before the engine is created, so the instance counts as initialized even if
@@ -541,15 +548,15 @@ namespace nsoftware.IPWorksBLE.Cryptography {
 			if(EmptyBytes.U == 2) {
 				if(CryptoFacade.IsFipsMode()) throw new BleException("Hash_DRBG is not supported in FIPS mode.");
 				if(CryptoFacade.drbgRandom.IsUninitialized()) CryptoFacade.drbgRandom.InitializeRandom("hash_drbg");
-				CryptoFacade.drbgRandom.FillNonZeroRandomBytes(buffer, offset, count);
+				CryptoFacade.drbgRandom.FillRandomRange(buffer, offset, count);
 			}
 			else if(IsFipsMode()) {
 				if(CryptoFacade.fipsRandom.IsUninitialized()) CryptoFacade.fipsRandom.InitializeRandom("rng");
-				CryptoFacade.fipsRandom.FillNonZeroRandomBytes(buffer, offset, count);
+				CryptoFacade.fipsRandom.FillRandomRange(buffer, offset, count);
 			}
 			else {
 				if(CryptoFacade.defaultRandom.IsUninitialized()) CryptoFacade.defaultRandom.InitializeRandom("rng");
-				CryptoFacade.defaultRandom.FillNonZeroRandomBytes(buffer, offset, count);
+				CryptoFacade.defaultRandom.FillRandomRange(buffer, offset, count);
 			}
 		}
 		public static int GenerateNonNegativeInt() {
