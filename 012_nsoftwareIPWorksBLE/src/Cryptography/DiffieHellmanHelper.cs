@@ -182,6 +182,7 @@ namespace nsoftware.IPWorksBLE.Cryptography
             IntPtr phDerivedSecondaryKeyBuffer = IntPtr.Zero;
 
             NativeCrypt.vT[] buffers = new NativeCrypt.vT[3];
+            GCHandle buffersHandle = default(GCHandle);
             byte[] bobKeyMaterial = null;
 
             int err = NativeCrypt.k(out phAlgorithm, NativeCrypt.avh, null, 0);
@@ -341,8 +342,9 @@ namespace nsoftware.IPWorksBLE.Cryptography
 
                     // The derivation parameters are a buffer of buffers.
                     paramList.v = buffers.Length;
-                    // This takes the address of the managed array without pinning it. The address
-                    // is expected to stay valid through both derive calls below.
+                    // The managed array is pinned so its address stays valid through both derive
+                    // calls below.
+                    buffersHandle = GCHandle.Alloc(buffers, GCHandleType.Pinned);
                     paramList.G = Marshal.UnsafeAddrOfPinnedArrayElement(buffers, 0);
                     paramList.h = 0;
                 }
@@ -400,6 +402,10 @@ namespace nsoftware.IPWorksBLE.Cryptography
                 if (phDerivedKeyBuffer != IntPtr.Zero)
                 {
                     Marshal.FreeHGlobal(phDerivedKeyBuffer);
+                }
+                if (buffersHandle.IsAllocated)
+                {
+                    buffersHandle.Free();
                 }
                 if (phAgreedSecret != IntPtr.Zero)
                 {
