@@ -119,6 +119,12 @@ namespace nsoftware.IPWorksBLE.Cryptography
         internal bool CreateNewFile()
         {
             if (fInfo == null && fEx != null) throw fEx; // no valid file path for this instance
+            if (fInfo == null && fLongPathInfo != null)
+            {
+                if (fLongPathInfo.Exists) return false;
+                using (System.IO.Stream s = fLongPathInfo.Open("rw")) { }
+                return true; // File created.
+            }
             if (fInfo.Exists) return false;
 
             try
@@ -241,7 +247,7 @@ namespace nsoftware.IPWorksBLE.Cryptography
             }
             else
             {
-                for (int i = (iStart + iCount) - 1; (i >= 0) && (i < iList.Count); --i)
+                for (int i = (iStart + iCount) - 1; (i >= iStart) && (i >= 0) && (i < iList.Count); --i)
                     iList.RemoveAt(i);
             }
         }
