@@ -78,9 +78,13 @@ internal sealed class FragmentingChannel : TcpConnection2 {
     }
     buf.Append(b);
     int len = DataUtil.BytesToInt(buf.GetBytes(), 0, 4);
-    if (buf.Length() >= (len)) {
-      context.OnDataReceived(buf.GetBytesFrom(4), s, i);
+    while (buf.Length() >= (len + 4)) {
+      byte[] data = new byte[len];
+      Array.Copy(buf.GetBytes(), 4, data, 0, len);
+      context.OnDataReceived(data, s, i);
       buf.Remove(0, len + 4);
+      if (buf.Length() < 4) break;
+      len = DataUtil.BytesToInt(buf.GetBytes(), 0, 4);
     }
   }
 
