@@ -66,12 +66,12 @@ namespace nsoftware.IPWorksBLE.Cryptography {
             return DataUtil.JJ(input, matchEnd);
         }
         /// <summary>
-        /// Requires at least one match, because the do-while appends a replacement before testing.
+        /// Skips the do-while when there is no match, because it appends a replacement before testing.
         /// Example: input "a1b2c" with matches "1" and "2" writes "a", R, "b", R, "c".
         /// </summary>
         public void ReplaceAll(JsonWriter writer, string replacement) {
             Reset();
-            do {
+            if (hasMatch) do {
                 writer.IX(GetTextBeforeMatch());
                 AppendReplacement(writer, replacement);
             }
