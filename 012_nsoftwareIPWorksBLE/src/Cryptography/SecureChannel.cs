@@ -331,10 +331,9 @@ namespace nsoftware.IPWorksBLE.Cryptography {
                         }
                         recordSink.nX(sendBuffer, 0, encryptedLength, 1, chunk);
                         // Mode 2 passes a copy of the plaintext to the sink once per chunk. The
-                        // array is sized to the remaining count but only the chunk is filled. Mode
-                        // 3 passes a null marker.
+                        // array is sized to the chunk. Mode 3 passes a null marker.
                         if (mode == 2) {
-                            byte[] plain = new byte[count];
+                            byte[] plain = new byte[chunk];
                             System.Array.Copy(buffer, offset, plain, 0, chunk);
                             recordSink.WX(plain);
                         } else if (mode == 3) {
@@ -534,7 +533,7 @@ namespace nsoftware.IPWorksBLE.Cryptography {
                             // A configured CA file can rescue a chain the system store rejected.
                             // The first chain certificate is the leaf and the rest are passed as
                             // intermediates. Success resets status to 0.
-                            if (status != 0 && !DataUtil.hZ(caFile)) {
+                            if (status != 0 && status != 1359 && !DataUtil.hZ(caFile)) {
                                 string[] trustedChain = CertUtil.vn(chain);
                                 Certificate trustedSubject = new Certificate(7, trustedChain[0], "", "*");
                                 ObjectList intermediates = new ObjectList();
