@@ -375,7 +375,7 @@ namespace nsoftware.IPWorksBLE.Cryptography {
 		public bool GetIsDebug() {
 			lock(crr) {
 				if (l()) {
-					return ((int) ckb.GetSocketOption(SocketOptionLevel.Tcp
+					return ((int) ckb.GetSocketOption(SocketOptionLevel.Socket
 					                                  , SocketOptionName.OutOfBandInline) != 0);
 				}
 				return false;
@@ -920,8 +920,8 @@ namespace nsoftware.IPWorksBLE.Cryptography {
 							j();
 						}
 						catch (BleException ex) {
-							// Error 303 with a record file that does not exist yet fails the
-							// connection through t and p instead of propagating the error.
+							// A failed handshake step, error 303 with a record file that does not
+							// exist yet or any other, fails the connection through t and p.
 							if (ex.ErrorCode() == 303 && cka.GetRecordToFile().Length > 0 && !(File.Exists(cka.GetRecordToFile()))) {
 								try {
 									p();
@@ -931,7 +931,12 @@ namespace nsoftware.IPWorksBLE.Cryptography {
 								return;
 							}
 							else {
-								throw ex;
+								try {
+									p();
+								}
+								catch { }
+								t(ex);
+								return;
 							}
 						}
 
