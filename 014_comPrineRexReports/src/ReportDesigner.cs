@@ -1203,7 +1203,7 @@ namespace com.PrineRex.Reports
 		{
 			int update = listBoxReportItems.SelectedIndex;
 			// The last element cannot move further down.
-			if(update < listBoxReportItems.Items.Count-1)
+			if(update >= 0 && update < listBoxReportItems.Items.Count-1)
 			{
 				this.UpdateEdit();
 				_reportfile.MoveItemDown(update);
