@@ -188,6 +188,8 @@ namespace com.PrineRex.Reports {
 			} catch(Exception err) {
 				_logger.Add("Error loading templates", err, com.PrineRex.Utilities.ErrorLogger.ErrorType.Unknown, "OpenTemplate");
 				System.Windows.Forms.MessageBox.Show("There was an error loading your report.", "Error", System.Windows.Forms.MessageBoxButtons.OK,System.Windows.Forms.MessageBoxIcon.Exclamation);
+				DialogResult = DialogResult.Cancel;
+				return;
 			}
 			DialogResult = DialogResult.Yes;
 		}
