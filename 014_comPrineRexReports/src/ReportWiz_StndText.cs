@@ -413,7 +413,7 @@ namespace com.PrineRex.Reports
 					return;
 			}
 				
-			string mess = GetSelection(false);
+			string mess = GetSelection(_inplaceedit >= 0);
 			if(mess.Length ==0)
 			{
 				try
@@ -571,7 +571,17 @@ namespace com.PrineRex.Reports
 					if(!path.EndsWith("\\"))
 						path += "\\";
 					path += name;
-					Directory.CreateDirectory(path);
+					try
+					{
+						Directory.CreateDirectory(path);
+					}
+					catch(Exception ex)
+					{
+						System.Windows.Forms.MessageBox.Show("The category could not be created: " + ex.Message, "Error", 
+							System.Windows.Forms.MessageBoxButtons.OK,
+							System.Windows.Forms.MessageBoxIcon.Warning);
+						return;
+					}
 					Populate();
 				}
 			}
