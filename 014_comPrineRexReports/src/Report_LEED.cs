@@ -329,7 +329,7 @@ namespace com.PrineRex.Reports
                         }
 
                     }
-                    if((val_timsco + 0.02*val_timsco)>=co)
+                    if((val_timsco <= co) && ((val_timsco + 0.02*val_timsco)>=co))
                     {
                         inconcltext += "CO is within 2%. ";
                     }
@@ -360,7 +360,7 @@ namespace com.PrineRex.Reports
                         dr1[4] = "Exceeds Target";
                         checkok = false;
                     }
-                    if((val_timso3 + 0.02*val_timso3) >= o3)
+                    if((val_timso3 <= o3) && ((val_timso3 + 0.02*val_timso3) >= o3))
                     {
                         inconcltext += "O3 is within 2%. ";
                     }
@@ -391,7 +391,7 @@ namespace com.PrineRex.Reports
                         dr1[4] = "Exceeds Target";
                         checkok = false;
                     }
-                    if((val_timspm10 + 0.02*val_timspm10)>=pm10)
+                    if((val_timspm10 <= pm10) && ((val_timspm10 + 0.02*val_timspm10)>=pm10))
                     {
                         inconcltext += "PM10 is within 2%. ";
                     }
@@ -420,7 +420,7 @@ namespace com.PrineRex.Reports
                         dr1[4] = "Exceeds Target";
                         checkok = false;
                     }
-                    if((val_timspm25 + 0.02*val_timspm25)>=pm25)
+                    if((val_timspm25 <= pm25) && ((val_timspm25 + 0.02*val_timspm25)>=pm25))
                     {
                         inconcltext += "PM2.5 is within 2%. ";
                     }
@@ -451,7 +451,7 @@ namespace com.PrineRex.Reports
                         dr1[4] = "Exceeds Target";
                         checkok = false;
                     }
-                    if((val_timshcho + 0.02*val_timshcho > hcho))
+                    if((val_timshcho <= hcho) && (val_timshcho + 0.02*val_timshcho > hcho))
                     {
                         inconcltext += "HCHO is within 2%. ";
                     }
