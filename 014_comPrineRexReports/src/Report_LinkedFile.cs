@@ -43,6 +43,7 @@ namespace com.PrineRex.Reports
 		public void Load(FileStream fs)
 		{
 			BinaryFormatter bf = new BinaryFormatter();
+			bf.Binder = new ReportDataBinder();
 			_storage = (Report_LinkedFile_Storage)(bf).Deserialize(fs);
               
 		}
