@@ -100,6 +100,7 @@ namespace com.PrineRex.Reports
 		public void Load(FileStream fs)
 		{
 			BinaryFormatter bf = new BinaryFormatter();
+			bf.Binder = new ReportDataBinder();
 			_storage = (Report_Locations_Storage)(bf).Deserialize(fs);
               
 		}
