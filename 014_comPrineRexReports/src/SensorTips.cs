@@ -253,8 +253,7 @@ namespace com.PrineRex.Reports
         {
             try
             {
-                // V2 deletes root files starting with the category name, so a category whose name
-                // is a prefix of another also loses those tips.
+                // V2 deletes root files named by the category, a space and a parameter.
                 if(_sensortipversion == SensorTipVersion.V1)
                 {
                     Directory.Delete(_startpath + category, true); //recursive, because the category directory could contain subdirectories
@@ -262,9 +261,18 @@ namespace com.PrineRex.Reports
                 }
                 else
                 {
-                    string[] ff = Directory.GetFiles(_startpath, category + "*" + _tipextension);
+                    string[] ff = Directory.GetFiles(_startpath, category + " *" + _tipextension);
+                    string[] cats = _v2tips.GetCategories();
                     for (int i = 0; i < ff.Length; i++)
                     {
+                        // A tip of a longer category that starts with this name and a space stays.
+                        bool longer = false;
+                        if (cats != null)
+                            foreach (string c in cats)
+                                if (c.Length > category.Length && Path.GetFileName(ff[i]).StartsWith(c + " ", StringComparison.OrdinalIgnoreCase))
+                                    longer = true;
+                        if (longer)
+                            continue;
                         FileInfo uncat = new FileInfo(ff[i]);
                         uncat.Delete();                        
                     }
