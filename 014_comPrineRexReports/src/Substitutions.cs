@@ -262,7 +262,7 @@ namespace com.PrineRex.Reports
                         // Remove the substitution from the text
                         text = text.Remove(startpos, subname.Length + 4);
 
-                        String item = subname.ToUpper();
+                        String item = subname.ToUpper().Trim();
                         String strvalue = _oldvalues.Get(item);
 
                         if (strvalue != null)
