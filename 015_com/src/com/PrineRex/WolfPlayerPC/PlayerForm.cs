@@ -116,10 +116,11 @@ namespace com.PrineRex.WolfPlayerPC
         /// </summary>
         private void PlayerForm_FormClosing(object sender, FormClosingEventArgs e)
         {
-            _registy.WriteRegistryItem("XPOS", Location.X);
-            _registy.WriteRegistryItem("YPOS", Location.Y);
-            _registy.WriteRegistryItem("XSZ", Size.Width);
-            _registy.WriteRegistryItem("YSZ", Size.Height);
+            Rectangle bounds = WindowState == FormWindowState.Minimized ? RestoreBounds : Bounds;
+            _registy.WriteRegistryItem("XPOS", bounds.X);
+            _registy.WriteRegistryItem("YPOS", bounds.Y);
+            _registy.WriteRegistryItem("XSZ", bounds.Width);
+            _registy.WriteRegistryItem("YSZ", bounds.Height);
         }
 
         private void stopToolStripMenuItem_Click(object sender, EventArgs e)
