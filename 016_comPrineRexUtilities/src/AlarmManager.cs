@@ -65,6 +65,8 @@ namespace com.PrineRex.Utilities
 							// AlarmChannel.None.
 							for (int i=0;i<4;i++)
 							{
+								if (i != type)
+									continue;
 								AlarmDetails det = new AlarmDetails();
 								det.Sensor = sensor;
 								det.Unit = unit;
