@@ -205,15 +205,15 @@ namespace com.PrineRex.Utilities
 							FileInfo check = (FileInfo) backup[i];
 							string checkname = Path.GetFileName(check.FullName.ToLower());
 							string imname = Path.GetFileName(im.FullName.ToLower());
-							// File names are compared without case; a matching time or a matching
-							// length alone is enough to skip the copy.
+							// File names are compared without case; a matching time and a matching
+							// length together are needed to skip the copy.
 							if (checkname.CompareTo(imname)==0)
 							{
 								bool boolok = false;
 								if (check.LastWriteTime == im.LastWriteTime)
 									boolok = true;
-								if (check.Length == im.Length)
-									boolok = true;
+								if (check.Length != im.Length)
+									boolok = false;
 
 								if (boolok)
 								{
