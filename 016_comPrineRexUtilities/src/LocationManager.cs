@@ -259,9 +259,8 @@ namespace com.PrineRex.Utilities
                 string[] files = StringRelated.MergeArrays(StringRelated.MergeArrays(files1, files2, false), files3, true);
                 foreach (string ss in files)
                 {
-                    // Replace acts on the whole path, so if the old name also appears in a folder
-                    // name, that part changes too and the move target moves with it.
-                    string newstring = ss.Replace(name, newpartialname);
+                    // Only the leading name part of the file name changes; the folder stays as it is.
+                    string newstring = Path.Combine(Path.GetDirectoryName(ss), newpartialname + Path.GetFileName(ss).Substring(name.Length));
                     File.Move(ss, newstring);
                 }
                 return folder + newpartialname + ".loc";
