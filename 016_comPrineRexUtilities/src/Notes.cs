@@ -444,17 +444,15 @@ namespace com.PrineRex.FileLocation
           
             if (Notes.NoteType.Photos == n)
             {
-                // The Find* helpers can return null, and .Length then throws here; HasType does
-                // not catch that.
                 string[] ps = FindPhotoNotes();
-                if (ps.Length > 0) ret = true;
+                if (ps != null && ps.Length > 0) ret = true;
                 return ret;
             }
             
             if (Notes.NoteType.Videos == n)
             {
                 string[] vs = FindVideoNotes();
-                if (vs.Length > 0) ret = true;
+                if (vs != null && vs.Length > 0) ret = true;
                 return ret;
             }
             
@@ -468,28 +466,28 @@ namespace com.PrineRex.FileLocation
             if (Notes.NoteType.Report == n)
             {
                 string[] rs = FindReportNotes();
-                if (rs.Length > 0) ret = true;
+                if (rs != null && rs.Length > 0) ret = true;
                 return ret;
             }
             
             if (Notes.NoteType.XMLForm == n)
             {
                 string[] rs = FindXMLFormNotes();
-                if (rs.Length > 0) ret = true;
+                if (rs != null && rs.Length > 0) ret = true;
                 return ret;
             }
 
             if (Notes.NoteType.HTML == n)
             {
                 string[] hs = FindResultsNotes();
-                if (hs.Length > 0) ret = true;
+                if (hs != null && hs.Length > 0) ret = true;
                 return ret;
             }
 
             if (Notes.NoteType.User == n)
             {
                 string[] us = FindUserNotes();
-                if (us.Length > 0) ret = true;
+                if (us != null && us.Length > 0) ret = true;
                 return ret;
             }
            
