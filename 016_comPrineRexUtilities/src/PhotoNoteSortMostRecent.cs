@@ -29,6 +29,12 @@ namespace com.PrineRex.Utilities
             try
             {
                 numx = Notes.GetPhotoNumber(notex);
+            }
+            catch
+            {
+            }
+            try
+            {
                 numy = Notes.GetPhotoNumber(notey);
             }
             catch
