@@ -16,7 +16,7 @@ namespace com.PrineRex.Utilities
 
         public static double GetRegistryDouble(string key, string name, double def)
         {
-            string d = (string)GetRegistryItem(key, name, "");
+            string d = Convert.ToString(GetRegistryItem(key, name, ""));
 
             double ret;
             if (d.Length > 0)
