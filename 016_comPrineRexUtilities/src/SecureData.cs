@@ -36,7 +36,8 @@ namespace com.PrineRex.Utilities
             // Create a rijandael object, with padd and password
             byte[] buffer = new byte[0x10];
 
-            Encoding.UTF8.GetBytes(password + password + password, 0, 16, buffer, 0);
+            byte[] passwordBytes = Encoding.UTF8.GetBytes(password + password + password);
+            Buffer.BlockCopy(passwordBytes, 0, buffer, 0, Math.Min(passwordBytes.Length, buffer.Length));
 
 			RijndaelManaged objectA = new RijndaelManaged();
             objectA.Padding = paddingMode;
@@ -57,7 +58,8 @@ namespace com.PrineRex.Utilities
         {
             // Create a rijandael object, with paddin and password
             byte[] buffer = new byte[0x10];
-            Encoding.UTF8.GetBytes(password + password + password, 0, 16, buffer, 0);
+            byte[] passwordBytes = Encoding.UTF8.GetBytes(password + password + password);
+            Buffer.BlockCopy(passwordBytes, 0, buffer, 0, Math.Min(passwordBytes.Length, buffer.Length));
 
             RijndaelManaged objectA = new RijndaelManaged();
             objectA.Padding = paddingMode;
