@@ -24,7 +24,7 @@ namespace com.PrineRex.Utilities
             {
                 string decdata = "";
                 // A path containing ".xml" after its first character is treated as plaintext: it
-                // is loaded, deleted and rewritten encrypted beside it with the .sxm extension.
+                // is loaded, rewritten encrypted beside it with the .sxm extension, then deleted.
                 if (file.IndexOf(".xml") > 0)
                 {
                     //data converted or created with garrelio currently so just convert it
@@ -34,9 +34,11 @@ namespace com.PrineRex.Utilities
                     FileInfo fi = new FileInfo(file);
                     // The read-only flag is cleared first so that Delete does not fail on a
                     // read-only file.
-                    fi.Attributes = FileAttributes.Normal;//remove read only
-                    fi.Delete();
-                    Encrypt(DirectoryRelated.RemoveExt(file) + ".sxm", xd);//change extension
+                    if (Encrypt(DirectoryRelated.RemoveExt(file) + ".sxm", xd))//change extension
+                    {
+                        fi.Attributes = FileAttributes.Normal;//remove read only
+                        fi.Delete();
+                    }
                     return xd;
                 }
 
@@ -83,8 +85,7 @@ namespace com.PrineRex.Utilities
             {
                 // Encrypts the whole document text; a failure to encrypt or write returns false.
                 string encdata = SecureData.EncryptData(doc.OuterXml, _enc1);
-                FileRelated.WriteTextFile(file, encdata, false);
-                return true;
+                return FileRelated.WriteTextFile(file, encdata, false);
             }
             catch
             {
