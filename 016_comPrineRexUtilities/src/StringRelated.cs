@@ -391,9 +391,9 @@ namespace com.PrineRex.Utilities
             string mins = "";
             string hours = "";
             
-            // Below one minute within the hour, only seconds are shown. Above that, seconds are
-            // dropped, and so is a whole hour with 0 minutes (1:00:30 shows "30 sec").
-            if (span.Minutes <= 0)
+            // Below one minute, only seconds are shown. Above that, seconds are
+            // dropped, and so are 0 minutes within an hour (1:00:30 shows "1 hr").
+            if (span.Minutes <= 0 && span.Hours <= 0)
             {
                 result = span.Seconds.ToString() + " sec";
                 if (span.Seconds > 1)
@@ -404,6 +404,8 @@ namespace com.PrineRex.Utilities
             mins = span.Minutes + " min";
             if (span.Minutes > 1)
                 mins += "s";
+            if (span.Minutes == 0)
+                mins = "";
             hours = span.Hours + " hr";
             if (span.Hours > 1)
                 hours += "s";
