@@ -83,9 +83,9 @@ namespace com.PrineRex.Utilities
                             {
                                 _eventtypes.Add(SystemEvent.SystemEventTypes.CriticalBattery, dt);
                             }
-                            // This looks for "MEMORYCRITICAL", while LogSystemEvent writes
-                            // "MemoryOverflow".
-                            if ((line.ToUpper().IndexOf("MEMORYCRITICAL") >= 0) && (_eventtypes.Contains(SystemEvent.SystemEventTypes.MemoryOverflow) == false))
+                            // This looks for "MEMORYOVERFLOW", matching the "MemoryOverflow"
+                            // entry that LogSystemEvent writes.
+                            if ((line.ToUpper().IndexOf("MEMORYOVERFLOW") >= 0) && (_eventtypes.Contains(SystemEvent.SystemEventTypes.MemoryOverflow) == false))
                             {
                                 _eventtypes.Add(SystemEvent.SystemEventTypes.MemoryOverflow, dt);
                             }
