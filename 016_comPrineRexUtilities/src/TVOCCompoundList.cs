@@ -181,8 +181,9 @@ namespace com.PrineRex.Utilities
                     FileInfo fi = new FileInfo(vocxml);
                     // The old file is deleted first because OpenWrite does not truncate, and a
                     // shorter document would keep stale bytes at the end.
-                    if (fi.Exists) fi.Delete();
+                    if (vocs != null && fi.Exists) fi.Delete();
 
+                    if (vocs != null)
                     try
                     {
                         Stream outstream = File.OpenWrite(vocxml);
