@@ -137,8 +137,13 @@ namespace com.PrineRex.Utilities
 					_names.Add(rname);
 
 				}
-				// This needs the Menu constructor; with the MenuStrip constructor _themenu is
-				// null, this line throws, and the error is swallowed.
+				// With the MenuStrip constructor _themenu is null, and the strip is updated
+				// instead.
+				if (_themenu == null)
+				{
+					UpdateStripView();
+					return;
+				}
 				MenuItem view = FindMenu("View", _themenu.MenuItems);
 				view.MenuItems.Clear();
 
@@ -172,6 +177,39 @@ namespace com.PrineRex.Utilities
 			}
 
 		}
+
+        private void UpdateStripView()
+        {
+            ToolStripMenuItem view = FindStripMenu("View", _themenustrip.Items);
+            view.DropDownItems.Clear();
+            ToolStripMenuItem viewall = new ToolStripMenuItem("View All");
+            viewall.Click += new EventHandler(_viewallhandler.Invoke);
+            view.DropDownItems.Add(viewall);
+            view.DropDownItems.Add(new ToolStripSeparator());
+            for (int i = 0; i < _names.Count; i++)
+            {
+                ToolStripMenuItem m = new ToolStripMenuItem((string)_names[i]);
+                m.Checked = Boolean.Parse((string)_enabled[i]);
+                m.Click += new EventHandler(_viewreadinghandler.Invoke);
+                view.DropDownItems.Add(m);
+            }
+        }
+
+        private ToolStripMenuItem FindStripMenu(string search, ToolStripItemCollection items)
+        {
+            foreach (ToolStripItem t in items)
+            {
+                ToolStripMenuItem m = t as ToolStripMenuItem;
+                if (m == null)
+                    continue;
+                if (m.Text.ToLower().StartsWith(search.ToLower()))
+                    return m;
+                ToolStripMenuItem ans = FindStripMenu(search, m.DropDownItems);
+                if (ans != null)
+                    return ans;
+            }
+            return null;
+        }
 
         public void CustomizeMenus(string xml)
         {
@@ -270,6 +308,8 @@ namespace com.PrineRex.Utilities
                 // The backup name assumes the name ends in ".txt"; without it Replace changes
                 // nothing and the move onto the same name fails.
                 string bkpath = _filename.Replace(".txt", "_bk.txt");
+                if (bkpath != _filename && File.Exists(bkpath))
+                    File.Delete(bkpath);
                 File.Move(_filename, bkpath);
             }
             catch
@@ -281,8 +321,7 @@ namespace com.PrineRex.Utilities
             try
             {
                 FileInfo f = new FileInfo(_filename);
-                // At more than 20000 bytes the log is moved aside; the move fails if an earlier
-                // backup exists, and the catch in CleanUp then lets the log keep growing.
+                // At more than 20000 bytes the log is moved aside, replacing any earlier backup.
                 if (f.Length > 20000)
                     CleanUp();
              }
@@ -724,7 +763,7 @@ namespace com.PrineRex.Utilities
             DriveInfo[] allDrives = DriveInfo.GetDrives();
             foreach (DriveInfo d in allDrives)
             {
-                if (d.DriveType == DriveType.Removable)
+                if (d.DriveType == DriveType.Removable && d.IsReady)
                 {
                     Find(d.RootDirectory, ref photolist, mode);
                 }
