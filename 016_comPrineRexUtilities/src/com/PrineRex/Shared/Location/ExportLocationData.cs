@@ -96,7 +96,7 @@ namespace com.PrineRex.Shared.Location
                     {
                         CalibrationInfo ci = new CalibrationInfo(p);
                         string report = ci.ExportFullCalibrationReport(false);
-                        if (report == null || report.Length > 0)
+                        if (report != null && report.Length > 0)
                         {
                             string destfile = destnamenoext + "_Calibration.txt";
 
