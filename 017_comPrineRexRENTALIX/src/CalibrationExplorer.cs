@@ -64,7 +64,7 @@ namespace com.PrineRex.RENTALIX
         #endregion
         /// <summary>
         /// Keeps a 5 pixel margin. For example, a client area of 600x400 gives a 590x390 panel, a
-        /// list and text width of 570, and a text height of 360.
+        /// list and text width of 570, and a text height of 319 below the text box's top of 66.
         /// </summary>
         public void LayoutSize()
         {
@@ -80,7 +80,7 @@ namespace com.PrineRex.RENTALIX
            
             this.textBox1.Width=actualwid;
 
-            int hitfortext = sz.Height - 30;
+            int hitfortext = sz.Height - this.textBox1.Top - margin;
             this.textBox1.Height= hitfortext;
 
         }
