@@ -470,6 +470,7 @@ namespace com.PrineRex.RENTALIX {
                     } else {
                         // List positions are passed unchanged. With startcolumn 1, position i is
                         // table column i + 1.
+                        _primaryaxes = -1;
                         int[] secondaryaxes = GetSelectedAxes();
                         System.Data.DataTable subtable = DataRelated.SubDataTime(_datatable, secondaryaxes);
 
@@ -488,6 +489,7 @@ namespace com.PrineRex.RENTALIX {
                         System.Windows.Forms.MessageBox.Show("You must select a single parameter to produce a Bar Graph. Please correct the problem and try again.", "Error", MessageBoxButtons.OK, MessageBoxIcon.Stop);
                         return;
                     } else {
+                        _primaryaxes = -1;
                         int[] secondaryaxes = GetSelectedAxes();
                         int p1 = 0;
                         // The bar list starts at table column 2, so list position n is table
