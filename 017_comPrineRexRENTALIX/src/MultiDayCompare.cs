@@ -349,10 +349,9 @@ namespace com.PrineRex.RENTALIX
 			ts = new TimeSpan(0, minutes, 0);
 			DateTime endtime = _combostarttime + ts;
 
-			// Only the time of day is compared, so a range that crosses midnight is rejected even
-			// when the end index is larger. For example, 10:00 PM (index 60) to 01:00 AM (index
-			// 72) fails this check.
-			if (endtime.TimeOfDay <= starttime.TimeOfDay)
+			// Only equal times are refused. An end earlier in the day than the start crosses
+			// midnight; for example, 10:00 PM (index 60) to 01:00 AM (index 72).
+			if (endtime.TimeOfDay == starttime.TimeOfDay)
 			{
 				MessageBox.Show("The end time must occur after the start time.", "Error", MessageBoxButtons.OK, MessageBoxIcon.Hand);
 				return;
