@@ -57,6 +57,7 @@ namespace com.PrineRex.RENTALIX
 
                 linkLabel1.Visible = false;
                 linkLabel2.Visible = false;
+                linkLabel3.Visible = false;
 
                 int cnt = 0;
 
