@@ -35,6 +35,14 @@ namespace com.PrineRex.RENTALIX
         /// </summary>
         public void ClearNotes()
         {
+            for (int i = this.Controls.Count - 1; i >= 0; i--)
+            {
+                Control c = this.Controls[i];
+                if (c != linkLabelNoteManager && c != linkLabelSiteNotes && c != linkLabelPhotoReview)
+                {
+                    c.Dispose();
+                }
+            }
             this.Controls.Clear();
             _xpos = 3;
             _ypos = 3;
