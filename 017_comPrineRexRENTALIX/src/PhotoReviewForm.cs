@@ -146,6 +146,7 @@ namespace com.PrineRex.RENTALIX
             {
                 Button b = new Button();
                 b.Name = "PBBACK";
+                b.ImageList = this.imageList1;
                 b.ImageIndex = 0;
                 b.Size = new Size(32, 32);
                 b.Location = new Point(4, this.panelWolfDialog.Height - 32 - ydistance);
@@ -159,6 +160,7 @@ namespace com.PrineRex.RENTALIX
                 Button b = new Button();
                 b.Name = "PBNEXT";
                 b.BackColor = this.panelWolfDialog.BackColor;
+                b.ImageList = this.imageList1;
                 b.ImageIndex = 1;
                 b.Size = new Size(32, 32);
                 b.Location = new Point(this.panelWolfDialog.Width - 32 - xdistance, this.panelWolfDialog.Height - 32 - ydistance);
