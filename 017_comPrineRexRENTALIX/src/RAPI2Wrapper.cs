@@ -117,6 +117,8 @@ namespace com.PrineRex.RENTALIX
                             // \Storage\GarreLio, are searched; deeper or top-level matches are
                             // skipped.
                             String[] dirs = RemoteDirectory.GetDirectories(dev, s1);
+                            if (dirs == null)
+                                continue;
                             foreach (String s2 in dirs)
                             { 
                                 if (s2.ToLower().CompareTo("garrelio") == 0)
