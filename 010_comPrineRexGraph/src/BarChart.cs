@@ -723,10 +723,17 @@ namespace com.PrineRex.Graph
 					return;
 			}
 			string path = _notes.NextGraphNote();
-			chart1.Export(FileFormat.Bmp,path);
-			// The export counts as saved, so closing does not prompt again unless annotations
-			// exist.
-			_dirty = false;
+			try
+			{
+				chart1.Export(FileFormat.Bmp,path);
+				// The export counts as saved, so closing does not prompt again unless annotations
+				// exist.
+				_dirty = false;
+			}
+			catch(Exception ex)
+			{
+				_errorlogger.Add("Unable to Save Graph Note",ex,ErrorLogger.ErrorType.Major,"Bar:SaveNote");
+			}
 		}
 
 		#region IWSPCForm Members
