@@ -822,9 +822,16 @@ namespace com.PrineRex.Graph
 				}
 			}
 			string fname = _notes.NextGraphNote();
-			chart1.Export(SoftwareFX.ChartFX.Wrapper.FileFormat.Bitmap,fname);
-			// The chart has been saved, so closing will not prompt again.
-			_dirty = false;
+			try
+			{
+				chart1.Export(SoftwareFX.ChartFX.Wrapper.FileFormat.Bitmap,fname);
+				// The chart has been saved, so closing will not prompt again.
+				_dirty = false;
+			}
+			catch (Exception ea)
+			{
+				_errorlogger.Add("Unable to Save Graph Note",ea,ErrorLogger.ErrorType.Critical,"Strip:SaveNote");
+			}
 		}
 
 		public void IgnoreChanges()
