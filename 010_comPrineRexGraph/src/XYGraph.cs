@@ -1077,10 +1077,17 @@ namespace com.PrineRex.Graph
 					return;
 			}
 			string name = this._notes.NextGraphNote();
-			this.chart1.Export( FileFormat.GWX, name );
-			// Only a successful export reaches this point, so the graph counts as unchanged
-			// afterwards.
-			_dirty = false;
+			try
+			{
+				this.chart1.Export( FileFormat.GWX, name );
+				// Only a successful export reaches this point, so the graph counts as unchanged
+				// afterwards.
+				_dirty = false;
+			}
+			catch( Exception x )
+			{
+				_errorlogger.Add("Unable to Save Graph Note", x, ErrorLogger.ErrorType.Exception, "XY:SaveNote" );
+			}
 		}
 
 		private void CheckDirty()
