@@ -293,7 +293,7 @@ namespace nsoftware.IPWorksBLE {
     public object Clone() {
       global::nsoftware.IPWorksBLE.Cryptography.ObjectList clone = new global::nsoftware.IPWorksBLE.Cryptography.ObjectList();
       for (int i = 0; i < this.Count; i++) {
-        clone.Add(this[i].Clone());
+        clone.Add(UnwrapHelper(this[i].Clone()));
       }
       return new DescriptorList(clone, readOnly);
     }
