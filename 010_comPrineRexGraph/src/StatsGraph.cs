@@ -256,7 +256,12 @@ namespace com.PrineRex.Graph {
                 // offered as a bitmap file.
                 if (_notes != null) {
                     if (System.Windows.Forms.MessageBox.Show("You have modified the graph, would you like to save it as a Graph Note?", "Save to Graph Note", System.Windows.Forms.MessageBoxButtons.YesNo, System.Windows.Forms.MessageBoxIcon.Question, System.Windows.Forms.MessageBoxDefaultButton.Button1) == DialogResult.Yes) {
-                        SaveGraphNote();
+                        try {
+                            SaveGraphNote();
+                        }
+                        catch (Exception ex) {
+                            _errorlogger.Add("Unable to Save Graph Note", ex, ErrorLogger.ErrorType.Low, "STAT:SaveNote");
+                        }
                     }
                 }
                 else {
