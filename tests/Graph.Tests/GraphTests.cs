@@ -88,13 +88,13 @@ namespace Graph.Tests
             throw new ArgumentException(text);
         }
 
-        /// <summary>Runs act on the dialog of type T once it is open.</summary>
-        static void OnDialog<T>(Action<T> act) where T : Form
+        /// <summary>Runs act on the dialog of type T (the one which picks, if given) once it is open.</summary>
+        static void OnDialog<T>(Action<T> act, Func<T, bool> which = null) where T : Form
         {
             EventHandler h = null;
             h = delegate
             {
-                T dlg = Application.OpenForms.OfType<T>().FirstOrDefault(x => x.Visible);
+                T dlg = Application.OpenForms.OfType<T>().FirstOrDefault(x => x.Visible && (which == null || which(x)));
                 if (dlg == null) return;
                 Application.Idle -= h;
                 act(dlg);
@@ -192,6 +192,26 @@ namespace Graph.Tests
                 AutoAxisStandards read = new AutoAxisStandards(AutoAxisStandards.CreatePath("Office"));
                 Assert.Equal(new[] { "Carbon Dioxide ppm" }, read.Names);
                 Assert.Equal(1200, read.Maximums[0]);
+            }
+        }
+
+        [Fact]
+        public void DeletedAlarmLineIsSavedWhenTheEditorCloses()
+        {
+            using (TempDir d = new TempDir())
+            {
+                UseFolder(d);
+                SaveOfficeAlarmSet();
+                EditAlarm f = new EditAlarm(null);
+                f.Show();
+                C1.Win.C1FlexGrid.C1FlexGrid grid = (C1.Win.C1FlexGrid.C1FlexGrid)f.Controls.Find("c1FlexGridAlarms", true)[0];
+                grid.Select(1, 0);
+                Click(f, "buttonDelete");
+                // Yes to "save changes to 'Office'?" on closing.
+                OnDialog<Form>(m => m.Controls.OfType<Button>().First().PerformClick(), m => m.GetType().Name == "MessageBoxForm");
+                f.Close();
+                AutoAxisStandards read = new AutoAxisStandards(AutoAxisStandards.CreatePath("Office"));
+                Assert.Empty(read.Names);
             }
         }
 
