@@ -25,6 +25,7 @@ namespace com.PrineRex.Reports
         public void Load(System.IO.FileStream fs)
         {
             BinaryFormatter bf = new BinaryFormatter();
+            bf.Binder = new ReportDataBinder();
             _storage = (Report_LEED_Storage)bf.Deserialize( fs );
         }
 
