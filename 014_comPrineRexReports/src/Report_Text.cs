@@ -157,6 +157,7 @@ namespace com.PrineRex.Reports
 		public void Load(System.IO.FileStream fs)
 		{
 			BinaryFormatter bf = new BinaryFormatter();
+			bf.Binder = new ReportDataBinder();
 			this._storage = (Report_Text_Storage)bf.Deserialize( fs );
 		}
 
