@@ -61,6 +61,7 @@ public IReportData Storage
         {
 
             BinaryFormatter f = new BinaryFormatter();
+            f.Binder = new ReportDataBinder();
             _storage = (Report_WELL_Storage)f.Deserialize(fs);
         }
 
