@@ -384,5 +384,49 @@ namespace Reports.Tests
                 Assert.DoesNotContain("ERROR!", rtf);
             }
         }
+
+        [Fact]
+        public void LeedSummaryCallsNoValueFarAboveItsTargetWithinTwoPercent()
+        {
+            using (ReportTestData d = new ReportTestData())
+            {
+                // ozone (sensor 72, ppm) at 0.5, far above its 0.075 ppm target
+                string rows = "";
+                for (int i = 0; i < 5; i++) rows += "<r e=\"" + (i * 60) + "\">0.5</r>";
+                string loc = d.File("Office.loc");
+                File.WriteAllText(loc, "<location name=\"Office\" site=\"Site\"><header startdatetime=\"2024-01-15 10:00:00\" deviceid=\"D1\" pid=\"P1\"><columns>" +
+                    "<column label=\"O3\" unit=\"4\" sensor=\"72\" dec=\"3\" width=\"6\"/></columns></header><data>" + rows + "</data></location>");
+                OpenWordInterface doc = ReportTestData.DocumentBehindLicence(new ErrorLogger(false));
+                doc.StartNewDocument(null);
+                System.Data.DataTable outdoor = null;
+                int numpoints;
+                new Report_LEED().RenderLocationTable(loc, ref outdoor, doc, false, out numpoints);
+                doc.Complete();
+                Assert.True(doc.Save(d.File("Leed.rtf"), OutputType.Rtf));
+                doc.Close();
+
+                string rtf = File.ReadAllText(d.File("Leed.rtf"));
+                Assert.Contains("Exceeds Target", rtf);
+                Assert.DoesNotContain("within 2%", rtf);
+            }
+        }
+
+        [Fact]
+        public void DeletingASensorTipCategoryKeepsTheTipsOfLongerCategories()
+        {
+            using (ReportTestData d = new ReportTestData())
+            {
+                d.Set("Directory:SensorTips", d.File("Tips") + "\\");
+                Directory.CreateDirectory(d.File("Tips"));
+                File.WriteAllText(d.File("Tips/sensortips.xml"), "<Categories><Category>Care</Category><Category>Careful</Category><Category>Care Home</Category></Categories>");
+                foreach (string tip in new string[] { "Care CO2", "Careful CO2", "Care Home CO2" })
+                    File.WriteAllText(d.File("Tips/" + tip + ".rtf"), RTFConverter.StringToRTF(tip));
+
+                Assert.True(new SensorTips().DeleteCategory("Care"));
+                Assert.False(File.Exists(d.File("Tips/Care CO2.rtf")));
+                Assert.True(File.Exists(d.File("Tips/Careful CO2.rtf")));
+                Assert.True(File.Exists(d.File("Tips/Care Home CO2.rtf")));
+            }
+        }
     }
 }
