@@ -456,6 +456,8 @@ namespace com.PrineRex.FileLocation
                 }
                 _normaldate = firstdate;
                 TimeSpan delta = lastdate - firstdate;
+                // A window whose end is earlier in the day than its start runs over midnight.
+                bool overnight = NormalizeDate(endtime) < NormalizeDate(starttime);
                 int maxrows = 0;
                 bool inrange = false;
                 int currentgroup = -1;
@@ -464,8 +466,9 @@ namespace com.PrineRex.FileLocation
                     DateTime dateline = (DateTime)source.Rows[row][0];
                     // Only the time of day is compared, so each day's run inside the window forms
                     // a group. A break in the rows within the same day also starts a new group.
-                    if ((NormalizeDate(dateline) >= NormalizeDate(starttime)) &&
-                        (NormalizeDate(dateline) <= NormalizeDate(endtime))) // time matches target
+                    bool afterstart = NormalizeDate(dateline) >= NormalizeDate(starttime);
+                    bool beforeend = NormalizeDate(dateline) <= NormalizeDate(endtime);
+                    if (overnight ? (afterstart || beforeend) : (afterstart && beforeend)) // time matches target
                     {
                         if (!inrange) {
                             currentgroup++;
