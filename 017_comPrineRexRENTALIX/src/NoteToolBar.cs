@@ -120,6 +120,11 @@ namespace com.PrineRex.RENTALIX
                     // the bar collapses.
                     if (_xpos + 90 > this.Parent.Width)
                     {
+                        for (int i = this.Controls.Count - 1; i >= 0; i--)
+                        {
+                            if (this.Controls[i] is NoteButton)
+                                this.Controls[i].Dispose();
+                        }
                         this.Controls.Clear();
                         linkLabelNoteManager.Location = new System.Drawing.Point(6, 6);
                         linkLabelNoteManager.Visible = true;
