@@ -76,6 +76,37 @@ namespace Rentalix.Tests
         }
 
         [Fact]
+        public void BarGraphOfASiteOpensAfterATrendPrimaryWasPicked()
+        {
+            using (TempDir d = new TempDir())
+            {
+                string loc = d.WriteLocation("north.loc", 20);
+                d.WriteLocation(Path.Combine("SiteA", "room1.loc"), 10);
+                d.WriteLocation(Path.Combine("SiteA", "room2.loc"), 6);
+                Ui.Run(() =>
+                {
+                    MainForm m = LocationTests.Main();
+                    LocationForm lf = LocationTests.Open(m, loc);
+                    Ui.OnForm<MakeGraph>(g =>
+                    {
+                        CheckedListBox list = Ui.Field<CheckedListBox>(g, "checkedListPrimary");
+                        // Highlighting an item in the trend view makes it the primary.
+                        list.SelectedIndex = 0;
+                        Ui.Field<RadioButton>(g, "radioButtonBar").Checked = true;
+                        Ui.OnFolderDialog(d.File("SiteA"));
+                        Ui.Click(g, "buttonSelectData_Click");
+                        list.SetItemChecked(0, true);
+                        Ui.Click(g, "buttonCreate_Click");
+                        Assert.Equal(DialogResult.OK, g.DialogResult);
+                    });
+                    lf.DoMakeGraph();
+                    Assert.True(Ui.PumpUntil(() => m.MdiChildren.OfType<com.PrineRex.Graph.BarChart>().Any()), string.Join(" | ", Ui.Messages));
+                    m.Close();
+                });
+            }
+        }
+
+        [Fact]
         public void EnergyIaqTakesTheOutdoorAirFromAFile()
         {
             using (TempDir d = new TempDir())
