@@ -124,5 +124,34 @@ namespace Rentalix.Tests
                 });
             }
         }
+
+        [Fact]
+        public void CompareDaysTakesARangeOverMidnight()
+        {
+            using (TempDir d = new TempDir())
+            {
+                // Hourly rows from 10:00 AM on the 15th to 09:00 AM on the 18th: three whole nights.
+                string days = d.WriteLocation("days.loc", 72, 3600);
+                Ui.Run(() =>
+                {
+                    MainForm m = LocationTests.Main();
+                    Ui.OnForm<SelectCompare>(s => s.DialogResult = DialogResult.OK);
+                    Ui.OnForm<MultiDayCompare>(f =>
+                    {
+                        Ui.OnFileDialog(days);
+                        Ui.Click(f, "buttonSelect1_Click");
+                        Ui.Field<ComboBox>(f, "comboBoxParameter").SelectedIndex = 0;
+                        Ui.Field<ComboBox>(f, "comboBoxTimeStart").SelectedIndex = 60; // 10:00 PM
+                        Ui.Field<ComboBox>(f, "comboBoxTimeEnd").SelectedIndex = 72;   // 01:00 AM
+                        Ui.Click(f, "buttonOK_Click");
+                        Assert.True(Ui.PumpUntil(() => f.DialogResult == DialogResult.OK, 5), string.Join(" | ", Ui.Messages));
+                    });
+                    LocationForm t = LocationTests.NewWindow(m, () => Ui.Click(m, "menuItemFileComposite_Click"));
+                    Assert.Equal(4, t.TheTable.Rows.Count);
+                    Assert.Equal(4, t.TheTable.Columns.Count);
+                    m.Close();
+                });
+            }
+        }
     }
 }
