@@ -310,7 +310,7 @@ namespace com.PrineRex.Utilities
 
 		/// <summary>
 		/// Any failure clears every probe, so the result is all or nothing; the probes are children
-		/// of the first child node of the document.
+		/// of the root element of the document.
 		/// </summary>
 		public CalibrationDecode(string data)
 		{
@@ -319,7 +319,7 @@ namespace com.PrineRex.Utilities
 				XmlDocument doc = new XmlDocument();
 				doc.LoadXml(data);
 
-				foreach(XmlNode item in doc.ChildNodes[0])
+				foreach(XmlNode item in doc.DocumentElement)
 				{
 					CalibrationProbeDecode probe = new CalibrationProbeDecode(item);
 					this._probes.Add(probe);
