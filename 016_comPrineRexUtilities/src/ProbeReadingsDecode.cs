@@ -314,7 +314,7 @@ namespace com.PrineRex.Utilities
                 xmldoc.LoadXml(x);
                 // only one node (root), so reference it
 
-                XmlNode node = xmldoc.ChildNodes[0];
+                XmlNode node = xmldoc.DocumentElement;
 
                 // A child node of any kind counts, including comments and whitespace nodes kept by
                 // the parser, so this may exceed the number of readings actually decoded.
