@@ -57,7 +57,7 @@ namespace com.PrineRex.Utilities
             {
                 XmlDocument doc = new XmlDocument();
                 doc.LoadXml(x);
-                XmlNode node = doc.ChildNodes[0];
+                XmlNode node = doc.DocumentElement;
                 // Count is taken before the children are parsed. It stays set even if a later
                 // child throws.
                 _count = node.ChildNodes.Count;
@@ -106,7 +106,7 @@ namespace com.PrineRex.Utilities
             {
                 XmlDocument doc = new XmlDocument();
                 doc.LoadXml(x);
-                XmlNode node = doc.ChildNodes[0];
+                XmlNode node = doc.DocumentElement;
                 _count = node.ChildNodes.Count;
 
                 for (int channel = 0; channel < node.ChildNodes.Count; channel++)
