@@ -230,7 +230,7 @@ namespace com.PrineRex.Utilities
         {
             try
             {
-                RegistryKey key = GetKey();
+                using (RegistryKey key = GetKey())
                 if (key != null)
                 {
                     Object s = key.GetValue(name);
@@ -274,7 +274,7 @@ namespace com.PrineRex.Utilities
         {
             try
             {
-                RegistryKey key = GetKey();
+                using (RegistryKey key = GetKey())
                 if (key != null)
                 {
                     key.SetValue(name, val);
@@ -293,7 +293,7 @@ namespace com.PrineRex.Utilities
         {
             try
             {
-                RegistryKey key = GetKey();
+                using (RegistryKey key = GetKey())
                 if (key != null)
                 {
                     String s = d.ToString(Parser._USculture);
@@ -366,7 +366,7 @@ namespace com.PrineRex.Utilities
 
         public String[] GetSubEntries()
         {
-            RegistryKey key = GetKey();
+            using (RegistryKey key = GetKey())
             if (key != null)
             {
                 return key.GetValueNames();
@@ -386,7 +386,7 @@ namespace com.PrineRex.Utilities
                 RegistryKey GW = SOFTWARE.OpenSubKey("PrineRex", true);
                 if (GW == null)
                 {
-                    SOFTWARE.CreateSubKey("PrineRex");
+                    SOFTWARE.CreateSubKey("PrineRex").Close();
                     GW = SOFTWARE.OpenSubKey("PrineRex", true);
                 }
                 RegistryKey PC = null;
@@ -396,7 +396,7 @@ namespace com.PrineRex.Utilities
 
                     if (PC == null)
                     {
-                        GW.CreateSubKey(_PROGRAMKEY);
+                        GW.CreateSubKey(_PROGRAMKEY).Close();
                         PC = GW.OpenSubKey(_PROGRAMKEY, true);
 
                     }
@@ -407,7 +407,7 @@ namespace com.PrineRex.Utilities
 
                     if (PC == null)
                     {
-                        GW.CreateSubKey("GarreLio20XX");
+                        GW.CreateSubKey("GarreLio20XX").Close();
                         PC = GW.OpenSubKey("GarreLio20XX", true);
 
                     }
@@ -415,9 +415,12 @@ namespace com.PrineRex.Utilities
                 RegistryKey SUB = PC.OpenSubKey(_subsystem, true);
                 if (SUB == null)
                 {
-                    PC.CreateSubKey(_subsystem);
+                    PC.CreateSubKey(_subsystem).Close();
                     SUB = PC.OpenSubKey(_subsystem, true);
                 }
+                PC.Close();
+                GW.Close();
+                SOFTWARE.Close();
                 return SUB;
             }
             catch
@@ -456,7 +459,7 @@ namespace com.PrineRex.Utilities
         {
             try
             {
-                RegistryKey key = GetKey();
+                using (RegistryKey key = GetKey())
                 if (key != null)
                 {
                     String[] subItemNames = key.GetValueNames();
@@ -480,7 +483,7 @@ namespace com.PrineRex.Utilities
         {
             try
             {
-                RegistryKey key = GetKey();
+                using (RegistryKey key = GetKey())
                 if (key != null)
                 {
                     key.DeleteValue(name, false);
