@@ -1031,7 +1031,8 @@ namespace com.PrineRex.Utilities
         }
 
         /// <summary>
-        /// Any parse or file error is swallowed, leaving the registry partly or wholly unchanged.
+        /// Any parse or file error is passed to the caller; if the probe load fails, the logger
+        /// settings may already have been changed.
         /// </summary>
         public void Load(String xmlfilename)
         {
@@ -1046,6 +1047,7 @@ namespace com.PrineRex.Utilities
             }
             catch
             {
+                throw;
             }
         }
         /// <summary>
