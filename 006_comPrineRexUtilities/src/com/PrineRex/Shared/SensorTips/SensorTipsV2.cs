@@ -177,7 +177,7 @@ namespace com.PrineRex.Shared.SensorTips
                 // while enumerating ChildNodes would upset the loop.
                 foreach (XmlNode category in usertipsindex.DocumentElement.ChildNodes)
                 {
-                    if ((category.InnerXml != null) && (category.InnerXml.ToLower().Trim().CompareTo(s.ToLower()) == 0))
+                    if ((category.InnerText != null) && (category.InnerText.ToLower().Trim().CompareTo(s.ToLower()) == 0))
                     {
                         toremove.Add(category);
                     }
