@@ -5,6 +5,7 @@ using System.Data;
 using System.IO;
 using System.Linq;
 using System.Windows.Forms;
+using System.Xml;
 using Xunit;
 using com.PrineRex.Analysis;
 using Shared.Tests;
@@ -111,6 +112,18 @@ namespace Graph.Tests
                 File.WriteAllText(d.File("t.html"), "<p>##(inspector)##</p><p>##(Mould)##</p><p>##(Other)##</p>");
                 Assert.Equal("<p>Ann</p><p>X</p><p>##(Other)##</p>", DataForms.MergeDataForm(d.File("f.xml"), d.File("t.html")).TrimEnd());
             }
+        }
+
+        [Fact]
+        public void NioshColumnTotalsTellOfAMissingScore()
+        {
+            XmlDocument doc = new XmlDocument();
+            doc.LoadXml("<form><item name=\"Ceiling Present\" type=\"checkbox\">TRUE</item><item name=\"Ceiling Damage or Stains\" type=\"double\">2</item>" +
+                "<item name=\"Walls Present\" type=\"checkbox\">TRUE</item><item name=\"Walls Damage or Stains\" type=\"double\"></item></form>");
+            string avg, total;
+            DataForms.NIOSH_ColTotals(doc, "Damage or Stains", out avg, out total);
+            Assert.Equal("error", total);
+            Assert.Equal("error", avg);
         }
     }
 }
