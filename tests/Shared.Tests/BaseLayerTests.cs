@@ -7,6 +7,7 @@ using System.Xml;
 using com.PrineRex.FileLocation;
 using com.PrineRex.SerialComs;
 using com.PrineRex.Shared.BLECore;
+using com.PrineRex.Shared.SensorTips;
 using com.PrineRex.Utilities;
 using Xunit;
 
@@ -104,6 +105,20 @@ namespace Shared.Tests
             Assert.Equal(5000.0, p.Parameters[0].high);
             Assert.Equal(77L, p.Parameters[0].gwserial);
             Assert.Empty(new CalibrationDecode("<calibration><probe probeid=\"x\"/></calibration>").Probes);
+        }
+
+        [Fact]
+        public void SensorTipsUserCategoryKeepsItsName()
+        {
+            using (TempDir d = new TempDir())
+            {
+                File.WriteAllText(d.File("sensortips.xml"), "<Categories><Category>Health</Category></Categories>");
+                SensorTipsV2 tips = new SensorTipsV2(d.Path + Path.DirectorySeparatorChar);
+                Assert.True(tips.AddCategory("Heating & Cooling"));
+                Assert.Equal(new[] { "Health", "Heating & Cooling" }, tips.GetCategories());
+                Assert.True(tips.DeleteCategory("Heating & Cooling"));
+                Assert.Equal(new[] { "Health" }, tips.GetCategories());
+            }
         }
 
         [Fact]
