@@ -379,7 +379,7 @@ namespace com.PrineRex.Shared.SensorTips
 
         /// <summary>
         /// Strips the category prefix and the four-character extension, so "Care CO2.rtf" gives
-        /// "CO2". The wildcard also matches longer category names that share the prefix.
+        /// "CO2". The tips of a longer category that starts with this name and a space are left out.
         /// </summary>
         public string[] GetSensorsForCategory(string category)
         {
@@ -387,7 +387,8 @@ namespace com.PrineRex.Shared.SensorTips
             {
                 category = category.Trim();
 
-                string[] s = Directory.GetFiles(_tipspath, category + "*" + _tipextension);
+                string[] s = Directory.GetFiles(_tipspath, category + " *" + _tipextension);
+                string[] cats = GetCategories();
 
                 if (s == null)
                     return null;
@@ -398,6 +399,13 @@ namespace com.PrineRex.Shared.SensorTips
                 int categorylength = category.Length;
                 foreach (string name in s)
                 {
+                    bool longer = false;
+                    if (cats != null)
+                        foreach (string c in cats)
+                            if (c.Length > categorylength && Path.GetFileName(name).StartsWith(c + " ", StringComparison.OrdinalIgnoreCase))
+                                longer = true;
+                    if (longer)
+                        continue;
                     int start = name.ToLower().IndexOf(category.ToLower());
                     string tiplong = name.Substring(start + categorylength).Trim();
                     tiplong = tiplong.Substring(0, tiplong.Length - 4);    // .rtf
