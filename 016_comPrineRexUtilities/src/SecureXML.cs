@@ -58,9 +58,11 @@ namespace com.PrineRex.Utilities
                         xd = new XmlDocument();
                         xd.Load(orig);
                         FileInfo fi = new FileInfo(orig);
-                        fi.Attributes = FileAttributes.Normal;//remove read only
-                        fi.Delete();
-                        Encrypt(file, xd);//and re-encrypt one in new format
+                        if (Encrypt(file, xd))//and re-encrypt one in new format
+                        {
+                            fi.Attributes = FileAttributes.Normal;//remove read only
+                            fi.Delete();
+                        }
 
                         return xd;
                     }
