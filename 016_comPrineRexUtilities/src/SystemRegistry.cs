@@ -58,15 +58,15 @@ namespace com.PrineRex.Utilities
         public RegistryKey GetLMKey(string name, string sub1, string sub2, string sub3)
         {
             RegistryKey key = Registry.LocalMachine.OpenSubKey(name, true);
-            if (sub1 != null)
+            if (sub1 != null && key != null)
             {
                 key = key.OpenSubKey(sub1, true);
             }
-            if (sub2 != null)
+            if (sub2 != null && key != null)
             {
                 key = key.OpenSubKey(sub2, true);
             }
-            if (sub3 != null)
+            if (sub3 != null && key != null)
             {
                 key = key.OpenSubKey(sub3, true);
             }
