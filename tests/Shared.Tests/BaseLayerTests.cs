@@ -141,6 +141,28 @@ namespace Shared.Tests
             }
         }
 
+        [Fact]
+        public void SecureXmlKeepsPlaintextWhenEncryptedCopyCannotBeWritten()
+        {
+            using (TempDir d = new TempDir())
+            {
+                File.WriteAllText(d.File("settings.xml"), "<settings><port>COM3</port></settings>");
+                Directory.CreateDirectory(d.File("settings.sxm"));
+                Assert.NotNull(SecureXML.Decrypt(d.File("settings.xml")));
+                Assert.True(File.Exists(d.File("settings.xml")));
+            }
+        }
+
+        [Fact]
+        public void NotesOfLocationInMissingFolderAreNone()
+        {
+            using (TempDir d = new TempDir())
+            {
+                Notes n = new Notes(Path.Combine(d.File("gone"), "Office.loc"));
+                Assert.Empty(n.GetAllNotes());
+            }
+        }
+
         static DataTable Readings()
         {
             DataTable t = new DataTable("Office");
