@@ -205,7 +205,7 @@ namespace com.PrineRex.Utilities
         /// </summary>
         public double GetRegistryDouble(String name, double def)
         {
-            String s = (String)GetRegistryItem(name,"");
+            String s = Convert.ToString(GetRegistryItem(name,""));
             double ret = 0;
             if (s.Length > 0)
             {
