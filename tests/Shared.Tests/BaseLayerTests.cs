@@ -7,6 +7,7 @@ using System.Xml;
 using com.PrineRex.FileLocation;
 using com.PrineRex.SerialComs;
 using com.PrineRex.Shared.BLECore;
+using com.PrineRex.Shared.SensorTips;
 using com.PrineRex.Utilities;
 using Xunit;
 
@@ -107,6 +108,20 @@ namespace Shared.Tests
         }
 
         [Fact]
+        public void SensorTipsUserCategoryKeepsItsName()
+        {
+            using (TempDir d = new TempDir())
+            {
+                File.WriteAllText(d.File("sensortips.xml"), "<Categories><Category>Health</Category></Categories>");
+                SensorTipsV2 tips = new SensorTipsV2(d.Path + Path.DirectorySeparatorChar);
+                Assert.True(tips.AddCategory("Heating & Cooling"));
+                Assert.Equal(new[] { "Health", "Heating & Cooling" }, tips.GetCategories());
+                Assert.True(tips.DeleteCategory("Heating & Cooling"));
+                Assert.Equal(new[] { "Health" }, tips.GetCategories());
+            }
+        }
+
+        [Fact]
         public void NotesAttachesAndListsNotes()
         {
             using (TempDir d = new TempDir())
@@ -123,6 +138,28 @@ namespace Shared.Tests
                 Assert.Contains(notes, o => o.Type == Notes.NoteType.Photos && o.NotePath.EndsWith("Office_photo1.jpg"));
                 Assert.Equal("Window open all day", n.GetNoteAsString(Notes.NoteType.Text, true));
                 Assert.True(n.IsFromLocation(n.Path(Notes.NoteType.Text)));
+            }
+        }
+
+        [Fact]
+        public void SecureXmlKeepsPlaintextWhenEncryptedCopyCannotBeWritten()
+        {
+            using (TempDir d = new TempDir())
+            {
+                File.WriteAllText(d.File("settings.xml"), "<settings><port>COM3</port></settings>");
+                Directory.CreateDirectory(d.File("settings.sxm"));
+                Assert.NotNull(SecureXML.Decrypt(d.File("settings.xml")));
+                Assert.True(File.Exists(d.File("settings.xml")));
+            }
+        }
+
+        [Fact]
+        public void NotesOfLocationInMissingFolderAreNone()
+        {
+            using (TempDir d = new TempDir())
+            {
+                Notes n = new Notes(Path.Combine(d.File("gone"), "Office.loc"));
+                Assert.Empty(n.GetAllNotes());
             }
         }
 

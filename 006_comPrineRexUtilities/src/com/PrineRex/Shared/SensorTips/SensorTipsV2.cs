@@ -79,8 +79,8 @@ namespace com.PrineRex.Shared.SensorTips
 
                 foreach (XmlNode category in sensortipsindex.DocumentElement.ChildNodes)
                 {
-                    if (category.InnerXml != null)
-                        cats.Add(category.InnerXml.Trim());
+                    if (category.InnerText != null)
+                        cats.Add(category.InnerText.Trim());
                 }
                 // check for user tips
                 string usertipsindexpath = _tipspath + "usertips.xml";
@@ -92,8 +92,8 @@ namespace com.PrineRex.Shared.SensorTips
 
                     foreach (XmlNode category in usertipsindex.DocumentElement.ChildNodes)
                     {
-                        if (category.InnerXml != null)
-                            cats.Add(category.InnerXml.Trim());
+                        if (category.InnerText != null)
+                            cats.Add(category.InnerText.Trim());
                     }
 
                 }
@@ -177,7 +177,7 @@ namespace com.PrineRex.Shared.SensorTips
                 // while enumerating ChildNodes would upset the loop.
                 foreach (XmlNode category in usertipsindex.DocumentElement.ChildNodes)
                 {
-                    if ((category.InnerXml != null) && (category.InnerXml.ToLower().Trim().CompareTo(s.ToLower()) == 0))
+                    if ((category.InnerText != null) && (category.InnerText.ToLower().Trim().CompareTo(s.ToLower()) == 0))
                     {
                         toremove.Add(category);
                     }
@@ -379,7 +379,7 @@ namespace com.PrineRex.Shared.SensorTips
 
         /// <summary>
         /// Strips the category prefix and the four-character extension, so "Care CO2.rtf" gives
-        /// "CO2". The wildcard also matches longer category names that share the prefix.
+        /// "CO2". The tips of a longer category that starts with this name and a space are left out.
         /// </summary>
         public string[] GetSensorsForCategory(string category)
         {
@@ -387,7 +387,8 @@ namespace com.PrineRex.Shared.SensorTips
             {
                 category = category.Trim();
 
-                string[] s = Directory.GetFiles(_tipspath, category + "*" + _tipextension);
+                string[] s = Directory.GetFiles(_tipspath, category + " *" + _tipextension);
+                string[] cats = GetCategories();
 
                 if (s == null)
                     return null;
@@ -398,6 +399,13 @@ namespace com.PrineRex.Shared.SensorTips
                 int categorylength = category.Length;
                 foreach (string name in s)
                 {
+                    bool longer = false;
+                    if (cats != null)
+                        foreach (string c in cats)
+                            if (c.Length > categorylength && Path.GetFileName(name).StartsWith(c + " ", StringComparison.OrdinalIgnoreCase))
+                                longer = true;
+                    if (longer)
+                        continue;
                     int start = name.ToLower().IndexOf(category.ToLower());
                     string tiplong = name.Substring(start + categorylength).Trim();
                     tiplong = tiplong.Substring(0, tiplong.Length - 4);    // .rtf
