@@ -48,7 +48,7 @@ namespace com.PrineRex.LormeMex
             string[] rcodes = PrineRexLiveRegions.RegionCodes();
             string[] longreg = PrineRexLiveRegions.LongRegions();
             
-            for (int i = 0; i < 4; i++)
+            for (int i = 0; i < PrineRexLiveRegions.MAXREGIONS; i++)
             {
                 if (end.CompareTo(rcodes[i]) == 0)
                 {

@@ -184,15 +184,15 @@ namespace com.PrineRex.Shared.BLECore
         /// a critical battery. The offset itself maps to a generic "Error" in GetProbeStatus.
         /// </summary>
         public const int PROBESTATUS_HEARTBEATERROROFFSET = 100;
-        public const int PROBESTATUS_ERROR_BATTERYCRITICAL = 100 + 2;
-        public const int PROBESTATUS_ERROR_NORHTEMP = 100 + 3;
-        public const int PROBESTATUS_ERROR_BADRTC = 100 + 4;
-        public const int PROBESTATUS_ERROR_NOSENSORS = 100 + 5;
-        public const int PROBESTATUS_ERROR_BADSENSORVOLTAGE = 100 + 6;
-        public const int PROBESTATUS_ERROR_FANFAULT = 100 + 7;
-        public const int PROBESTATUS_ERROR_INTERNALTEMP = 100 + 8;
-        public const int PROBESTATUS_ERROR_WIFIDISCONNECT = 100 + 9;
-        public const int PROBESTATUS_ERROR_LOWMEMORY = 100 + 10;
+        public const int PROBESTATUS_ERROR_BATTERYCRITICAL = PROBESTATUS_HEARTBEATERROROFFSET + 2;
+        public const int PROBESTATUS_ERROR_NORHTEMP = PROBESTATUS_HEARTBEATERROROFFSET + 3;
+        public const int PROBESTATUS_ERROR_BADRTC = PROBESTATUS_HEARTBEATERROROFFSET + 4;
+        public const int PROBESTATUS_ERROR_NOSENSORS = PROBESTATUS_HEARTBEATERROROFFSET + 5;
+        public const int PROBESTATUS_ERROR_BADSENSORVOLTAGE = PROBESTATUS_HEARTBEATERROROFFSET + 6;
+        public const int PROBESTATUS_ERROR_FANFAULT = PROBESTATUS_HEARTBEATERROROFFSET + 7;
+        public const int PROBESTATUS_ERROR_INTERNALTEMP = PROBESTATUS_HEARTBEATERROROFFSET + 8;
+        public const int PROBESTATUS_ERROR_WIFIDISCONNECT = PROBESTATUS_HEARTBEATERROROFFSET + 9;
+        public const int PROBESTATUS_ERROR_LOWMEMORY = PROBESTATUS_HEARTBEATERROROFFSET + 10;
 
         public ulong ProbeUpTime_Seconds;
 

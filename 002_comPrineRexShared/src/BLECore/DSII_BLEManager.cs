@@ -213,7 +213,7 @@ namespace com.PrineRex.Shared.BLECore
             int id = 0;
             // Three device slots are created up front; only the first is started on a probe search
             // at first, and the others start once a probe is connected.
-            while (id < 3)
+            while (id < NUMPROBESTOLOOKFOR)
             {
                 _devices.Add(new DSIIBLE(ref _foundIDs));
                 id += 1;
