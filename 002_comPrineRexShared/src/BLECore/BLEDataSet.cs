@@ -121,7 +121,7 @@ namespace com.PrineRex.Shared.BLECore
         /// reading is ambiguous unless status or code is also checked.
         /// </summary>
         public float value = 0.0f;
-        public long id = (long)-1;
+        public long id = -1;
         public bool auxbutton = false;
     }
     public class BLEJson

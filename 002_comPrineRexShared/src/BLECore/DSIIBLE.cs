@@ -1144,7 +1144,7 @@ namespace com.PrineRex.Shared.BLECore
 
                             byte[] postfixBytes = new byte[] { bytes[2], bytes[1] };
 
-                            ProbeDataSet.ProbeSerialPostFix = (int)BitConverter.ToUInt16(postfixBytes, 0);
+                            ProbeDataSet.ProbeSerialPostFix = BitConverter.ToUInt16(postfixBytes, 0);
                             // The serial number is taken from the first valid status and kept
                             // after that.
                             if (!SerialNumber.IsValid())
@@ -1174,7 +1174,7 @@ namespace com.PrineRex.Shared.BLECore
                         }
                         // Low six bits carry the channel; replies for another channel are polled
                         // again until the timeout.
-                        int chan = ((byte)(bytes[0] & 0x3F));
+                        int chan = bytes[0] & 0x3F;
                         if (chan == channel)
                         {
                             byte[] gwsnBytes = new byte[] { bytes[8], bytes[7], bytes[6], bytes[5] };
@@ -1183,7 +1183,7 @@ namespace com.PrineRex.Shared.BLECore
                             // Copies the probe record into the channel record, so structure must
                             // be read after probe status for the probe fields to be set.
                             data = new BLEDataSet(ProbeDataSet);
-                            data.Channel = (byte)(bytes[0] & 0x3F);
+                            data.Channel = bytes[0] & 0x3F;
                             data.GWSerialNum = BitConverter.ToUInt32(gwsnBytes, 0);
                             data.Unit = bytes[3];
                             data.Sensor = BitConverter.ToUInt16(sensorBytes, 0);
@@ -1198,7 +1198,7 @@ namespace com.PrineRex.Shared.BLECore
                         {
                             return false;
                         }
-                        int chan = ((byte)(bytes[0] & 0x3F));
+                        int chan = bytes[0] & 0x3F;
                         // Bit 7 of byte 0 reports the aux button; it is latched whichever channel
                         // the reply is for.
                         if ((bytes[0] & 0x80) > 0) _buttonpush = true;
@@ -1209,7 +1209,7 @@ namespace com.PrineRex.Shared.BLECore
                             data = GetChannelData(channel);
                             if (data != null)
                             {
-                                data.Value = data.Value = (float)BitConverter.ToSingle(bytes, 1);
+                                data.Value = BitConverter.ToSingle(bytes, 1);
                                 StoreForLater(channel, data);
                                 return true;
                             }
@@ -1221,7 +1221,7 @@ namespace com.PrineRex.Shared.BLECore
                         {
                             return false;
                         }
-                        int chan = ((byte)(bytes[0] & 0x3F));
+                        int chan = bytes[0] & 0x3F;
                         if (chan == channel)
                         {
                             // STEL replies: byte 1 is the sample count and bytes 2-5 are a float.
@@ -1231,7 +1231,7 @@ namespace com.PrineRex.Shared.BLECore
                             data = GetChannelData(channel);
                             if (data != null)
                             {
-                                data.STEL = data.STEL = (float)BitConverter.ToSingle(bytes, 2);
+                                data.STEL = BitConverter.ToSingle(bytes, 2);
                                 data.Samples = samples;
                                 StoreForLater(channel, data);
                                 return true;
