@@ -88,13 +88,13 @@ namespace com.PrineRex.LormeMex
                 return;
             }
 
-            string aap = PrineRexLiveRegions.RegionCodes()[sel];
+            string regioncode = PrineRexLiveRegions.RegionCodes()[sel];
 
             PrineRexPCRegistry _reg = new PrineRexPCRegistry("LormeMex");
-            _reg.WriteRegistryItem("Endpoint", aap);
+            _reg.WriteRegistryItem("Endpoint", regioncode);
             _webservice = GetWebService();
-            string fail = _webservice.GetFTPOutboundInfo(txtUser.Text, txtPassword.Text);
-            if (fail == null || fail.Length == 0)
+            string ftpinfo = _webservice.GetFTPOutboundInfo(txtUser.Text, txtPassword.Text);
+            if (ftpinfo == null || ftpinfo.Length == 0)
             {
                 _retry--;
                 if(_retry > 0)

@@ -988,10 +988,10 @@ namespace com.PrineRex.Shared.BLECore
             ArrayList bytes = new ArrayList();
             for (int ii = 0; ii < input.Length; ii++)
             {
-                byte def = (byte)(input[ii] / 10);
-                byte ghi = (byte)(input[ii] % 10);
-                bytes.Add(48 + def);
-                bytes.Add(48 + ghi);
+                byte tens = (byte)(input[ii] / 10);
+                byte ones = (byte)(input[ii] % 10);
+                bytes.Add(48 + tens);
+                bytes.Add(48 + ones);
             }
             byte[] ret = new byte[bytes.Count];
             for (int ii = 0; ii < bytes.Count; ii++)
