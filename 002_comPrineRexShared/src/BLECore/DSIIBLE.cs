@@ -876,9 +876,7 @@ namespace com.PrineRex.Shared.BLECore
                         {
                             try
                             {
-                                DateTime startTime = DateTime.Now;
                                 client.WriteValue(chr.ServiceID, chr.CharacteristicID, chr.DescriptorID, data);
-                                TimeSpan timespent = DateTime.Now - startTime;
                                 return true;
                             }
                             catch (Exception)
@@ -1112,17 +1110,13 @@ namespace com.PrineRex.Shared.BLECore
 
                 if (channel >= 0)
                 {
-                    DateTime startTime = DateTime.Now;
                     ChangeChannel(channel);
-                    TimeSpan timespent = DateTime.Now - startTime;
                 }
                 // Short pause so the probe can switch channel before the first read.
                 Thread.Sleep(5);
                 do
                 {
-                    DateTime startTime = DateTime.Now;
                     byte[] bytes = this.GetDataBytes(target);
-                    TimeSpan timespent = DateTime.Now - startTime;
                     if (bytes == null) return false;
 
                     if (target == BLECharacteristic.Characteristics.ProbeStatus)
