@@ -200,8 +200,8 @@ namespace com.PrineRex.Shared.BLECore
                 }
             }
             int sscount = 0;
-            int ecount = 0;
-            int cscount = 0;
+            int co2count = 0;
+            int eccount = 0;
             List<Int64> ChannelQuery = new List<long>();
             bool finished1 = false;     // CO2 complete
             bool finished2a = false;    // sensors complete
@@ -217,13 +217,13 @@ namespace com.PrineRex.Shared.BLECore
                 Int64 EC = -1;
                 if (CO2Channels.Count > 0)
                 {
-                    if (ecount >= CO2Channels.Count)
+                    if (co2count >= CO2Channels.Count)
                     {
-                        ecount = 0;
+                        co2count = 0;
                         finished1 = true;
                     }
                     else
-                        CO2 = CO2Channels[ecount++];
+                        CO2 = CO2Channels[co2count++];
 
                     if (CO2 >= 0)
                         ChannelQuery.Add(CO2);
@@ -238,13 +238,13 @@ namespace com.PrineRex.Shared.BLECore
                     if (CO2Channels.Count > 1)
                     {
                         CO2 = -1;
-                        if (ecount >= CO2Channels.Count)
+                        if (co2count >= CO2Channels.Count)
                         {
-                            ecount = 0;
+                            co2count = 0;
                             finished1 = true;
                         }
                         else
-                            CO2 = CO2Channels[ecount++];
+                            CO2 = CO2Channels[co2count++];
 
                         if (CO2 >= 0)
                             ChannelQuery.Add(CO2);
@@ -253,13 +253,13 @@ namespace com.PrineRex.Shared.BLECore
                     {
                         if (ECChannels.Count > 0)
                         {
-                            if (cscount >= ECChannels.Count)
+                            if (eccount >= ECChannels.Count)
                             {
-                                cscount = 0;
+                                eccount = 0;
                                 finished2b = true;
                             }
                             else
-                                EC = ECChannels[cscount++];
+                                EC = ECChannels[eccount++];
 
                             if (EC >= 0)
                                 ChannelQuery.Add(EC);
@@ -380,8 +380,8 @@ namespace com.PrineRex.Shared.BLECore
                 }
             }
             int sscount = 0;
-            int ecount = 0;
-            int cscount = 0;
+            int co2count = 0;
+            int eccount = 0;
             List<Int64> ChannelQuery = new List<long>();
             // Group size; the second CO2 pick is only allowed while this is above three.
             int numfourchannels = 4;
@@ -398,13 +398,13 @@ namespace com.PrineRex.Shared.BLECore
                 Int64 EC = -1;
                 if (CO2Channels.Count > 0)
                 {
-                    if (ecount >= CO2Channels.Count)
+                    if (co2count >= CO2Channels.Count)
                     {
-                        ecount = 0;
+                        co2count = 0;
                         finished1 = true;
                     }
                     else
-                        CO2 = CO2Channels[ecount++];
+                        CO2 = CO2Channels[co2count++];
 
                     if(CO2 >= 0)
                         ChannelQuery.Add(CO2);
@@ -421,13 +421,13 @@ namespace com.PrineRex.Shared.BLECore
                         if (CO2Channels.Count > 1)
                         {
                             CO2 = -1;
-                            if (ecount >= CO2Channels.Count)
+                            if (co2count >= CO2Channels.Count)
                             {
-                                ecount = 0;
+                                co2count = 0;
                                 finished1 = true;
                             }
                             else
-                                CO2 = CO2Channels[ecount++];
+                                CO2 = CO2Channels[co2count++];
 
                             if (CO2 >= 0)
                                 ChannelQuery.Add(CO2);
@@ -438,13 +438,13 @@ namespace com.PrineRex.Shared.BLECore
                     {
                         if (ECChannels.Count > 0)
                         {
-                            if (cscount >= ECChannels.Count)
+                            if (eccount >= ECChannels.Count)
                             {
-                                cscount = 0;
+                                eccount = 0;
                                 finished2b = true;
                             }
                             else
-                                EC = ECChannels[cscount++];
+                                EC = ECChannels[eccount++];
 
                             if (EC >= 0)
                                 ChannelQuery.Add(EC);
