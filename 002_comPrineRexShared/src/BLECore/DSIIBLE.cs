@@ -530,7 +530,7 @@ namespace com.PrineRex.Shared.BLECore
                 if (ProbeDataSet != null)
                 {
                     Int64 tmp = ((Int64)ProbeDataSet.ProbeSerialPrefix) * 10000;
-                    SerialNum1 = (Int64)ProbeDataSet.ProbeSerialPostFix;
+                    SerialNum1 = ProbeDataSet.ProbeSerialPostFix;
                     SerialNum1overall = tmp + SerialNum1;
                 }
                 Int64 SerialNum2 = 0;
@@ -541,7 +541,7 @@ namespace com.PrineRex.Shared.BLECore
                     if (o.ProbeDataSet != null)
                     {
                         Int64 tmp2 = ((Int64)o.ProbeDataSet.ProbeSerialPrefix) * 10000;
-                        SerialNum2 = (Int64)o.ProbeDataSet.ProbeSerialPostFix;
+                        SerialNum2 = o.ProbeDataSet.ProbeSerialPostFix;
                         SerialNum2overall = tmp2 + SerialNum2;
                     }
                 }
