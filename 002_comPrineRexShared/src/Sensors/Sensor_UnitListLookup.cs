@@ -130,7 +130,7 @@ namespace com.PrineRex.Shared.Sensors
                 SensorUnitLookupObject obj = SafeGetAt(i);
                 if (ignorecase)
                 {
-                    if (gname.CompareTo(((SensorUnitLookupObject)GetAt(i)).Name.ToLower()) == 0)
+                    if (gname.CompareTo(GetAt(i).Name.ToLower()) == 0)
                     {
                         return obj;
                     }
@@ -138,7 +138,7 @@ namespace com.PrineRex.Shared.Sensors
                 }
                 else
                 {
-                    if (name.CompareTo(((SensorUnitLookupObject)GetAt(i)).Name) == 0)
+                    if (name.CompareTo(GetAt(i).Name) == 0)
                     {
                         return obj;
                     }
