@@ -640,9 +640,8 @@ namespace com.PrineRex.Utilities
 				ProbeInfo[] infolist = GetProbeInfo();
 				if (infolist!=null)
 				{
-					foreach (ProbeInfo obj in infolist)
+					foreach (ProbeInfo p in infolist)
 					{
-						ProbeInfo p = (ProbeInfo)obj;
 						string probename = p.name.Trim();
 						string serialnum = p.serial.Trim();
 

@@ -342,14 +342,14 @@ namespace com.PrineRex.Utilities
                         {
                             if (warmupreq < 3600)
                             {
-                                float mins = (float)((float)warmupreq / (float)60);
+                                float mins = (float)warmupreq / 60;
                                 sinfo += mins.ToString("N1");
 
                                 sinfo += " minutes";
                             }
                             else
                             {
-                                float hrs = (float)((float)warmupreq / (float)3600);
+                                float hrs = (float)warmupreq / 3600;
                                 sinfo += hrs.ToString("N1");
                                 sinfo += " hours ";
                             }

@@ -144,7 +144,7 @@ namespace com.PrineRex.Utilities
         try
         {
           Color c = Color.LightGray;
-          int i = (int)c.ToArgb();
+          int i = c.ToArgb();
           c = Color.FromArgb((int)RegistryRelated.GetRENTALIXRegistryItem("GRAPH:InterlaceColor", i));
           return c;
         }
@@ -155,7 +155,7 @@ namespace com.PrineRex.Utilities
       }
       set
       {
-        Color c = (Color)value;
+        Color c = value;
         RegistryRelated.WriteRENTALIXRegistryItem("GRAPH:InterlaceColor", c.ToArgb());
       }
     }
@@ -169,7 +169,7 @@ namespace com.PrineRex.Utilities
         try
         {
           Color c = Color.Gray;
-          int i = (int)c.ToArgb();
+          int i = c.ToArgb();
           c = Color.FromArgb((int)RegistryRelated.GetRENTALIXRegistryItem("GRAPH:EventColor", i));
           return c;
         }
@@ -180,7 +180,7 @@ namespace com.PrineRex.Utilities
       }
       set
       {
-        Color c = (Color)value;
+        Color c = value;
         RegistryRelated.WriteRENTALIXRegistryItem("GRAPH:EventColor", c.ToArgb());
       }
     }
@@ -192,7 +192,7 @@ namespace com.PrineRex.Utilities
     {
       get
       {
-        int i = (int)RegistryRelated.GetRENTALIXRegistryItem("GRAPH:Legend", (int)0);
+        int i = (int)RegistryRelated.GetRENTALIXRegistryItem("GRAPH:Legend", 0);
         return (LegendMode)i;
       }
       set
@@ -223,7 +223,7 @@ namespace com.PrineRex.Utilities
     {
       get
       {
-        int i = (int)RegistryRelated.GetRENTALIXRegistryItem("GRAPH:StripTitle", (int)1);
+        int i = (int)RegistryRelated.GetRENTALIXRegistryItem("GRAPH:StripTitle", 1);
         return (StripTitles)i;
       }
       set

@@ -79,7 +79,7 @@ namespace com.PrineRex.Utilities
 			if (type == AlarmTypes.None)
 				return;
 
-			Value = (double) reg.GetRegistryDouble(NameKey(Fields.Value), double.MinValue);
+			Value = reg.GetRegistryDouble(NameKey(Fields.Value), double.MinValue);
 
 		}
 

@@ -17,13 +17,13 @@ namespace com.PrineRex.Utilities
 
     public enum ExperimentTypes
     {
-        VentCalTracerDecay = (int)0,
-        VentCalEquilibrium = (int)1,
-        VentCalAirRatio = (int)2,
-        DuctCal = (int)3,
-        HoodCal = (int)4,
-        Form = (int)5,
-        None = (int)6
+        VentCalTracerDecay = 0,
+        VentCalEquilibrium = 1,
+        VentCalAirRatio = 2,
+        DuctCal = 3,
+        HoodCal = 4,
+        Form = 5,
+        None = 6
     };
     
     

@@ -74,7 +74,7 @@ namespace com.PrineRex.Utilities
             set
             {
                 WolfRegistry wr_oem = new WolfRegistry("OEM");
-                wr_oem.WriteRegistryItem("OEMVendorID", (object)value);
+                wr_oem.WriteRegistryItem("OEMVendorID", value);
             }
         }
 
@@ -157,7 +157,7 @@ namespace com.PrineRex.Utilities
                                 string themepath = wp.ThemeFolder +  node.InnerText;
 
                                 WolfRegistry wr = new WolfRegistry("Themes");
-                                wr.WriteRegistryItem("livebackground", (object)themepath);
+                                wr.WriteRegistryItem("livebackground", themepath);
 
                                 // look to see if the theme exists. If it doesn't blow away this configuration
                                 
@@ -247,7 +247,7 @@ namespace com.PrineRex.Utilities
                                         if (vartype.CompareTo("int") == 0)
                                         {
                                             int ivalue = int.Parse(value);
-                                            RegistryRelated.WriteRegistryItem(path, valuename, (object)ivalue);
+                                            RegistryRelated.WriteRegistryItem(path, valuename, ivalue);
                                         }
                                     }
                                 }

@@ -94,7 +94,7 @@ namespace com.PrineRex.Utilities
                    {
                        SystemRegistry reg = new SystemRegistry();
                        Microsoft.Win32.RegistryKey garrelioappconfig1 = reg.GetCUKey("Software", "PrineRex", "WolfCorePC", "Directories");
-                       reg.WriteRegistryItem(garrelioappconfig1, "Program", (object)value);
+                       reg.WriteRegistryItem(garrelioappconfig1, "Program", value);
                    }
                    catch
                    {

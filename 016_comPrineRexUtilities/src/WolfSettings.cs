@@ -808,7 +808,7 @@ namespace com.PrineRex.Utilities
         {
             get
             {
-                return (SnapShotLogKey)(int)GetRegistryItem("SnapShotLogKey",(int)0);
+                return (SnapShotLogKey)(int)GetRegistryItem("SnapShotLogKey",0);
             }
             set
             {

@@ -14,9 +14,9 @@ namespace com.PrineRex.SharedConstants
         /// Chunk type values go into a single byte, so they must stay within 0 to 255 and stay
         /// distinct from one another.
         /// </summary>
-        public const byte DATACHUNKTYPE_INITIALIZE = (byte)1;
-        public const byte DATACHUNKTYPE_APPEND = (byte)2;
-        public const byte DATACHUNKTYPE_COMPLETE = (byte)16;
+        public const byte DATACHUNKTYPE_INITIALIZE = 1;
+        public const byte DATACHUNKTYPE_APPEND = 2;
+        public const byte DATACHUNKTYPE_COMPLETE = 16;
         public const int MAXDATACHUNKSIZE = 2048;// Bytes.
     }
 }
