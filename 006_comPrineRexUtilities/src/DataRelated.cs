@@ -1696,14 +1696,14 @@ namespace com.PrineRex.Utilities
                             // If any reading equals the error sentinel, the average itself becomes
                             // the sentinel instead of a skewed mean. The exact equality relies on
                             // sentinels being stored unchanged.
-                            if (rad.value == -666666.66)
+                            if (rad.value == Shared.Sensors.DoubleHelper.ERRORVALUE)
                             {
                                 foundanError = true;
                             }
                         }
                         if (foundanError)
                         {
-                            return -666666.66;
+                            return Shared.Sensors.DoubleHelper.ERRORVALUE;
                         }
                         return sum / (double)(times.Count);
                     }
@@ -1877,7 +1877,7 @@ namespace com.PrineRex.Utilities
                 {
                     // Formaldehyde at 10 or below in this unit is reported as the error sentinel
                     // rather than as a value.
-                    if (value <= 10) value = -666666.66;
+                    if (value <= 10) value = Shared.Sensors.DoubleHelper.ERRORVALUE;
                     row[5] = value;
                 }
 
@@ -2001,8 +2001,8 @@ namespace com.PrineRex.Utilities
                         {
                             // Low formaldehyde readings become the error sentinel. The limit is 10
                             // in the 51 unit and 12 in the 23 unit.
-                            if (unit == 51 && value <= 10) value = -666666.66;
-                            if (unit == 23 && value <= 12) value = -666666.66;
+                            if (unit == 51 && value <= 10) value = Shared.Sensors.DoubleHelper.ERRORVALUE;
+                            if (unit == 23 && value <= 12) value = Shared.Sensors.DoubleHelper.ERRORVALUE;
                         }
                     }
                     row[j] = value;
