@@ -1495,8 +1495,7 @@ namespace com.PrineRex.FileLocation
                     data += "\t";
                     data += StringRelated.FormatDateTime(timestamp);
                 }
-                bool ret = FileRelated.WriteTextFile(cappath, data, false, System.Text.Encoding.Unicode);
-                return ret;
+                return FileRelated.WriteTextFile(cappath, data, false, System.Text.Encoding.Unicode);
             }
             catch
             {
@@ -1529,8 +1528,7 @@ namespace com.PrineRex.FileLocation
                     data += StringRelated.FormatDateTime(timestamp);
                 }
 
-                bool ret = FileRelated.WriteTextFile(cappath, data, false, System.Text.Encoding.Unicode);
-                return ret;
+                return FileRelated.WriteTextFile(cappath, data, false, System.Text.Encoding.Unicode);
             }
             catch
             {

@@ -68,8 +68,7 @@ namespace com.PrineRex.Utilities
             get
             {
                 WolfRegistry wr_oem = new WolfRegistry("OEM");
-                string val = (string)wr_oem.GetRegistryItem("OEMVendorID", "0000");
-                return val;
+                return (string)wr_oem.GetRegistryItem("OEMVendorID", "0000");
             }
             set
             {
