@@ -215,7 +215,7 @@ namespace com.PrineRex.Utilities
                     long toff = long.Parse(node.Attributes["timeoff"].Value);
                     // Converts seconds to ticks (1 s = 10,000,000 ticks); for example, 89 s
                     // becomes 890,000,000 ticks.
-                    long newTS = ((toff) * 10000000);
+                    long newTS = ((toff) * TimeSpan.TicksPerSecond);
                     TimeSpan tspan = new TimeSpan(newTS);
                     _infoline += ":Probe Off Time: ";
 
@@ -245,7 +245,7 @@ namespace com.PrineRex.Utilities
                 {
                     _infoline += ":Probe On Time: ";
 
-                    long newTSu = ((probeuptimesecs) * 10000000);
+                    long newTSu = ((probeuptimesecs) * TimeSpan.TicksPerSecond);
                     TimeSpan tspanu = new TimeSpan(newTSu);
 
                     _infoline += StringRelated.FormatSpan(tspanu, true);
@@ -310,7 +310,7 @@ namespace com.PrineRex.Utilities
                         sinfo += psstatus;
                         sinfo += "\r\n";
 
-                        long newTSoff = ((toff) * 10000000);
+                        long newTSoff = ((toff) * TimeSpan.TicksPerSecond);
                         TimeSpan tspanoff = new TimeSpan(newTSoff);
 
                         sinfo += "Sensor Time Off: ";
@@ -368,7 +368,7 @@ namespace com.PrineRex.Utilities
                             }
                             else
                             {
-                                long newTSup = ((temp) * 10000000);
+                                long newTSup = ((temp) * TimeSpan.TicksPerSecond);
                                 TimeSpan tspanup = new TimeSpan(newTSup);
 
                                 sinfo += "Remaining Stabilization Time: ";
