@@ -823,7 +823,6 @@ namespace com.PrineRex.Utilities
             return value.ToString();
         }
 
-        // From 007's copy of this class (merged here: one copy is built).
         public static string MakeSafeName(string name)
         {
             string scrap = ".\\/:*?\"<>|&()";

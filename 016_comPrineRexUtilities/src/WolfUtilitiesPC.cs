@@ -487,7 +487,7 @@ namespace com.PrineRex.Utilities
 
     }
 
-#if UTILITIES_EVENTS // one copy is built: com.PrineRex.FileLocation.Events (009) is the fuller one
+#if UTILITIES_EVENTS // com.PrineRex.FileLocation.Events is used instead
 	public class Events
 	{
 		private string[] _textlines;
