@@ -5,7 +5,7 @@ using com.PrineRex.Utilities;
 
 namespace com.PrineRex.FileLocation
 {
-    /// <summary>Members of Notes that its callers use and Notes.cs lacks.</summary>
+    /// <summary>Notes: a note kind's name, a note's text, and attaching, finding, removing and opening note files.</summary>
     public partial class Notes
     {
         /// <summary>The kind's own name (the first declared), not one of the other names callers use for it.</summary>
