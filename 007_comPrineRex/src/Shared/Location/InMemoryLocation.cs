@@ -18,7 +18,7 @@ namespace com.PrineRex.Shared.Location
         public ArrayList sensorcodes = new ArrayList();
 
         /// <summary>Holds the unit codes for each column</summary>
-        public ArrayList unitcodescodes = new ArrayList();
+        public ArrayList unitcodes = new ArrayList();
 
         /// <summary>Holds the names/units for each column (string array)</summary>
         public ArrayList columnnames = new ArrayList();
@@ -37,7 +37,7 @@ namespace com.PrineRex.Shared.Location
             this.sensorcodes.Add(Sensors.EncodeSensorCode(sensorid, probeid));
             Units u = new Units();
             int c = u.LookupUnitCode(unit);
-            this.unitcodescodes.Add(c);
+            this.unitcodes.Add(c);
         }
 
         /// <summary>Function to set the row data for this set, T is seconds from start of second precision</summary>
