@@ -1573,19 +1573,19 @@ namespace com.PrineRex.Graph
 			if( forcepath != null && forcepath.Length > 0 )
 				path = forcepath;
 			string axisname = chart1.Axis[0].Title.Text;
-			string col1005 = (string)_table.ExtendedProperties["DataPath"];
-			if( col1005 == null )
-				col1005 = "";
+			string datapath = (string)_table.ExtendedProperties["DataPath"];
+			if( datapath == null )
+				datapath = "";
 
 			string LCZfile = (string)_table.ExtendedProperties["LCZ_PATH"];
 
 			// When an LCZ_PATH property is present, it replaces DataPath.
 			if( LCZfile != null )
-				col1005 = LCZfile;
+				datapath = LCZfile;
 
 			AutoAxisStandards auto = new AutoAxisStandards( path );
 
-			auto.AutoAddToChart( this._primarysensornum, axisname, col1005,
+			auto.AutoAddToChart( this._primarysensornum, axisname, datapath,
 				0, ref this.chart1, ref _constantlinecount, ref _striplinecount, out OAMessage );
 			chart1.ChartFX7Object.AxesY[0].Grids.Interlaced = false;
 
