@@ -218,7 +218,7 @@ namespace com.PrineRex.FileLocation
 							// Code 9000 is shared by unrecognised sensors, so a per-file counter
 							// spreads them over 9000, 9001 and so on to keep each as a separate
 							// key.
-							if (sensornum==9000)
+							if (sensornum==Shared.Sensors.Sensors.UNKNOWNSENSOR)
 								sensornum+=wolfsensorcount++;
 							
 							string sname=loc.ColumnNames[column];
@@ -246,7 +246,7 @@ namespace com.PrineRex.FileLocation
 						// Throws if the table has no Sensor_ property for the column or it is not
 						// an integer.
 						int sensornum=Shared.Sensors.Sensors.NormalizeSensorCode(int.Parse(data.ExtendedProperties["Sensor_"+name].ToString()));
-						if (sensornum==9000)
+						if (sensornum==Shared.Sensors.Sensors.UNKNOWNSENSOR)
 							sensornum+=wolfunknowncount++;
 						
 						if (hasht[sensornum]==null)

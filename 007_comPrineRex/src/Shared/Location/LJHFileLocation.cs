@@ -79,7 +79,7 @@ namespace com.PrineRex.Shared.Location
 
                 // N/A
                 if (rdg.IndexOf("n/a") >= 0) {
-                    return -666666.66;
+                    return DoubleHelper.ERRORVALUE;
                 }
 
                 // LOD
@@ -89,7 +89,7 @@ namespace com.PrineRex.Shared.Location
 
                 // ---
                 if (rdg.IndexOf("---") >= 0) {
-                    return -666666.66;
+                    return DoubleHelper.ERRORVALUE;
                 }
 
                 // <Lt10
@@ -114,7 +114,7 @@ namespace com.PrineRex.Shared.Location
 
                 // ZERO
                 if (rdg.IndexOf("zero") >= 0) {
-                    return -666666.66;
+                    return DoubleHelper.ERRORVALUE;
                 }
 
                 // Increase Precision
@@ -126,7 +126,7 @@ namespace com.PrineRex.Shared.Location
             }
             catch {
             }
-            return -666666.66;
+            return DoubleHelper.ERRORVALUE;
         }
 
         /// <summary>Read a data table, backward compatibility for single data table files (Legacy mode, slow will detect 0 point readings)</summary>
