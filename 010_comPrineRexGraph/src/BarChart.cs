@@ -94,7 +94,7 @@ namespace com.PrineRex.Graph
 			// Column 0 holds the bar names and column 1 the values. The table must carry an
 			// integer string under "Sensor_" plus column 1's name, or Int32.Parse throws and the
 			// form is not built.
-			string linename = (string)table.Columns[1].ColumnName;
+			string linename = table.Columns[1].ColumnName;
 			int primarysensornum = Int32.Parse((string) table.ExtendedProperties["Sensor_"+linename]);
 			if(_primarysensornum <0)
 			{
@@ -693,7 +693,7 @@ namespace com.PrineRex.Graph
 
 			string graphname = this.chart1.Axis[0].Title.Text;
 			// A table without a DataPath property is treated as an empty path.
-			string datapath = (string) _table.ExtendedProperties[(object) "DataPath"];
+			string datapath = (string) _table.ExtendedProperties["DataPath"];
 			if (datapath==null)
 				datapath = "";
 			AutoAxisStandards aas = new AutoAxisStandards(xmlfilespec);

@@ -474,13 +474,13 @@ namespace com.PrineRex.Graph
 				//
 				// Pick tool bar from registry
 				//
-				int advancedtoolbar = (int)(object)RegistryRelated.GetRENTALIXRegistryItem( "AdvancedToolBar",(object)1);
+				int advancedtoolbar = (int)RegistryRelated.GetRENTALIXRegistryItem( "AdvancedToolBar",1);
 				// The registry default is 1, meaning shown. Toolbars appear only in Normal render
 				// mode, but the menu check follows the registry value alone.
 				this.chart1.ToolBar = ( advancedtoolbar != 0 && rendermode == RenderModeType.Normal );
 				this.chart1.ContextMenus = false;
 				this.menuItemAdvOptions.Checked = ( advancedtoolbar != 0 );
-				int commentstoolbar = (int)(object)RegistryRelated.GetRENTALIXRegistryItem( "CommentsToolBar", (object)1);
+				int commentstoolbar = (int)RegistryRelated.GetRENTALIXRegistryItem( "CommentsToolBar", 1);
 				this._chartannotations.ToolBar.Visible = ( commentstoolbar != 0 && rendermode == RenderModeType.Normal );
 				this.menuItemToolbarsAnnotations.Checked = ( commentstoolbar != 0 );
 

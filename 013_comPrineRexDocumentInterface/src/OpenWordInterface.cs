@@ -532,7 +532,7 @@ namespace com.PrineRex.DocumentInterface
                     // value of 100 or more inserts the image at its natural size.
                     if ((forcescale > 20) && (forcescale < 100))
                     {
-                        double scale = (double)forcescale / 100.0;
+                        double scale = forcescale / 100.0;
                         w = w * scale;
                         h = h * scale;
                     }
@@ -550,7 +550,7 @@ namespace com.PrineRex.DocumentInterface
 
                 if ((forcescale > 20) && (forcescale < 100))
                 {
-                    double scale = (double)forcescale / 100.0;
+                    double scale = forcescale / 100.0;
                     w = w * scale;
                     h = h * scale;
                 }
@@ -709,7 +709,7 @@ namespace com.PrineRex.DocumentInterface
 
                 if (columns > pos)
                 {
-                    double ow = minus / (double)(columns-pos);
+                    double ow = minus / (columns-pos);
 
                     for(int i=pos; i < columns;i++)
                     {
@@ -1038,7 +1038,7 @@ namespace com.PrineRex.DocumentInterface
                     double ratio = 0;
                     if (img != null)
                     {
-                        ratio = (double)img.Height / (double)img.Width;
+                        ratio = (double)img.Height / img.Width;
                     }
 
                     // When img is null, the ratio is 0, but newh is never used because the insert

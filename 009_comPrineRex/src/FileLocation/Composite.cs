@@ -165,7 +165,7 @@ namespace com.PrineRex.FileLocation
                 else {
                     _averagedvalues++;
                 }
-                return (Math.Round((double)summedvalue / (double)count, 4));
+                return (Math.Round(summedvalue / count, 4));
             }
             else {
                 // Double.MinValue marks an interval with no samples; callers test for this exact
