@@ -298,8 +298,7 @@ namespace com.PrineRex.Graph
         {
             string alowered = alias.ToLower();
             string cleanA = "";
-            string s = alowered;
-            foreach(char c in s)
+            foreach(char c in alowered)
                 if (!Char.IsWhiteSpace(c) && !Char.IsSymbol(c))
                     cleanA += c;
             
@@ -308,8 +307,7 @@ namespace com.PrineRex.Graph
             {
                 String b = ((String)en.Value).ToLower();
                 string cleanB = "";
-                string ss = b;
-                foreach(char c in ss)
+                foreach(char c in b)
                     if (!Char.IsWhiteSpace(c) && !Char.IsSymbol(c))
                         cleanB += c;
 

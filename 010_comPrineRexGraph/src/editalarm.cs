@@ -329,19 +329,18 @@ namespace com.PrineRex.Graph
 					string color = "";
 					string type = "";
 
-					int j = i;
-					if (c1FlexGridAlarms.Rows[j][0] != null)
-						name = c1FlexGridAlarms.Rows[j][0].ToString();
-					if (c1FlexGridAlarms.Rows[j][1] != null)
-						min = c1FlexGridAlarms.Rows[j][1].ToString();
-					if (c1FlexGridAlarms.Rows[j][2] != null)
-						max = c1FlexGridAlarms.Rows[j][2].ToString();
-					if (c1FlexGridAlarms.Rows[j][3] != null)
-						type = c1FlexGridAlarms.Rows[j][3].ToString();
-					if (c1FlexGridAlarms.Rows[j][4] != null)
-						color = c1FlexGridAlarms.Rows[j][4].ToString();
-					if (c1FlexGridAlarms.Rows[j][5] != null)
-						description = c1FlexGridAlarms.Rows[j][5].ToString();
+					if (c1FlexGridAlarms.Rows[i][0] != null)
+						name = c1FlexGridAlarms.Rows[i][0].ToString();
+					if (c1FlexGridAlarms.Rows[i][1] != null)
+						min = c1FlexGridAlarms.Rows[i][1].ToString();
+					if (c1FlexGridAlarms.Rows[i][2] != null)
+						max = c1FlexGridAlarms.Rows[i][2].ToString();
+					if (c1FlexGridAlarms.Rows[i][3] != null)
+						type = c1FlexGridAlarms.Rows[i][3].ToString();
+					if (c1FlexGridAlarms.Rows[i][4] != null)
+						color = c1FlexGridAlarms.Rows[i][4].ToString();
+					if (c1FlexGridAlarms.Rows[i][5] != null)
+						description = c1FlexGridAlarms.Rows[i][5].ToString();
 
 					double minvalue;
 					if (!double.TryParse(min,out minvalue))

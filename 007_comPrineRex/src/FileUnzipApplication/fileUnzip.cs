@@ -32,13 +32,12 @@ namespace FileUnzipApplication
                 var originalFileBytes = File.ReadAllBytes(fileName);
                 // now decrypt the bytes
                 var originalBytes = decrypt(originalFileBytes);
-                var data1 = originalBytes;
 
                 List<fileData> files;
                 // separate the files from the decrypted data, or from the raw data if that fails
                 try
                 { 
-                    files = separateFiles(data1);
+                    files = separateFiles(originalBytes);
                 }
                 catch
                 {

@@ -242,7 +242,6 @@ namespace com.PrineRex.Shared.Location
 
         public static DataTable[] ReadDataTables(LJH_Holder ljh, string csvdata, string name, bool datesasdouble, bool gpsok, out string errors)
         {
-            bool igpsok = gpsok;
             errors = "";
 
             try {
@@ -344,7 +343,7 @@ namespace com.PrineRex.Shared.Location
                         }
 
                         bool add = true;
-                        if (igpsok == false && Sensors.IsGPS(cd)) {
+                        if (gpsok == false && Sensors.IsGPS(cd)) {
                             add = false;
 
                             // Add the column to the skip list but only when needed
@@ -382,7 +381,7 @@ namespace com.PrineRex.Shared.Location
                         int width = data.Length - 1;
 
                         // Allow skips for transparent, data excluded gps columns
-                        if (igpsok || skips.Count == 0) {
+                        if (gpsok || skips.Count == 0) {
                             if (width != t.Columns.Count) {
                                 errors = "Column width mismatch";
                                 return null;
@@ -420,7 +419,7 @@ namespace com.PrineRex.Shared.Location
                         }
 
                         // Included transparent columns or no skip columns
-                        if (igpsok || skips.Count == 0) {
+                        if (gpsok || skips.Count == 0) {
                             t.Rows.Add(itemArray);
                         }
                         else {
