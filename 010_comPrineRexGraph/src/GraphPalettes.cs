@@ -56,7 +56,7 @@ namespace com.PrineRex.Graph
                 int x = PaletteNum;
                 // An index past the end of Palettes falls back to 0, so a stored value of 11 or
                 // more shows the first scheme.
-                if (x > ((string[])GraphPalettes.Palettes).Length-1)
+                if (x > GraphPalettes.Palettes.Length-1)
                     x = 0;
 
                 string[] paletteNames = { "Natural.Sky", 
