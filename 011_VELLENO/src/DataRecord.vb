@@ -667,7 +667,7 @@ Module DataRecords
                 Dim fv As Double = fround
                 ' channelData is an array, so this write reaches the caller's record even though
                 ' rec is passed ByVal. The cumulative FT3 column reads it.
-                rec.channelData(ix).chFt3 = CType(fround, Single)
+                rec.channelData(ix).chFt3 = fround
                 row.Item(colName) = fv.ToString("N0")      ' NOTE - may need to add mod() which cannot be done
             End If
         Next
@@ -704,7 +704,7 @@ Module DataRecords
                 End If
                 Dim fv As Double = fround
                 ' Written back for the cumulative M3 column, as in the FT3 version.
-                rec.channelData(ix).chM3 = CType(fround, Single)
+                rec.channelData(ix).chM3 = fround
                 row.Item(colName) = fv.ToString("N0")      ' NOTE - may need to add mod() which cannot be done
             End If
         Next

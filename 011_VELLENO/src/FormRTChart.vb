@@ -21,12 +21,12 @@ Public Class FormRTChart
     ''' Written to mbrDelaySec on the TCP path. The USB recipe uses the same 3 seconds as a literal.
     ''' </summary>
     Private DelayTimeSec = 3
-    Private dirtyData = CBool(False)
+    Private dirtyData = False
     Private OpenedFilename As String = "NewGraph"
-    Private LogRtData = CBool(False)
+    Private LogRtData = False
     Private chartData As ChartData 'The data for this chart
     Private ViewTimeSeconds
-    Private DragAnnotation = CBool(False)
+    Private DragAnnotation = False
     Private DragObj As TextObj
     Private DragObjIdx As Integer = 0
     ''' <summary>
@@ -262,7 +262,7 @@ Public Class FormRTChart
             OpenedFilename = Path.GetFileName(fname)
             Me.Text = "Real-Time Graph - " & OpenedFilename
             CreateChart()
-            dirtyData = CBool(False)
+            dirtyData = False
         End If
     End Sub
 
@@ -272,7 +272,7 @@ Public Class FormRTChart
     ''' </summary>
     Private Function SaveData()
         Dim fname As String
-        Dim SaveCompleted = CBool(False)
+        Dim SaveCompleted = False
         If File.Exists(My.Settings.lastOpenedFile) Then
             SaveFileDialog1.InitialDirectory = Path.GetDirectoryName(My.Settings.lastOpenedFile)
         End If
@@ -291,7 +291,7 @@ Public Class FormRTChart
                     serializer.Serialize(writer, chartData)
                     OpenedFilename = Path.GetFileName(fname)
                     Me.Text = "Real-Time Graph - " & OpenedFilename
-                    dirtyData = CBool(False) ' this file has all saved data
+                    dirtyData = False ' this file has all saved data
                     SaveCompleted = True
                 Catch ex As Exception
                     MessageBox.Show("Error Saving Graph Data")
@@ -316,7 +316,7 @@ Public Class FormRTChart
 
     Private Function SendUsbMsg(msg As NetUsb.MESSAGES) As Boolean
         '-Send usb message and wait. Max tries is USBRetries-
-        Static aborted = CBool(False)
+        Static aborted = False
         Dim success As Boolean = False
         If aborted Then
             Return False
@@ -334,12 +334,12 @@ Public Class FormRTChart
     ''' </summary>
     Private Sub StopSampling()
         If chartData.ChartSetup.ComLink = ComLink.USB Then
-            TimerGetData.Enabled = CBool(False) '[StopSampling]
+            TimerGetData.Enabled = False '[StopSampling]
             If (FormMainVELLENO.UsbDevice.SpecifiedDevice IsNot Nothing) Then
                 SendUsbMsg(NetUsb.MESSAGES.ACMD_GUI_STOP_SAMPLING)
             End If
         Else
-            TimerGetData.Enabled = CBool(False) '[StopSampling]
+            TimerGetData.Enabled = False '[StopSampling]
             If (mbMaster IsNot Nothing) Then 'stop sampling
                 Try
                     mbMaster.WriteMultipleRegisters(mbSlaveId, mbRegisters.SamplingStartStop, ModBusUtilities.ToRegs(CUShort(0)))
@@ -564,7 +564,7 @@ Public Class FormRTChart
                 ' turn on y2 axis if any data and signal redraw
                 zg.GraphPane.Y2Axis.IsVisible = AnyY2Data()
                 myChart.UpdateAxis(Nothing, 0, True)
-                dirtyData = CBool(True)
+                dirtyData = True
             End If
         Catch ex As Exception
             StopSampling()
@@ -642,7 +642,7 @@ Public Class FormRTChart
             ' turn on y2 axis if any data and signal redraw
             zg.GraphPane.Y2Axis.IsVisible = AnyY2Data()
             myChart.UpdateAxis(Nothing, 0, True)
-            dirtyData = CBool(True)
+            dirtyData = True
         End If
 
     End Sub
@@ -664,7 +664,7 @@ Public Class FormRTChart
             chartData.ClearTraceData()
             OpenedFilename = "NewGraph"
             CreateChart()
-            dirtyData = CBool(False)
+            dirtyData = False
         End If
     End Sub
 
@@ -692,7 +692,7 @@ Public Class FormRTChart
         val = New PointPair(x, y)
         ' A double-click follows a MouseDown that may have started a drag, so the drag is
         ' cancelled here.
-        DragAnnotation = CBool(False)
+        DragAnnotation = False
 
         ' check if clicking on a text object moves it.  Dblclick lets you change text and delete
         zg.GraphPane.FindNearestObject(pt, CreateGraphics, nearestObj, nearestIndex)
@@ -709,12 +709,12 @@ Public Class FormRTChart
                 Select Case newAnnotation.ShowDialog
                     Case System.Windows.Forms.DialogResult.OK
                         OTextObj = OAnnotationObj.TextObj
-                        dirtyData = CBool(True)
+                        dirtyData = True
                     Case System.Windows.Forms.DialogResult.Abort ' user asked to delete
                         ' Remove from both lists at the same index so the two stay aligned.
                         zg.GraphPane.GraphObjList.RemoveAt(nearestIndex)
                         chartData.TraceData.Annotations.RemoveAt(nearestIndex)
-                        dirtyData = CBool(True)
+                        dirtyData = True
                     Case Else
                 End Select
             End Using
@@ -730,7 +730,7 @@ Public Class FormRTChart
                             zg.GraphPane.GraphObjList.Add(newAnnotation.AnnoObj.TextObj)
                             chartData.TraceData.Annotations.Add(newAnnotation.AnnoObj)
                             zg.Invalidate()
-                            dirtyData = CBool(True)
+                            dirtyData = True
                         End If
                     Case Else
                 End Select
@@ -749,7 +749,7 @@ Public Class FormRTChart
 
         If TypeOf nearestObject Is TextObj Then
             DragObj = DirectCast(nearestObject, TextObj)
-            DragAnnotation = CBool(True)
+            DragAnnotation = True
             ' Returning True tells ZedGraph the press is handled, so its own pan or zoom does not
             ' start.
             Return True
@@ -779,7 +779,7 @@ Public Class FormRTChart
 
     Private Function zg_MouseUpEvent(sender As ZedGraphControl, e As MouseEventArgs) As Boolean Handles zg.MouseUpEvent
         If DragAnnotation Then
-            DragAnnotation = CBool(False)
+            DragAnnotation = False
             ' DragObjIdx came from FindNearestObject on GraphObjList and reaches Annotations
             ' through the same index alignment.
             chartData.TraceData.Annotations(DragObjIdx).TextObj = DragObj
@@ -797,8 +797,7 @@ Public Class FormRTChart
 
     Private Sub ButtonLogData_Click(sender As Object, e As EventArgs) Handles ButtonLogData.Click
         Dim fname As String
-        Dim SaveCompleCtd = CBool(False)
-        If LogRtData = CBool(False) Then
+        If LogRtData = False Then
             If File.Exists(My.Settings.lastOpenedFile) Then
                 SaveFileDialogLog.InitialDirectory = Path.GetDirectoryName(My.Settings.lastOpenedFile)
             End If
@@ -812,7 +811,7 @@ Public Class FormRTChart
                 ' header row.
                 LogDataWriter = System.IO.File.AppendText(fname)
                 LogHeader()
-                LogRtData = CBool(True)
+                LogRtData = True
                 ButtonLogData.BackColor = Color.PaleVioletRed
                 ButtonLogData.Text = "Logging"
             End If
@@ -827,7 +826,7 @@ Public Class FormRTChart
             ' Closing the writer flushes the rows, and the LogRtData flag keeps it from closing
             ' twice.
             LogDataWriter.Close()
-            LogRtData = CBool(False)
+            LogRtData = False
         End If
     End Sub
     Private Sub LogHeader()
