@@ -291,9 +291,6 @@ Module DataRecords
     Public Const MAX_CHANNELS As Integer = 16
     Public Const TMP_NO_DEVICE As Integer = 999
     Public Const TMP_DEVICE_ERR As Integer = 998
-    ''' <summary>
-    ''' RhFormat tests the same 0 and 1 as literals, so changing these values means changing it too.
-    ''' </summary>
     Public Const RH_NO_DEVICE As Integer = 0
     Public Const RH_DEVICE_ERR As Integer = 1
     
@@ -851,9 +848,9 @@ Module DataRecords
     '
     Public Function RhFormat(rh As UInt16) As String
         ' A real reading of 0 or 1 percent is shown as a sensor status, not as a number.
-        If (rh = 1) Then
+        If (rh = RH_DEVICE_ERR) Then
             Return "Sens. Err"
-        ElseIf (rh = 0) Then
+        ElseIf (rh = RH_NO_DEVICE) Then
             Return "No Sensor"
         End If
         Return rh.ToString

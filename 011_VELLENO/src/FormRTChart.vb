@@ -517,7 +517,7 @@ Public Class FormRTChart
                             yVal = mbMaster.ReadHoldingRegisters(mbSlaveId, mbRegisters.Temp, 1)
                             ' The register holds tenths of a degree Celsius, and 998 or above is
                             ' not plotted. Example: 235 gives 23.5 °C and 74.3 °F.
-                            If yVal(0) < 998 Then
+                            If yVal(0) < TMP_DEVICE_ERR Then
                                 yVal = yVal(0) / 10
                                 ' Index 1 holds Celsius and index 0 Fahrenheit. CreateChart picks
                                 ' the list by ChartSetup.TempUnits, so those enum values must keep
@@ -602,7 +602,7 @@ Public Class FormRTChart
                         yVal = GuiMessages.mbDr.tempDecC
                         ' This follows the same tenths-of-a-degree rule as the TCP path. The
                         ' logged value is Fahrenheit when valid, otherwise the raw reading.
-                        If yVal < 998 Then
+                        If yVal < TMP_DEVICE_ERR Then
                             yVal = yVal / 10
                             chartData.TraceData.TempTraces(1).Add(New PointPair(Xnow, CDbl(yVal))) 'celsius
                             yVal = ((yVal * 9) / 5) + 32
