@@ -26,7 +26,7 @@ namespace com.PrineRex.Reports
             // The check looks for the "{\rtf1\" control word itself and ignores case. Input such
             // as "circa" does not match, and a null input throws.
             if (input.ToLower().Contains(
-                ((string)@"{\" + (string)@"rtf1\")))   //0.1.4 bug fixed CODE will find 'circa'            
+                (@"{\" + @"rtf1\")))   //0.1.4 bug fixed CODE will find 'circa'            
                 return true;
             
             return false;

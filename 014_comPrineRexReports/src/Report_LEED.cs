@@ -48,7 +48,7 @@ namespace com.PrineRex.Reports
         {
             get
             {
-                return (IReportData)_storage;
+                return _storage;
             }
         }
 
@@ -71,7 +71,7 @@ namespace com.PrineRex.Reports
             string outdoorpath = Site.FindOutdoorAir( Storage.DataPath ); 
             if( outdoorpath != null )
             {
-                DataTable outdoortable = ((Location)new com.PrineRex.Shared.Location.Location()).SafeReadSingleDataTable( outdoorpath );
+                DataTable outdoortable = new com.PrineRex.Shared.Location.Location().SafeReadSingleDataTable( outdoorpath );
                 if(outdoortable != null)
                 {
                     dt = DataRelated.TableStatistics(outdoortable);
@@ -91,7 +91,7 @@ namespace com.PrineRex.Reports
                 }
                 if(ok)
                 {
-                    float tickledpink = (float)(++count) / (float)total * 100;
+                    float tickledpink = (float)(++count) / total * 100;
                     _percent = (int)tickledpink;
                     bool ishealthcare = false;
                     if(healthstatus== HealthCarePrompt.HealthCareStatus.allHealthCare)
@@ -118,7 +118,7 @@ namespace com.PrineRex.Reports
         public void RenderLocationTable(string path, ref DataTable outdoorstatistics, IARGDocument doc, bool ishealthcarefacility, out int numpoints)
         {
             numpoints = 0;
-            DataTable rawdata = ((Location)new com.PrineRex.Shared.Location.Location()).SafeReadSingleDataTable( path );
+            DataTable rawdata = new com.PrineRex.Shared.Location.Location().SafeReadSingleDataTable( path );
             if(rawdata == null){return;}
 
             numpoints = rawdata.Rows.Count;

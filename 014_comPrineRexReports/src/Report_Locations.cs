@@ -150,7 +150,7 @@ namespace com.PrineRex.Reports
 				{
 					// process this file..
 					// track progress
-					float fper = (float)(++counter) / (float)total * 100.0f;
+					float fper = (float)(++counter) / total * 100.0f;
 					_percent = (int)(fper);
 
 					// print table..			

@@ -183,7 +183,7 @@ namespace com.PrineRex.Reports
             for (int siten = 0; siten < sites.Count; siten++)
             {
                 // For example, with 4 sites the progress reads 0, 25, 50 and 75 percent.
-                float pi = (float)100 * ((float)siten / (float)sites.Count);
+                float pi = 100 * ((float)siten / sites.Count);
                 _percent = (int)pi;
                 string nam = Site.SiteName(_storage.DataPath, sites[siten]);
 

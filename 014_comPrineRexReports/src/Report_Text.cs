@@ -106,7 +106,7 @@ namespace com.PrineRex.Reports
 		{
 			get
 			{
-				return (IReportData) this._storage;
+				return this._storage;
 			}
 		}
 		public Report_Text( string data, string headline, FontType headstyle, Report_Text_Storage.LinkTypes link )

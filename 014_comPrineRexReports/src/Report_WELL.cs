@@ -125,7 +125,7 @@ public IReportData Storage
 
 
                         count++;
-                        float fr = ((float)count / (float)numlocations) * 100;
+                        float fr = ((float)count / numlocations) * 100;
                         _percent = (int)fr;
 
 
@@ -204,7 +204,7 @@ public IReportData Storage
             DataRelated.TableDateAndSpan(d, out first, out last, out span);
             TimeSpan totalspan = last - first;
 
-            DataTable s = (DataTable)DataRelated.TableStatistics(DataRelated.TimeTruncate_LastSpan(d,null, new TimeSpan(4, 0, 0),false));
+            DataTable s = DataRelated.TableStatistics(DataRelated.TimeTruncate_LastSpan(d,null, new TimeSpan(4, 0, 0),false));
             doc.AddParagraph("Total time of test " + StringRelated.FormatUnEvenSpan_short(totalspan), FontType.Normal);
             doc.AddParagraphBreak();
 

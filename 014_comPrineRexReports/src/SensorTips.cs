@@ -426,7 +426,7 @@ namespace com.PrineRex.Reports
                 for (int i = 0; i < categories.Length; i++)
                 {
 
-                    string categ = (string)categories[i];
+                    string categ = categories[i];
 
                     string[] ss = GetParametersForCategory(categ);
                     if (ss != null)
