@@ -91,8 +91,8 @@ namespace com.PrineRex.Reports
                 }
                 if(ok)
                 {
-                    float tickledpink = (float)(++count) / total * 100;
-                    _percent = (int)tickledpink;
+                    float fper = (float)(++count) / total * 100;
+                    _percent = (int)fper;
                     bool ishealthcare = false;
                     if(healthstatus== HealthCarePrompt.HealthCareStatus.allHealthCare)
                     {

@@ -182,31 +182,31 @@ namespace com.PrineRex.Reports
                     string input = _storage.body;
                     out1 = "The information in this section can be edited in the Company Info Editor when the report is generated. You may select Edit Company Info from the Settings menu to update the information for inclusion in all reports. Specific Staff Bios are selected during report generation. Alternatively, you may edit the text after the report has been generated.";
 
-                    string mad = null;
+                    string selectionhint = null;
                     if (input.LastIndexOf("<<STAFFBIOS>>") >= 0)
                     {
-                        mad = "Specific Staff Bios are selected during report generation.";
+                        selectionhint = "Specific Staff Bios are selected during report generation.";
                     }
                     if (input.LastIndexOf("<<AUTHOR>>") >= 0)
                     {
-                        mad = "Specific Authors are selected during report generation.";
+                        selectionhint = "Specific Authors are selected during report generation.";
                     }
                     if (input.LastIndexOf("<<INVESTIGATOR>>") >= 0)
                     {
-                        mad = "Specific Investigatorsare selected during report generation.";
+                        selectionhint = "Specific Investigatorsare selected during report generation.";
                     }
                     if (input.LastIndexOf("<<COMPANY") >= 0)
                     {
-                        mad = "";
+                        selectionhint = "";
                     }
 
-                    // A null mad means none of these tags was found, so the longer default text
+                    // A null selectionhint means none of these tags was found, so the longer default text
                     // stays.
-                    if (mad != null)
+                    if (selectionhint != null)
                     {
                         out1 = "The information in this section can be edited in the Company Info Editor when the report is generated. ";
                         out1 += "You may also select Edit Company Info from the Settings menu to update the information that will be included in all reports. ";
-                        out1 += mad;
+                        out1 += selectionhint;
                     }
 
                     // Client or site tags override every company hint, because that data is edited
@@ -216,7 +216,7 @@ namespace com.PrineRex.Reports
                         out1 = "The information in this section can be edited in the Site Information editor when the report is generated.";
                     }
 
-                    // Reached only when a COMPANY tag set mad to empty and no client or site tag
+                    // Reached only when a COMPANY tag set selectionhint to empty and no client or site tag
                     // was found.
                     if (out1.Length == 0)
                     {
