@@ -1693,20 +1693,20 @@ namespace com.PrineRex.RENTALIX
 
             for (int i = 0; i < this._args.Length; i++)
             {
-                String sss = _args[i]; ;
-                consol += sss;
+                String arg = _args[i]; ;
+                consol += arg;
                 consol += " ";
                 // Each argument that names an existing file goes to SmartOpenFiles.
-                if (System.IO.File.Exists(sss))
+                if (System.IO.File.Exists(arg))
                 {
-                    _logger.Add("TRY ADDING " + sss,ErrorLogger.ErrorType.Info,"MAINFORM");  
-                    if (!SmartOpenFiles(sss))
-                        AddLocationForm(sss);
+                    _logger.Add("TRY ADDING " + arg,ErrorLogger.ErrorType.Info,"MAINFORM");  
+                    if (!SmartOpenFiles(arg))
+                        AddLocationForm(arg);
                 }
                 else
                 {
                     cmdlinebad = true;
-                    _logger.Add("DOES NOT EXIST= " + sss, ErrorLogger.ErrorType.Info, "MAINFORM");
+                    _logger.Add("DOES NOT EXIST= " + arg, ErrorLogger.ErrorType.Info, "MAINFORM");
                 }
             }
 

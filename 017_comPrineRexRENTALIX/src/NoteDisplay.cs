@@ -300,9 +300,9 @@ namespace com.PrineRex.RENTALIX
         {
             for (int i = 0; i < _panels.Count; i++)
             {
-                Panel ppp = (Panel)_panels[i];
+                Panel panel = (Panel)_panels[i];
 
-                ppp.BorderStyle = BorderStyle.None; // no border
+                panel.BorderStyle = BorderStyle.None; // no border
             }
 
         }
@@ -317,15 +317,15 @@ namespace com.PrineRex.RENTALIX
             {
                 for (int i = 0; i < _panels.Count; i++)
                 {
-                    Panel ppp = (Panel)_panels[i];
+                    Panel panel = (Panel)_panels[i];
 
                     if (i == sel)
                     {
-                        ppp.BorderStyle = BorderStyle.FixedSingle;
+                        panel.BorderStyle = BorderStyle.FixedSingle;
                     }
                     else
                     {
-                        ppp.BorderStyle = BorderStyle.None; // no border
+                        panel.BorderStyle = BorderStyle.None; // no border
                     }
 
                 }
@@ -414,11 +414,11 @@ namespace com.PrineRex.RENTALIX
                     if (i >= this._maxattachedindex + 1)
                         isattached = false;
 
-                    Panel ppp = (Panel)_panels[i];
-                    NoteButton bbb = (NoteButton)_icons[i];
+                    Panel panel = (Panel)_panels[i];
+                    NoteButton icon = (NoteButton)_icons[i];
 
-                    h = ppp.Height;
-                    w = ppp.Width;
+                    h = panel.Height;
+                    w = panel.Width;
 
                     // Unattached notes always start a new row with an extra 3 px gap, and
                     // _seplineat records that boundary. With no attached notes this applies to
@@ -448,16 +448,16 @@ namespace com.PrineRex.RENTALIX
                     {
                         // The first panel whose row falls below the control is hidden, and layout
                         // stops there.
-                        ppp.Visible = false;
+                        panel.Visible = false;
                         break;
                     }
 
-                    ppp.Location = new System.Drawing.Point(x, y);
+                    panel.Location = new System.Drawing.Point(x, y);
 
                     if (i >= offset)
                     {
 
-                        ppp.Visible = true;
+                        panel.Visible = true;
 
                         x = x + w + dx_space;
 
@@ -466,17 +466,17 @@ namespace com.PrineRex.RENTALIX
 
                         if (isattached == true)
                         {
-                            bbb.Picture = this.imageListAddAttached.Images[1]; //attachedl
+                            icon.Picture = this.imageListAddAttached.Images[1]; //attachedl
                         }
                         else
                         {
-                            bbb.Picture = this.imageListAddAttached.Images[0]; // add
+                            icon.Picture = this.imageListAddAttached.Images[0]; // add
                         }
 
                     }
                     else
                     {
-                        ppp.Visible = false;
+                        panel.Visible = false;
                     }
                 }
             }

@@ -306,21 +306,21 @@ namespace com.PrineRex.RENTALIX
             _sitenotedisplay.ShowThumbs(checkBoxThumbs.Checked);
             _locnotedisplay.ShowThumbs(checkBoxThumbs.Checked);
 
-            int tvv = 0;
+            int thumbs = 0;
             if(checkBoxThumbs.Checked)
             {
-                tvv = 1;
+                thumbs = 1;
             }
             // Stored as 1 or 0 under "NM:Thumbs", so DefaultThumbState restores it after every
             // rebuild and on the next opening of the dialog.
-            com.PrineRex.Utilities.RegistryRelated.WriteRENTALIXRegistryItem("NM:Thumbs", tvv);
+            com.PrineRex.Utilities.RegistryRelated.WriteRENTALIXRegistryItem("NM:Thumbs", thumbs);
         }
 
         void DefaultThumbState()
         {
             // A missing value defaults to 0, which means off; any positive value means on.
-            int tvv = (int)com.PrineRex.Utilities.RegistryRelated.GetRENTALIXRegistryItem("NM:Thumbs",0);
-            checkBoxThumbs.Checked = tvv > 0;
+            int thumbs = (int)com.PrineRex.Utilities.RegistryRelated.GetRENTALIXRegistryItem("NM:Thumbs",0);
+            checkBoxThumbs.Checked = thumbs > 0;
            
             // Setting Checked raises CheckedChanged only when the value changes, so ShowThumbs is
             // also called directly to cover the unchanged case.
