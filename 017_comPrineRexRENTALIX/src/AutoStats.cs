@@ -83,7 +83,7 @@ namespace com.PrineRex.RENTALIX
             InitializeComponent();
             // Only 7, 14 and 21 check a button. Any other stored value leaves all three unchecked,
             // and GO then falls back to 21 days.
-            int registrylimit = (int)RegistryRelated.GetRENTALIXRegistryItem("AutoStatLimit", (int)7);
+            int registrylimit = (int)RegistryRelated.GetRENTALIXRegistryItem("AutoStatLimit", 7);
             if (registrylimit == 7) { radioButtonLastWeek.Checked = true; }
             if (registrylimit == 14) { radioButtonLast2Weeks.Checked = true; }
             if (registrylimit == 21) { radioButton3Weeks.Checked = true; }

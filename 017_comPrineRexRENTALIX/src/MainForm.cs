@@ -1189,12 +1189,12 @@ namespace com.PrineRex.RENTALIX
             {
                 // Result files (.htm) open with the shell, and experiments open in their own
                 // window. Neither is added to the recent list or changes the last path.
-                if (((string)DirectoryRelated.GetExt(filename)).ToLower().CompareTo("htm") == 0)
+                if (DirectoryRelated.GetExt(filename).ToLower().CompareTo("htm") == 0)
                 {
                     Process.Start(filename);
                     return;
                 }
-                if (((string)DirectoryRelated.GetExt(filename)).ToLower().CompareTo("exp") == 0)
+                if (DirectoryRelated.GetExt(filename).ToLower().CompareTo("exp") == 0)
                 {
                     var frm = new ExperimentNoteForm(filename, _logger);
                     frm.Show();

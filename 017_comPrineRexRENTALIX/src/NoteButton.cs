@@ -269,7 +269,7 @@ namespace com.PrineRex.RENTALIX
 				// Pure green pixels are keyed out as transparent. The image is drawn unscaled from
 				// the top-left corner.
 				Color color = Color.FromArgb(0, 255, 0);
-				imageAttributes.SetColorKey((Color) color, (Color) color);
+				imageAttributes.SetColorKey(color, color);
 				Rectangle destRect = new Rectangle(0, 0, size.Width, size.Height);
 				e.Graphics.DrawImage(_image, destRect, 0, 0, size.Width, size.Height, GraphicsUnit.Pixel, imageAttributes);
 				

@@ -163,7 +163,7 @@ namespace com.PrineRex.RENTALIX
                 Rectangle partrect = new Rectangle();
                 if (imlist != null && _def.iconindex >= 0)
                 {
-                    dy = (int)(_rectangle.Height/2);
+                    dy = _rectangle.Height/2;
                     partrect = new Rectangle(
                         _rectangle.X,
                         _rectangle.Y,
@@ -182,7 +182,7 @@ namespace com.PrineRex.RENTALIX
                     a.SetColorKey(from,from);
                     g.DrawImage(img,rimg,0,0,rimg.Width,rimg.Height,GraphicsUnit.Pixel,a);
                 }
-                dy = (int)(_rectangle.Height/2);
+                dy = _rectangle.Height/2;
                 partrect = new Rectangle(
                     _rectangle.X,
                     _rectangle.Y + dy,
@@ -240,7 +240,7 @@ namespace com.PrineRex.RENTALIX
                 def.standard = TranslateTileColor("STEEL");
                 def.action = "OPEN";
                 def.text = "Open Site or|Location File";
-                def.iconindex = (int)0;
+                def.iconindex = 0;
                 SetUsageOnEmpty(def.action,500);
                 def.usage = GetUsage(def.action);
                 tileslist.Add(def);
@@ -249,7 +249,7 @@ namespace com.PrineRex.RENTALIX
                 def.standard = TranslateTileColor("CRIMSOM");
                 def.action = "TRANSFER";
                 def.text = "Download from|PrineRex Meter";
-                def.iconindex = (int)2;
+                def.iconindex = 2;
                 SetUsageOnEmpty(def.action,300);
                 def.usage = GetUsage(def.action);
                 tileslist.Add(def);
@@ -258,7 +258,7 @@ namespace com.PrineRex.RENTALIX
                 def.standard = TranslateTileColor("TEAL");
                 def.action = "GRAPH";
                 def.text = "Create Graphs|From Data";
-                def.iconindex = (int)12;
+                def.iconindex = 12;
                 SetUsageOnEmpty(def.action,200);
                 def.usage = GetUsage(def.action);
                 tileslist.Add(def);
@@ -267,7 +267,7 @@ namespace com.PrineRex.RENTALIX
                 def.standard = TranslateTileColor("BROWN");
                 def.action = "DSXMDL";
                 def.text = "Download from|DirectSense XM|Datalogging Probe";
-                def.iconindex = (int)27;
+                def.iconindex = 27;
                 SetUsageOnEmpty(def.action,290);
                 def.usage = GetUsage(def.action);
                 tileslist.Add(def);
@@ -276,7 +276,7 @@ namespace com.PrineRex.RENTALIX
                 def.standard = TranslateTileColor("COBALT");
                 def.action = "GRAPHOPTIONS";
                 def.text = "Set Graph Options";
-                def.iconindex = (int)15;
+                def.iconindex = 15;
                 SetUsageOnEmpty(def.action,198);
                 def.usage = GetUsage(def.action);
                 tileslist.Add(def);
@@ -285,7 +285,7 @@ namespace com.PrineRex.RENTALIX
                 def.standard = TranslateTileColor("PRINEREX");
                 def.action = "GWL";
                 def.text = "Download from|PrineRexLive|Cloud-based System";
-                def.iconindex = (int)3;
+                def.iconindex = 3;
                 SetUsageOnEmpty(def.action,210);
                 def.usage = GetUsage(def.action);
                 tileslist.Add(def);
@@ -297,7 +297,7 @@ namespace com.PrineRex.RENTALIX
                 def.standard = TranslateTileColor("LIME");
                 def.action = "PRINT";
                 def.text = "Print";
-                def.iconindex = (int)1;
+                def.iconindex = 1;
                 SetUsageOnEmpty(def.action,190);
                 def.usage = GetUsage(def.action);
                 tileslist.Add(def);
@@ -306,7 +306,7 @@ namespace com.PrineRex.RENTALIX
                 def.standard = TranslateTileColor("ORANGE");
                 def.action = "EXPORT";
                 def.text = "Export to|Excel";
-                def.iconindex = (int)5;
+                def.iconindex = 5;
                 SetUsageOnEmpty(def.action,185);
                 def.usage = GetUsage(def.action);
                 tileslist.Add(def);
@@ -315,7 +315,7 @@ namespace com.PrineRex.RENTALIX
                 def.standard = TranslateTileColor("INDIGO");
                 def.action = "ARG";
                 def.text = "Advanced|Report|Generator";
-                def.iconindex = (int)9;
+                def.iconindex = 9;
                 SetUsageOnEmpty(def.action,240);
                 def.usage = GetUsage(def.action);
                 tileslist.Add(def);
@@ -324,7 +324,7 @@ namespace com.PrineRex.RENTALIX
                 def.standard = TranslateTileColor("OLIVE");
                 def.action = "COMPSTATS";
                 def.text = "Comparative|Stats";
-                def.iconindex = (int)10;
+                def.iconindex = 10;
                 SetUsageOnEmpty(def.action,175);
                 def.usage = GetUsage(def.action);
                 tileslist.Add(def);
@@ -333,7 +333,7 @@ namespace com.PrineRex.RENTALIX
                 def.standard = TranslateTileColor("STEEL");
                 def.action = "COMPARE";
                 def.text = "Compare|Location Files";
-                def.iconindex = (int)11;
+                def.iconindex = 11;
                 SetUsageOnEmpty(def.action,170);
                 def.usage = GetUsage(def.action);
                 tileslist.Add(def);
@@ -343,7 +343,7 @@ namespace com.PrineRex.RENTALIX
                 def.standard = TranslateTileColor("CYAN");
                 def.action = "ATTACHPHOTO";
                 def.text = "Attach|Photo";
-                def.iconindex = (int)6;
+                def.iconindex = 6;
                 SetUsageOnEmpty(def.action,165);
                 def.usage = GetUsage(def.action);
                 tileslist.Add(def);
@@ -352,7 +352,7 @@ namespace com.PrineRex.RENTALIX
                 def.standard = TranslateTileColor("EMERALD");
                 def.action = "SITETABLE";
                 def.text = "Create Summary|Table from Site";
-                def.iconindex = (int)13;
+                def.iconindex = 13;
                 SetUsageOnEmpty(def.action,160);
                 def.usage = GetUsage(def.action);
                 tileslist.Add(def);
@@ -361,7 +361,7 @@ namespace com.PrineRex.RENTALIX
                 def.standard = TranslateTileColor("BROWN");
                 def.action = "NOTEMANAGER";
                 def.text = "Note Manager";
-                def.iconindex = (int)21;
+                def.iconindex = 21;
                 SetUsageOnEmpty(def.action,155);
                 def.usage = GetUsage(def.action);
                 tileslist.Add(def);
@@ -370,7 +370,7 @@ namespace com.PrineRex.RENTALIX
                 def.standard = TranslateTileColor("AMBER");
                 def.action = "ENERGYEFF";
                 def.text = "Energy Savings|IAQ Balance";
-                def.iconindex = (int)19;
+                def.iconindex = 19;
                 SetUsageOnEmpty(def.action,150);
                 def.usage = GetUsage(def.action);
                 tileslist.Add(def);
@@ -380,7 +380,7 @@ namespace com.PrineRex.RENTALIX
                 def.standard = TranslateTileColor("CRIMSOM");
                 def.action = "EMAILSUPPORT";
                 def.text = "Email Technical|Support Request";
-                def.iconindex = (int)14;
+                def.iconindex = 14;
                 // The seed here is the tile width constant, 140, and on line 400 it is the tile
                 // height constant, 120, so changing the layout constants also changes these
                 // default orderings.
@@ -392,7 +392,7 @@ namespace com.PrineRex.RENTALIX
                 def.standard = TranslateTileColor("PRINEREX");
                 def.action = "NEWS";
                 def.text = "PrineRex|News";
-                def.iconindex = (int)7;
+                def.iconindex = 7;
                 SetUsageOnEmpty(def.action,135);
                 def.usage = GetUsage(def.action);
                 tileslist.Add(def);
@@ -401,7 +401,7 @@ namespace com.PrineRex.RENTALIX
                 def.standard = TranslateTileColor("AMBER");
                 def.action = "PC3016DOWNLOAD";
                 def.text = "Download from|PC-3016|Particle Counter";
-                def.iconindex = (int)22;
+                def.iconindex = 22;
                 SetUsageOnEmpty(def.action,201);
                 def.usage = GetUsage(def.action);
                 tileslist.Add(def);
@@ -410,7 +410,7 @@ namespace com.PrineRex.RENTALIX
                 def.standard = TranslateTileColor("ORANGE");
                 def.action = "PC4000DOWNLOAD";
                 def.text = "Download from|PC-3500/4000/5000|Particle Counter";
-                def.iconindex = (int)22;
+                def.iconindex = 22;
                 SetUsageOnEmpty(def.action,202);
                 def.usage = GetUsage(def.action);
                 tileslist.Add(def);
@@ -419,7 +419,7 @@ namespace com.PrineRex.RENTALIX
                 def.standard = TranslateTileColor("ORANGE");
                 def.action = "PC4000CAL";
                 def.text = "Calibrate|PC-3500/4000/5000|Particle Counter";
-                def.iconindex = (int)26;
+                def.iconindex = 26;
                 SetUsageOnEmpty(def.action,STANDARDTILEHEIGHT);
                 def.usage = GetUsage(def.action);
                 tileslist.Add(def);
@@ -431,7 +431,7 @@ namespace com.PrineRex.RENTALIX
                     TranslateTileColor("INDIGO");
                 def.action = "TIMEFORMAT";
                 def.text = "Set Time Format";
-                def.iconindex = (int)16;
+                def.iconindex = 16;
                 SetUsageOnEmpty(def.action,119);
                 def.usage = GetUsage(def.action);
                 tileslist.Add(def);
@@ -440,7 +440,7 @@ namespace com.PrineRex.RENTALIX
                 def.standard = TranslateTileColor("CRIMSOM");
                 def.action = "ALARMS";
                 def.text = "Edit High and|Low Alarms";
-                def.iconindex = (int)25;
+                def.iconindex = 25;
                 SetUsageOnEmpty(def.action,119);
                 def.usage = GetUsage(def.action);
                 tileslist.Add(def);
@@ -453,7 +453,7 @@ namespace com.PrineRex.RENTALIX
                 def.text = "Add 'K' Correction|Factors";
                 // An icon index of -1 means no image is drawn, and the label still sits in the
                 // lower half of the tile.
-                def.iconindex = (int)(-1);
+                def.iconindex = -1;
                 SetUsageOnEmpty(def.action,118);
                 def.usage = GetUsage(def.action);
                 tileslist.Add(def);
@@ -462,7 +462,7 @@ namespace com.PrineRex.RENTALIX
                 def.standard = TranslateTileColor("STEEL");
                 def.action = "VIDHELP";
                 def.text = "View PrineRex|Video Help";
-                def.iconindex = (int)8;
+                def.iconindex = 8;
                 SetUsageOnEmpty(def.action,116);
                 def.usage = GetUsage(def.action);
                 tileslist.Add(def);

@@ -133,7 +133,7 @@ namespace com.PrineRex.RENTALIX
             _destinationroot = rootpath;
 
             // get the overwite policy
-            _overwritemode = (OverwriteMode)RegistryRelated.GetRENTALIXRegistryItem("TransferOverwriteMode",(int)0);
+            _overwritemode = (OverwriteMode)RegistryRelated.GetRENTALIXRegistryItem("TransferOverwriteMode",0);
 
 			//
 			// Required for Windows Form Designer support
@@ -1562,7 +1562,7 @@ namespace com.PrineRex.RENTALIX
                 this.c1FlexGridCreateSites.Rows[i][0] = "";
                 this.c1FlexGridCreateSites.Rows[i][1] = "";
             }
-            c1FlexGridCreateSites.Select(1, (int)0);
+            c1FlexGridCreateSites.Select(1, 0);
             Reconnect();
         }
 
