@@ -185,7 +185,7 @@ namespace com.PrineRex.RENTALIX
                 radioButtonOverwriteSkip.Checked = true;
             }
             // 0 is PromptAction, which is also the registry default.
-            if (0 == (int)_overwritemode)
+            if (OverwriteMode.PromptAction == _overwritemode)
             {
                 radioButtonOverwritePrompt.Checked = true;
             }
