@@ -261,18 +261,10 @@ namespace com.PrineRex.Reports
                 }
                 else
                 {
-                    string[] ff = Directory.GetFiles(_startpath, category + " *" + _tipextension);
-                    string[] cats = _v2tips.GetCategories();
+                    // A tip of a longer category that starts with this name and a space stays.
+                    string[] ff = _v2tips.GetTipFilesForCategory(category);
                     for (int i = 0; i < ff.Length; i++)
                     {
-                        // A tip of a longer category that starts with this name and a space stays.
-                        bool longer = false;
-                        if (cats != null)
-                            foreach (string c in cats)
-                                if (c.Length > category.Length && Path.GetFileName(ff[i]).StartsWith(c + " ", StringComparison.OrdinalIgnoreCase))
-                                    longer = true;
-                        if (longer)
-                            continue;
                         FileInfo uncat = new FileInfo(ff[i]);
                         uncat.Delete();                        
                     }

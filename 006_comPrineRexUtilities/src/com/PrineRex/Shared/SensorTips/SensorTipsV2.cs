@@ -378,6 +378,27 @@ namespace com.PrineRex.Shared.SensorTips
         }
 
         /// <summary>
+        /// The tip files named by the category, a space and a sensor, leaving out those of a longer
+        /// category that starts with this name and a space.
+        /// </summary>
+        public string[] GetTipFilesForCategory(string category)
+        {
+            string[] cats = GetCategories();
+            ArrayList files = new ArrayList();
+            foreach (string name in Directory.GetFiles(_tipspath, category + " *" + _tipextension))
+            {
+                bool longer = false;
+                if (cats != null)
+                    foreach (string c in cats)
+                        if (c.Length > category.Length && Path.GetFileName(name).StartsWith(c + " ", StringComparison.OrdinalIgnoreCase))
+                            longer = true;
+                if (!longer)
+                    files.Add(name);
+            }
+            return (string[])files.ToArray(typeof(string));
+        }
+
+        /// <summary>
         /// Strips the category prefix and the four-character extension, so "Care CO2.rtf" gives
         /// "CO2". The tips of a longer category that starts with this name and a space are left out.
         /// </summary>
@@ -387,8 +408,7 @@ namespace com.PrineRex.Shared.SensorTips
             {
                 category = category.Trim();
 
-                string[] s = Directory.GetFiles(_tipspath, category + " *" + _tipextension);
-                string[] cats = GetCategories();
+                string[] s = GetTipFilesForCategory(category);
 
                 if (s == null)
                     return null;
@@ -399,13 +419,6 @@ namespace com.PrineRex.Shared.SensorTips
                 int categorylength = category.Length;
                 foreach (string name in s)
                 {
-                    bool longer = false;
-                    if (cats != null)
-                        foreach (string c in cats)
-                            if (c.Length > categorylength && Path.GetFileName(name).StartsWith(c + " ", StringComparison.OrdinalIgnoreCase))
-                                longer = true;
-                    if (longer)
-                        continue;
                     int start = name.ToLower().IndexOf(category.ToLower());
                     string tiplong = name.Substring(start + categorylength).Trim();
                     tiplong = tiplong.Substring(0, tiplong.Length - 4);    // .rtf
