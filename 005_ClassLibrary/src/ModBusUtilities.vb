@@ -119,7 +119,7 @@ Public Module ModBusUtilities
     End Function
 
     ''' <summary>
-    ''' Unlike ToRegs, each byte gets a register of its own, the null included: "AB" gives 65, 66,
+    ''' Unlike ToRegs, each character gets a register of its own, the null included: "AB" gives 65, 66,
     ''' 0.
     ''' </summary>
     Public Function UnicodeToRegs(ByVal str As String) As UShort()
@@ -127,9 +127,9 @@ Public Module ModBusUtilities
         Dim strBytes() As Byte
 
         str = str + vbNullChar
-        strBytes = Text.Encoding.ASCII.GetBytes(str)
-        For index = 0 To strBytes.Length - 1
-            regList.Add(strBytes(index))
+        strBytes = Text.Encoding.Unicode.GetBytes(str)
+        For index = 0 To strBytes.Length - 1 Step 2
+            regList.Add(BitConverter.ToUInt16(strBytes, index))
         Next
         Return regList.ToArray
     End Function
