@@ -43,7 +43,7 @@ Public Class RemoteCommon
         Try
             client.GetStream.Write(bts, 0, bts.Length)
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 End Class

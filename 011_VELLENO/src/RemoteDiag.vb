@@ -45,8 +45,7 @@ Public Class RemoteDiag
         client = RemoteCommon.ConnectRemoteServer(RemoteCommon.VELLENOPort)
         If client.Connected Then
             LabelStatus.Text = "Connected to " & RemoteCommon.ServerName
-            RemoteCommon.SendTcpMsg(client, RemoteCommon.MessageTypes.MT_RegisterSN, System.Text.Encoding.ASCII.GetBytes(serialNum))
-            TimerReceive.Enabled = True
+            If Send(RemoteCommon.MessageTypes.MT_RegisterSN, System.Text.Encoding.ASCII.GetBytes(serialNum)) Then TimerReceive.Enabled = True
         Else
             LabelStatus.Text = "Could not connect to " & RemoteCommon.ServerName
             ButtonSend.Enabled = False
@@ -55,7 +54,7 @@ Public Class RemoteDiag
 
     Private Sub ButtonSend_Click(sender As Object, e As EventArgs) Handles ButtonSend.Click
         If client Is Nothing OrElse Not client.Connected Then Exit Sub
-        RemoteCommon.SendTcpMsg(client, RemoteCommon.MessageTypes.MT_Data, System.Text.Encoding.UTF8.GetBytes(TextBoxSend.Text))
+        If Not Send(RemoteCommon.MessageTypes.MT_Data, System.Text.Encoding.UTF8.GetBytes(TextBoxSend.Text)) Then Exit Sub
         TextBoxLog.AppendText("> " & TextBoxSend.Text & vbCrLf)
         TextBoxSend.Clear()
     End Sub
@@ -89,7 +88,7 @@ Public Class RemoteDiag
             Case RemoteCommon.MessageTypes.MT_Data
                 TextBoxLog.AppendText(System.Text.Encoding.UTF8.GetString(payload) & vbCrLf)
             Case RemoteCommon.MessageTypes.MT_RequestSN
-                RemoteCommon.SendTcpMsg(client, RemoteCommon.MessageTypes.MT_RegisterSN, System.Text.Encoding.ASCII.GetBytes(serialNum))
+                Send(RemoteCommon.MessageTypes.MT_RegisterSN, System.Text.Encoding.ASCII.GetBytes(serialNum))
             Case RemoteCommon.MessageTypes.MT_CAL_DATE_SET_REQ
                 ' Two RTCC values: calibration date, then due date.
                 Dim br As New IO.BinaryReader(New IO.MemoryStream(payload))
@@ -105,6 +104,19 @@ Public Class RemoteDiag
         End Select
     End Sub
 
+    ''' <summary>
+    ''' A failed write ends the session as a failed read does.
+    ''' </summary>
+    Private Function Send(ByVal type As RemoteCommon.MessageTypes, ByVal payload As Byte()) As Boolean
+        Try
+            RemoteCommon.SendTcpMsg(client, type, payload)
+            Return True
+        Catch ex As Exception
+            Disconnected()
+            Return False
+        End Try
+    End Function
+
     Private Sub Disconnected()
         TimerReceive.Enabled = False
         ButtonSend.Enabled = False
@@ -117,7 +129,7 @@ Public Class RemoteDiag
     End Sub
 
     Private Sub RemoteDiag_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
-        If client IsNot Nothing AndAlso client.Connected Then RemoteCommon.SendTcpMsg(client, RemoteCommon.MessageTypes.MT_Close_ALL, Nothing)
+        If client IsNot Nothing AndAlso client.Connected Then Send(RemoteCommon.MessageTypes.MT_Close_ALL, Nothing)
         Disconnected()
     End Sub
 End Class
