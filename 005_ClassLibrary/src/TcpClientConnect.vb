@@ -16,10 +16,10 @@ Public Class TcpClientConnect
         Dim s As String = Nothing
         Dim ipAddr As IPAddress
 
+        ClosePort()
         tcpClient = New TcpClient
 
         ipAddr = New IPAddress(0)
-        ClosePort()
         If Not (IPAddress.TryParse(IPString, ipAddr)) Then
             Dim result As IAsyncResult = tcpClient.BeginConnect(IPString, port, Nothing, Nothing)
             result.AsyncWaitHandle.WaitOne(ConnectTimeoutMs, False)
@@ -58,8 +58,9 @@ Public Class TcpClientConnect
     End Function
 
     Public Sub ClosePort()
-        If IsConnected() Then
+        If tcpClient IsNot Nothing Then
             tcpClient.Close()
+            tcpClient = Nothing
         End If
     End Sub
 
