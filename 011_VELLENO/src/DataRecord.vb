@@ -25,7 +25,7 @@ Public Class PwrData
         ' The write order below is the wire order. It matches the clock bytes FromMessageData
         ' reads back: XReg, weekday, seconds, minutes, hours, date, month, year.
         Dim rtccParts As GlobalData.RtccMain
-        rtccParts = GlobalData.DateTimeToRtcc(dateTimeIn, True)
+        rtccParts = GlobalData.DateTimeToRtcc(dateTimeIn, hour24)
         brw.Write(rtccParts.XReg)
         brw.Write(rtccParts.WeekdayBcd)
         brw.Write(rtccParts.SecondsBcd)
@@ -119,7 +119,7 @@ Public Class PwrData
         value.ChgSetMv = brw.ReadUInt16()
         value.ChgSetPwm = brw.ReadUInt16()
 
-        value.BatOrgMs = brw.ReadInt16()
+        value.BatOrgMs = brw.ReadUInt16()
 
         ' The clock bytes go to the shared GlobalData.mainRtcc, not to this instance, so each
         ' decoded message overwrites the application-wide clock copy.
