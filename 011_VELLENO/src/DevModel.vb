@@ -118,7 +118,7 @@ Module DevModel
                         .RhResCenPct = r.ReadInt16()
                         .Co2LmpDrvMv = r.ReadInt16()
                         .Co2LmpDrvMaxMv = r.ReadInt16()
-                        .Co2LmpOnOffMs = r.ReadInt16()
+                        .Co2LmpOnOffMs = r.ReadUInt16()
                         .Co2FilterK = r.ReadSingle
                         .CO2AccPpm = r.ReadInt16()
                         .CO2ResPpm = r.ReadInt16()
@@ -247,7 +247,7 @@ Module DevModel
                         .RhResCenPct = Int16.Parse(reader.ReadLine().Substring(colWidth))
                         .Co2LmpDrvMv = Int16.Parse(reader.ReadLine().Substring(colWidth))
                         .Co2LmpDrvMaxMv = Int16.Parse(reader.ReadLine().Substring(colWidth))
-                        .Co2LmpOnOffMs = Int16.Parse(reader.ReadLine().Substring(colWidth))
+                        .Co2LmpOnOffMs = UInt16.Parse(reader.ReadLine().Substring(colWidth))
                         ' Single.Parse uses the current culture, the same culture AppendFormat
                         ' used to write the number, so the decimal separator matches on one
                         ' machine.
@@ -373,13 +373,13 @@ Module DevModel
                     stringBuilder.AppendFormat(fmt, "RhAccCenPct", .RhAccCenPct)
                     stringBuilder.AppendFormat(fmt, "RhResCenPct", .RhResCenPct)
                     stringBuilder.AppendFormat(fmt, "Co2LmpDrvMv", .Co2LmpDrvMv)
-                    stringBuilder.AppendFormat(fmt, "Co2LmpDrvMaxMv", .Co2LmpDrvMaxMv)
-                    stringBuilder.AppendFormat(fmt, "Co2LmpOnOffMs", .Co2LmpOnOffMs)
+                    stringBuilder.AppendFormat(fmt, "Co2LmpMaxMv", .Co2LmpDrvMaxMv)
+                    stringBuilder.AppendFormat(fmt, "Co2OnOffMs", .Co2LmpOnOffMs)
                     stringBuilder.AppendFormat(fmt, "Co2FilterK", .Co2FilterK)
                     stringBuilder.AppendFormat(fmt, "Co2AccPpm", .CO2AccPpm)
                     stringBuilder.AppendFormat(fmt, "Co2ResPpm", .CO2ResPpm)
                     stringBuilder.AppendFormat(fmt, "VocLmpDrvMv", .VocLmpDrvMv)
-                    stringBuilder.AppendFormat(fmt, "VocLmpDrvMaxMv", .VocLmpDrvMaxMv)
+                    stringBuilder.AppendFormat(fmt, "VocLmpMaxMv", .VocLmpDrvMaxMv)
                     stringBuilder.AppendFormat(fmt, "VocFilterK", .VocFilterK)
                     stringBuilder.AppendFormat(fmt, "VocAccPpb", .VocAccPpb)
                     stringBuilder.AppendFormat(fmt, "VocResPpb", .VocResPpb)
