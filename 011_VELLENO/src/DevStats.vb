@@ -62,6 +62,8 @@ Module DevStats
     Public Function FromMessageData(ByVal msg() As Byte) As String
         Dim msStruct As New IO.MemoryStream(msg, 0, msg.Length)
         Dim brStruct As New IO.BinaryReader(msStruct)
+        Dim savedStats As DevStatsStruct = _DevStats
+        Dim savedCheck As Byte = _CheckByte
 
         Try
             With _DevStats
@@ -170,6 +172,9 @@ Module DevStats
 
         Catch ex As Exception
             MsgBox(ex.Message)
+            _DevStats = savedStats
+            _CheckByte = savedCheck
+            Return String.Empty
         End Try
 
         Return (ToText)
@@ -179,9 +184,10 @@ Module DevStats
 
     ''' <summary>
     ''' Expects the text in the exact line order ToText produces, with each value starting at column
-    ''' colWidth. The DevType line decides which lines are read next. The Check Byte line and any
-    ''' later lines are ignored. Returns False at the first line that is missing, too short or fails
-    ''' to parse, and fields parsed before it stay changed.
+    ''' colWidth, or after the label when the label is longer. The DevType line decides which lines
+    ''' are read next. The Check Byte line and any later lines are ignored. Returns False at the
+    ''' first line that is missing, too short or fails to parse, and fields parsed before it stay
+    ''' changed.
     ''' </summary>
     Public Function FromText(ByVal txt As String) As Boolean
         Dim sr As New System.IO.StringReader(txt)
@@ -242,14 +248,14 @@ Module DevStats
                         .Co2CalTmp = Single.Parse(sr.ReadLine.Substring(colWidth))
                         .VocCalZeroV = Single.Parse(sr.ReadLine.Substring(colWidth))
                         .VocCalSpanV = Single.Parse(sr.ReadLine.Substring(colWidth))
-                        .VocCalSpanPpb = Single.Parse(sr.ReadLine.Substring(colWidth))
+                        .VocCalSpanPpb = Single.Parse(ValueText(sr.ReadLine))
 
-                        .Co2FacCalZero = Single.Parse(sr.ReadLine.Substring(colWidth))
-                        .Co2FacCalSpan = Single.Parse(sr.ReadLine.Substring(colWidth))
+                        .Co2FacCalZero = Single.Parse(ValueText(sr.ReadLine))
+                        .Co2FacCalSpan = Single.Parse(ValueText(sr.ReadLine))
                         .Co2FacCalTmp = Single.Parse(sr.ReadLine.Substring(colWidth))
-                        .VocFacCalZeroV = Single.Parse(sr.ReadLine.Substring(colWidth))
-                        .VocFacCalSpanV = Single.Parse(sr.ReadLine.Substring(colWidth))
-                        .VocFacCalSpanPpb = Single.Parse(sr.ReadLine.Substring(colWidth))
+                        .VocFacCalZeroV = Single.Parse(ValueText(sr.ReadLine))
+                        .VocFacCalSpanV = Single.Parse(ValueText(sr.ReadLine))
+                        .VocFacCalSpanPpb = Single.Parse(ValueText(sr.ReadLine))
 
                     ' Same zeroing as in FromMessageData, so an unknown type leaves no stale
                     ' device fields.
@@ -294,6 +300,11 @@ Module DevStats
 
         Return ok
 
+    End Function
+
+    Private Function ValueText(ByVal line As String) As String
+        Dim v As String = line.Substring(colWidth)
+        Return v.Substring(v.LastIndexOf(" "c) + 1)
     End Function
 
     Private Function ToText() As String
