@@ -196,7 +196,10 @@ Public Class FormCalibration
             ' Puts this sensor's slope and offset back to their session-start values before a
             ' single-point entry. The correction then builds on those, not on an identity set by
             ' an earlier two-point selection.
-            GetCalibrationValues()
+            If GetCalibrationValues() = False Then
+                HideTempPoints()
+                Exit Sub
+            End If
             DevStats._DevStats.TmpSlope = DevStatsSave.TmpSlope
             DevStats._DevStats.TmpOffset = DevStatsSave.TmpOffset
             SetCalibrationValues()
@@ -246,7 +249,10 @@ Public Class FormCalibration
             GroupBoxRHP2.Visible = False
             ButtonSetRHCal.Visible = True
             ' Same reset to session-start values as for temperature single point.
-            GetCalibrationValues()
+            If GetCalibrationValues() = False Then
+                HideRHPoints()
+                Exit Sub
+            End If
             DevStats._DevStats.RhSlope = DevStatsSave.RhSlope
             DevStats._DevStats.RhOffset = DevStatsSave.RhOffset
             SetCalibrationValues()
@@ -295,7 +301,10 @@ Public Class FormCalibration
             GroupBoxCO2P2.Visible = False
             ButtonSetCO2Cal.Visible = True
             ' Same reset to session-start values as for temperature single point.
-            GetCalibrationValues()
+            If GetCalibrationValues() = False Then
+                HideCO2Points()
+                Exit Sub
+            End If
             DevStats._DevStats.Co2Slope = DevStatsSave.Co2Slope
             DevStats._DevStats.Co2Offset = DevStatsSave.Co2Offset
             SetCalibrationValues()
@@ -357,7 +366,10 @@ Public Class FormCalibration
             GroupBoxTvocP1.Visible = True
             ButtonSetTvocCal.Visible = True
             ' Only the TVOC offset is reset to its session-start value; TVOC has no slope here.
-            GetCalibrationValues()
+            If GetCalibrationValues() = False Then
+                HideTvocPoints()
+                Exit Sub
+            End If
             DevStats._DevStats.VocOffset = DevStatsSave.VocOffset
             SetCalibrationValues()
         End If
@@ -462,10 +474,10 @@ Public Class FormCalibration
 
             ' Two-point fit with the lower reference first. For references 20.0 and 30.0 read as
             ' 19.5 and 29.0, slope = 10 / 9.5 ≈ 1.0526 and offset = 20 − 1.0526 × 19.5 ≈ −0.526.
-            slope = (ansR2 - ansR1) / (ansM2 - ansM1)
-            offset = (ansR1 - (slope * ansM1))
-
             Try
+                slope = (ansR2 - ansR1) / (ansM2 - ansM1)
+                offset = (ansR1 - (slope * ansM1))
+
                 ' Temperature offset is stored in hundredths and slope in 1024ths. The example
                 ' above gives TmpOffset ≈ −52.6 and TmpSlope ≈ 1077.9 before conversion to the
                 ' field types. An out-of-range result throws on assignment and is caught below.
@@ -543,11 +555,10 @@ Public Class FormCalibration
                 Exit Sub
             End If
 
-            slope = (ansR2 - ansR1) / (ansM2 - ansM1)
-            offset = (ansR1 - (slope * ansM1))
-
-
             Try
+                slope = (ansR2 - ansR1) / (ansM2 - ansM1)
+                offset = (ansR1 - (slope * ansM1))
+
                 ' RH uses the same scaling as temperature: offset × 100 and slope × 1024.
                 DevStats._DevStats.RhOffset = offset * 100
                 DevStats._DevStats.RhSlope = slope * 1024
@@ -636,11 +647,10 @@ Public Class FormCalibration
             End If
 
 
-            slope = (ansR2 - ansR1) / (ansM2 - ansM1)
-            offset = (ansR1 - (slope * ansM1))
-
-
             Try
+                slope = (ansR2 - ansR1) / (ansM2 - ansM1)
+                offset = (ansR1 - (slope * ansM1))
+
                 ' CO2 offset is stored unscaled, unlike temperature and RH; only the slope is ×
                 ' 1024.
                 DevStats._DevStats.Co2Offset = offset

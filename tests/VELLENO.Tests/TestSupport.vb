@@ -130,3 +130,29 @@ Public Module CsvFiles
         Return file
     End Function
 End Module
+
+''' <summary>
+''' Answers the program's message boxes with their first button (OK or Yes) while a test runs, and
+''' keeps their texts.
+''' </summary>
+Public Class MessageBoxAnswerer
+    Implements IDisposable
+
+    Public ReadOnly Texts As New List(Of String)
+    Private WithEvents timer As New Timer With {.Interval = 100}
+
+    Public Sub New()
+        timer.Start()
+    End Sub
+
+    Private Sub timer_Tick(sender As Object, e As EventArgs) Handles timer.Tick
+        For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Visible AndAlso x.GetType.Name = "MessageBoxForm").ToList
+            Texts.Add(CStr(f.GetType.GetField("msgbox_text", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(f)))
+            f.Controls.OfType(Of Button).First.PerformClick()
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        timer.Dispose()
+    End Sub
+End Class
