@@ -651,7 +651,11 @@ exit_here:
 
             temp = DataGridFile.Rows(rowIdx).Cells("Temp").Value
 
-            LabelTemp.Text = TempFormat(CSng(temp), My.Settings.TemperatureUnits)
+            If IsDBNull(temp) OrElse temp = "" Then
+                LabelTemp.Text = ""
+            Else
+                LabelTemp.Text = TempFormat(CSng(temp), My.Settings.TemperatureUnits)
+            End If
 
             If (DataGridFile.Rows(rowIdx).Cells("Temp OK").Value = "1") Then
                 LabelTemp.BackColor = Color.Empty
@@ -782,7 +786,9 @@ exit_here:
                 Case "Temp"
                     ' The grid always formats temperature in Celsius. The record panel uses the
                     ' TemperatureUnits setting instead.
-                    e.Value = TempFormat(CSng(e.Value), TempUnits.TU_C)
+                    If Not (IsDBNull(e.Value) OrElse e.Value = "") Then
+                        e.Value = TempFormat(CSng(e.Value), TempUnits.TU_C)
+                    End If
                 Case "RH"
                     e.Value = RhFormat(CUShort(e.Value))
                 Case "CO2"
@@ -933,6 +939,8 @@ exit_here:
                 OpenFileDialog1.Filter = "Image files (*.PpImg)|*.PpImg|All files (*.*)|*.*"
 
                 If OpenFileDialog1.ShowDialog() = Windows.Forms.DialogResult.OK Then
+                    ' The chosen image path is stored only when a file was chosen.
+                    My.Settings.lastImageFile = OpenFileDialog1.FileName
                     Try
                         ' The image file is XML-deserialized into img before the upload form
                         ' opens.
@@ -948,8 +956,6 @@ exit_here:
                     End Try
                 End If
             End If
-            ' The chosen image path is stored even when the file dialog was cancelled.
-            My.Settings.lastImageFile = OpenFileDialog1.FileName
         End If
     End Sub
 
@@ -1000,7 +1006,11 @@ exit_here:
                     xlApp.Application.Workbooks.Add()
                     ' The export copies the grid through the clipboard and pastes it at A1. The
                     ' summary rows are included when they are shown.
+                    Clipboard.Clear()
                     CopyDataToClipboardToolStripMenuItem_Click(Nothing, Nothing)
+                    If Not Clipboard.ContainsText() Then
+                        Throw New InvalidOperationException("Clipboard copy failed")
+                    End If
                     Me.Cursor = Windows.Forms.Cursors.WaitCursor
                     xlApp.Range("A1").PasteSpecial(NetOffice.ExcelApi.Enums.XlPasteType.xlPasteAll)
                     xlApp.Columns.AutoFit()
@@ -1104,7 +1114,9 @@ exit_here:
                     ' match what is displayed. Results that do not parse as Single are left out.
                     Select Case column.ColumnName
                         Case "Temp"
-                            inputString = TempFormat(CSng(inputString), TempUnits.TU_C)
+                            If Not (IsDBNull(inputString) OrElse inputString = "") Then
+                                inputString = TempFormat(CSng(inputString), TempUnits.TU_C)
+                            End If
                         Case "RH"
                             inputString = RhFormat(CUShort(inputString))
                         Case "CO2"

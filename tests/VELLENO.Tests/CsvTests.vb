@@ -29,6 +29,21 @@ Public Class CsvTests
     End Sub
 
     <Fact>
+    Public Sub OpenCsv_TakesARecordWithoutTemperature()
+        Dim f = MainForm
+        Dim file = CsvFiles.WriteCsv(TempFolder())
+        IO.File.WriteAllText(file, IO.File.ReadAllText(file).Replace(",24.5,", ",,"))
+        f.ReadCsv(file)
+        f.AddSummaryStats()
+
+        Assert.Equal(2, DataRecords.DataTableRecords.Rows.Count)
+        ' The empty cell is left out of the statistics, so the average is the one temperature.
+        Assert.Equal(f.DataGridFile.Rows(2).Cells("Temp").Value, f.DataGridFile.Rows(4).Cells("Temp").Value)
+        Assert.NotNull(f.DataGridFile.Rows(4).Cells("Temp").Value)
+        Assert.Equal("", f.DataGridFile.Rows(1).Cells("Temp").FormattedValue)
+    End Sub
+
+    <Fact>
     Public Sub RecordPanel_ShowsPmOfLowerChannels()
         Dim f = MainForm
         f.ReadCsv(CsvFiles.WriteCsv(TempFolder()))
