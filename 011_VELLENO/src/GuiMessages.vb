@@ -39,9 +39,9 @@ Module GuiMessages
         Dim mstream As IO.MemoryStream = New IO.MemoryStream(msgData, 0, msgData.Length)
         Dim br As IO.BinaryWriter = New IO.BinaryWriter(mstream)
         With defaultRecipe
-            ' Sizes the name to exactly 16 bytes so the later fields keep fixed offsets; without
-            ' Preserve the array is new and all zeros.
-            ReDim .recipeName(RECIPE_NAME_LEN - 1)
+            ' Sizes the name to exactly 16 bytes so the later fields keep fixed offsets; Preserve
+            ' keeps the stored name and pads any missing bytes with zeros.
+            ReDim Preserve .recipeName(RECIPE_NAME_LEN - 1)
             br.Write(.recipeIdx)
             br.Write(.recipeName)
             br.Write(.cyclesCnt)
@@ -146,7 +146,8 @@ Module GuiMessages
                 currentRecord.channelData(n).chAlarm = br.ReadByte()
             Next
         Catch ex As Exception
-            LogException(ex, "", True)
+            LogException(ex, "", False)
+            Throw
         End Try
 
         MsgXferRecord = currentRecord
@@ -243,7 +244,8 @@ Module GuiMessages
             mbRecData.tpm = mbRecData.mbChData(DataRecords.channelCnt - 1).chSumPM + mbRecData.mbChData(DataRecords.channelCnt - 1).chDiffMass
 
         Catch ex As Exception
-            LogException(ex, "", True)
+            LogException(ex, "", False)
+            Throw
         End Try
 
         MsgMBRecord = mbRecData
@@ -365,8 +367,8 @@ Module GuiMessages
                     ' A reply of 7 bytes or fewer carries no record and ends the transfer.
                     buffLen -= 7
                     If buffLen > 0 Then
-                        ' MsgXferRecord handles its own read errors, so a bad record is still
-                        ' added and the next request still sent.
+                        ' MsgXferRecord rethrows its read errors, so a bad record is not added
+                        ' and the transfer ends in the Catch below.
                         Dim newRecord As DataRecord = MsgXferRecord(br)
                         TableAddRow(newRecord, DataTableRecords)
                         NetUsb.SendCommand(MESSAGES.ACMD_GUI_DATA_XFER_DATA, NET_NODES.UCID_HHGUI, 10, 500)

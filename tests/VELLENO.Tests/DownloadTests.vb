@@ -74,6 +74,19 @@ Public Class DownloadTests
     End Sub
 
     <Fact>
+    Public Sub DownloadReplies_ACutRecordEndsTheTransferWithoutARow()
+        NetUsb.xferInProcess = True
+        Using boxes As New MessageBoxAnswerer
+            Feed(NetUsb.NET_NODES.UCID_HHGUI, NetUsb.MESSAGES.ACMD_GUI_DATA_XFER_REQ, HeaderReply())
+            Feed(NetUsb.NET_NODES.UCID_HHGUI, NetUsb.MESSAGES.ACMD_GUI_DATA_XFER_DATA, RecordReply(1, New Date(2024, 3, 1, 9, 30, 0), 1000000, 2000))
+            Feed(NetUsb.NET_NODES.UCID_HHGUI, NetUsb.MESSAGES.ACMD_GUI_DATA_XFER_DATA, RecordReply(2, New Date(2024, 3, 1, 9, 31, 0), 3000000, 4000).Take(80).ToArray)
+        End Using
+
+        Assert.Equal(1, DataRecords.DataTableRecords.Rows.Count)
+        Assert.False(NetUsb.xferInProcess)
+    End Sub
+
+    <Fact>
     Public Sub ClockMessage_BcdBytesRoundTrip()
         Dim msg As Byte() = Nothing
         Dim t = New Date(2031, 12, 25, 23, 59, 58)
