@@ -17,8 +17,12 @@ Public Class Led
     End Property
 
     Private Sub led_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
-        Dim r As RectangleF = e.Graphics.VisibleClipBounds
+        Dim r As RectangleF = Me.ClientRectangle
         e.Graphics.FillEllipse(Brush, r.Location.X, r.Location.Y, r.Width, r.Height)
+    End Sub
+
+    Private Sub led_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
+        Brush.Dispose()
     End Sub
 
 End Class
