@@ -61,14 +61,16 @@ Module DevModel
     Private _CheckByte As Byte
 
     ''' <summary>
-    ''' Decodes a device message into _DevModel and returns it as editable text. The text is
-    ''' returned even if decoding failed part way.
+    ''' Decodes a device message into _DevModel and returns it as editable text. If decoding fails
+    ''' part way, _DevModel is left as it was and the text is empty.
     ''' </summary>
     Public Function FromMessageData(ByVal msg() As Byte) As String
         ' This line runs before the Try, so a Nothing message throws to the caller instead of
         ' showing a message box.
         Dim rd As MemoryStream = New MemoryStream(msg, 0, msg.Length)
         Dim r As BinaryReader = New BinaryReader(rd)
+        Dim savedModel As DevModelStruct = _DevModel
+        Dim savedCheck As Byte = _CheckByte
         Try
             With _DevModel
                 ' The message starts with four bytes ahead of the record. They are skipped and not
@@ -184,10 +186,11 @@ Module DevModel
 
             End With
         Catch ex As Exception
-            ' A message shorter than its layout raises EndOfStreamException. Fields read before
-            ' that point keep their new values, the rest keep their old ones, and the text is
-            ' still built from the mix.
+            ' A message shorter than its layout raises EndOfStreamException.
             MsgBox(ex.Message,,)
+            _DevModel = savedModel
+            _CheckByte = savedCheck
+            Return String.Empty
         End Try
         Return ToText()
     End Function

@@ -48,6 +48,8 @@ Module DevValue
     Public Function FromMessageData(ByVal msg() As Byte) As String
         Dim msStruct As New IO.MemoryStream(msg, 0, msg.Length)
         Dim brStruct As New IO.BinaryReader(msStruct)
+        Dim savedValue As DevValueStruct = _DevValue
+        Dim savedCheck As Byte = _CheckByte
 
         Try
             With _DevValue
@@ -131,9 +133,11 @@ Module DevValue
 
 
         Catch ex As Exception
-            ' A short message leaves the fields before the failure updated and the rest unchanged,
-            ' and the text is still built.
+            ' A short message leaves the values as they were before it, and no text is built.
             MsgBox(ex.Message)
+            _DevValue = savedValue
+            _CheckByte = savedCheck
+            Return String.Empty
         End Try
 
         Return (ToText)
