@@ -61,14 +61,16 @@ Module DevModel
     Private _CheckByte As Byte
 
     ''' <summary>
-    ''' Decodes a device message into _DevModel and returns it as editable text. The text is
-    ''' returned even if decoding failed part way.
+    ''' Decodes a device message into _DevModel and returns it as editable text. If decoding fails
+    ''' part way, _DevModel is left as it was and the text is empty.
     ''' </summary>
     Public Function FromMessageData(ByVal msg() As Byte) As String
         ' This line runs before the Try, so a Nothing message throws to the caller instead of
         ' showing a message box.
         Dim rd As MemoryStream = New MemoryStream(msg, 0, msg.Length)
         Dim r As BinaryReader = New BinaryReader(rd)
+        Dim savedModel As DevModelStruct = _DevModel
+        Dim savedCheck As Byte = _CheckByte
         Try
             With _DevModel
                 ' The message starts with four bytes ahead of the record. They are skipped and not
@@ -118,7 +120,7 @@ Module DevModel
                         .RhResCenPct = r.ReadInt16()
                         .Co2LmpDrvMv = r.ReadInt16()
                         .Co2LmpDrvMaxMv = r.ReadInt16()
-                        .Co2LmpOnOffMs = r.ReadInt16()
+                        .Co2LmpOnOffMs = r.ReadUInt16()
                         .Co2FilterK = r.ReadSingle
                         .CO2AccPpm = r.ReadInt16()
                         .CO2ResPpm = r.ReadInt16()
@@ -184,10 +186,11 @@ Module DevModel
 
             End With
         Catch ex As Exception
-            ' A message shorter than its layout raises EndOfStreamException. Fields read before
-            ' that point keep their new values, the rest keep their old ones, and the text is
-            ' still built from the mix.
+            ' A message shorter than its layout raises EndOfStreamException.
             MsgBox(ex.Message,,)
+            _DevModel = savedModel
+            _CheckByte = savedCheck
+            Return String.Empty
         End Try
         Return ToText()
     End Function
@@ -247,7 +250,7 @@ Module DevModel
                         .RhResCenPct = Int16.Parse(reader.ReadLine().Substring(colWidth))
                         .Co2LmpDrvMv = Int16.Parse(reader.ReadLine().Substring(colWidth))
                         .Co2LmpDrvMaxMv = Int16.Parse(reader.ReadLine().Substring(colWidth))
-                        .Co2LmpOnOffMs = Int16.Parse(reader.ReadLine().Substring(colWidth))
+                        .Co2LmpOnOffMs = UInt16.Parse(reader.ReadLine().Substring(colWidth))
                         ' Single.Parse uses the current culture, the same culture AppendFormat
                         ' used to write the number, so the decimal separator matches on one
                         ' machine.
@@ -373,13 +376,13 @@ Module DevModel
                     stringBuilder.AppendFormat(fmt, "RhAccCenPct", .RhAccCenPct)
                     stringBuilder.AppendFormat(fmt, "RhResCenPct", .RhResCenPct)
                     stringBuilder.AppendFormat(fmt, "Co2LmpDrvMv", .Co2LmpDrvMv)
-                    stringBuilder.AppendFormat(fmt, "Co2LmpDrvMaxMv", .Co2LmpDrvMaxMv)
-                    stringBuilder.AppendFormat(fmt, "Co2LmpOnOffMs", .Co2LmpOnOffMs)
+                    stringBuilder.AppendFormat(fmt, "Co2LmpMaxMv", .Co2LmpDrvMaxMv)
+                    stringBuilder.AppendFormat(fmt, "Co2OnOffMs", .Co2LmpOnOffMs)
                     stringBuilder.AppendFormat(fmt, "Co2FilterK", .Co2FilterK)
                     stringBuilder.AppendFormat(fmt, "Co2AccPpm", .CO2AccPpm)
                     stringBuilder.AppendFormat(fmt, "Co2ResPpm", .CO2ResPpm)
                     stringBuilder.AppendFormat(fmt, "VocLmpDrvMv", .VocLmpDrvMv)
-                    stringBuilder.AppendFormat(fmt, "VocLmpDrvMaxMv", .VocLmpDrvMaxMv)
+                    stringBuilder.AppendFormat(fmt, "VocLmpMaxMv", .VocLmpDrvMaxMv)
                     stringBuilder.AppendFormat(fmt, "VocFilterK", .VocFilterK)
                     stringBuilder.AppendFormat(fmt, "VocAccPpb", .VocAccPpb)
                     stringBuilder.AppendFormat(fmt, "VocResPpb", .VocResPpb)
