@@ -1101,7 +1101,7 @@ exit_here:
 
             DataGridFile.RowHeadersWidth = 65
             For Each column As DataColumn In drStats.Columns
-                Dim fes As New List(Of Double)
+                Dim values As New List(Of Double)
 
                 ' Count - 5 stops before the four empty summary rows just added, so they never
                 ' feed into their own statistics.
@@ -1126,17 +1126,17 @@ exit_here:
                     End Select
 
                     If Not (IsDBNull(inputString) OrElse Not Single.TryParse(inputString, result)) Then
-                        fes.Add(result)
+                        values.Add(result)
                     End If
                 Next
 
-                If (fes.Count > 0) Then
+                If (values.Count > 0) Then
                     ' Stored as two-decimal text, so the summary rows also display and copy as
                     ' text.
-                    drStats.Rows(drStats.Rows.Count - 4).Item(column.ColumnName) = fes.Min().ToString("F2")
-                    drStats.Rows(drStats.Rows.Count - 3).Item(column.ColumnName) = fes.Max().ToString("F2")
-                    drStats.Rows(drStats.Rows.Count - 2).Item(column.ColumnName) = fes.Average().ToString("F2")
-                    drStats.Rows(drStats.Rows.Count - 1).Item(column.ColumnName) = CalculateStandardDeviation(fes).ToString("F2")
+                    drStats.Rows(drStats.Rows.Count - 4).Item(column.ColumnName) = values.Min().ToString("F2")
+                    drStats.Rows(drStats.Rows.Count - 3).Item(column.ColumnName) = values.Max().ToString("F2")
+                    drStats.Rows(drStats.Rows.Count - 2).Item(column.ColumnName) = values.Average().ToString("F2")
+                    drStats.Rows(drStats.Rows.Count - 1).Item(column.ColumnName) = CalculateStandardDeviation(values).ToString("F2")
                 Else
                     drStats.Rows(drStats.Rows.Count - 4).Item(column.ColumnName) = Nothing
                     drStats.Rows(drStats.Rows.Count - 3).Item(column.ColumnName) = Nothing
