@@ -754,15 +754,15 @@ Module DataRecords
         ' BitVector32 masks chained from nothing are 1, 2, 4 and 8, so only the four lowest status
         ' bits become columns. statusBits 5 yields 1, 0, 1, 0.
         Dim bv As New Collections.Specialized.BitVector32(rec.statusBits)
-        Dim f0 As Integer
-        Dim f1 As Integer
-        Dim f2 As Integer
-        Dim f3 As Integer
+        Dim laserOkMask As Integer
+        Dim flowOkMask As Integer
+        Dim tempOkMask As Integer
+        Dim rhOkMask As Integer
 
-        f0 = bv.[CreateMask]()
-        f1 = bv.[CreateMask](f0)
-        f2 = bv.[CreateMask](f1)
-        f3 = bv.[CreateMask](f2)
+        laserOkMask = bv.[CreateMask]()
+        flowOkMask = bv.[CreateMask](laserOkMask)
+        tempOkMask = bv.[CreateMask](flowOkMask)
+        rhOkMask = bv.[CreateMask](tempOkMask)
 
         ' The date and time text use the current culture's short date and long time patterns.
         dataList.Add(GlobalData.RtccToDateTime(rec.dateTime, True).ToShortDateString)
@@ -775,22 +775,22 @@ Module DataRecords
         dataList.Add(rec.sampleFlowRateCFM.ToString("F1"))
 
         '   status bits
-        If (bv.Item(f0)) Then
+        If (bv.Item(laserOkMask)) Then
             dataList.Add("1")
         Else
             dataList.Add("0")
         End If
-        If (bv.Item(f1)) Then
+        If (bv.Item(flowOkMask)) Then
             dataList.Add("1")
         Else
             dataList.Add("0")
         End If
-        If (bv.Item(f2)) Then
+        If (bv.Item(tempOkMask)) Then
             dataList.Add("1")
         Else
             dataList.Add("0")
         End If
-        If (bv.Item(f3)) Then
+        If (bv.Item(rhOkMask)) Then
             dataList.Add("1")
         Else
             dataList.Add("0")
