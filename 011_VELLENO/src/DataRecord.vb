@@ -633,12 +633,11 @@ Module DataRecords
     End Sub
 
     Public Sub AddCntsDiffFT3(ByVal row As Data.DataRow, rec As DataRecord)
-        Dim nn As Single
+        Dim deltaCount As Single
         Dim cf As Double
         Dim fround As Single
         Dim colName As Object
 
-        nn = rec.sampleTimeSec
         ' Flow is in cubic feet per second, so count / (seconds * cf) is counts per cubic foot.
         ' For example, 600 counts in 60 s at 0.1 CFM sample 0.1 ft3 and give 6000.
         cf = rec.sampleFlowRateCFM / 60.0
@@ -654,10 +653,10 @@ Module DataRecords
                 row.Table.Columns.Add(colName)
             End If
             If (row.Table.Columns.Contains(colName)) Then
-                nn = rec.channelData(ix).chDeltaCount
+                deltaCount = rec.channelData(ix).chDeltaCount
                 If (rec.sampleTimeSec > 0) Then
                     ' Math.Floor drops the fraction, so 5999.9 shows as 5999.
-                    fround = Math.Floor(nn / (rec.sampleTimeSec * cf))
+                    fround = Math.Floor(deltaCount / (rec.sampleTimeSec * cf))
                 Else
                     fround = 0
                 End If
@@ -671,12 +670,11 @@ Module DataRecords
     End Sub
 
     Public Sub AddCntsDiffM3(ByVal row As Data.DataRow, rec As DataRecord)
-        Dim nn As Single
+        Dim deltaCount As Single
         Dim cf As Single
         Dim fround As Single
         Dim colName As Object
 
-        nn = rec.sampleTimeSec
         cf = rec.sampleFlowRateCFM / 60.0
         ' 0.028316847 converts cubic feet to cubic metres. The same 600 counts in 60 s at 0.1 CFM
         ' give 211,888 per cubic metre. cf is Single here but Double in the FT3 version.
@@ -693,9 +691,9 @@ Module DataRecords
                 row.Table.Columns.Add(colName)
             End If
             If (row.Table.Columns.Contains(colName)) Then
-                nn = rec.channelData(ix).chDeltaCount
+                deltaCount = rec.channelData(ix).chDeltaCount
                 If (rec.sampleTimeSec > 0) Then
-                    fround = Math.Floor(nn / (rec.sampleTimeSec * cf))
+                    fround = Math.Floor(deltaCount / (rec.sampleTimeSec * cf))
                 Else
                     fround = 0
                 End If
