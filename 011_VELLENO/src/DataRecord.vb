@@ -402,7 +402,7 @@ Module DataRecords
         For ix As Integer = 0 To rec.channelData.Count - 1
             ' Column names are 1-based. The first row to arrive creates them and later rows reuse
             ' them.
-            colName = String.Format(String.Format("CntsCumRaw Ch{0:0}", ix + 1))
+            colName = String.Format("CntsCumRaw Ch{0:0}", ix + 1)
 
             '
             '   check val, and set it using a string val
@@ -448,7 +448,7 @@ Module DataRecords
         Next
 
         For ix As Integer = 0 To rec.channelData.Count - 1
-            colName = String.Format(String.Format("CntsCumFT3 Ch{0:0}", ix + 1))
+            colName = String.Format("CntsCumFT3 Ch{0:0}", ix + 1)
 
             '
             '   check val, and set it using a string val
@@ -492,7 +492,7 @@ Module DataRecords
         Next
 
         For ix As Integer = 0 To rec.channelData.Count - 1
-            colName = String.Format(String.Format("CntsCumM3 Ch{0:0}", ix + 1))
+            colName = String.Format("CntsCumM3 Ch{0:0}", ix + 1)
 
             '
             '   check val, and set it using a string val
@@ -617,7 +617,7 @@ Module DataRecords
 
         ' CntsDiffRaw
         For ix As Integer = 0 To rec.channelData.Count - 1
-            colName = String.Format(String.Format("CntsDiffRaw Ch{0:0}", ix + 1))
+            colName = String.Format("CntsDiffRaw Ch{0:0}", ix + 1)
 
             '
             '   check val, and set it using a string val
@@ -644,7 +644,7 @@ Module DataRecords
 
         ' CntsDiffFT3
         For ix As Integer = 0 To rec.channelData.Count - 1
-            colName = String.Format(String.Format("CntsDiffFT3 Ch{0:0}", ix + 1))
+            colName = String.Format("CntsDiffFT3 Ch{0:0}", ix + 1)
 
             '
             '   check val, and set it using a string val
@@ -682,7 +682,7 @@ Module DataRecords
 
         ' CntsDiffM3
         For ix As Integer = 0 To rec.channelData.Count - 1
-            colName = String.Format(String.Format("CntsDiffM3 Ch{0:0}", ix + 1))
+            colName = String.Format("CntsDiffM3 Ch{0:0}", ix + 1)
 
             '
             '   check val, and set it using a string val
