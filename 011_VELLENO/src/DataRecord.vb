@@ -602,7 +602,7 @@ Module DataRecords
         t = massNext + massPm
 
         ' TPM adds the last channel's mass to the running total, so it covers every channel.
-        colName = String.Format("TPM")
+        colName = "TPM"
         If (Not row.Table.Columns.Contains(colName)) Then
             row.Table.Columns.Add(colName)
         End If
@@ -708,7 +708,7 @@ Module DataRecords
     Public Sub AddTempF(ByVal row As Data.DataRow, rec As DataRecord)
         Dim colName As Object
 
-        colName = String.Format("TempF")
+        colName = "TempF"
 
         '
         '   check val, and set it using a string val
