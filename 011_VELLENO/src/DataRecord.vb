@@ -832,7 +832,7 @@ Module DataRecords
             tempStr = "No Sensor"
         ElseIf (tempUnits = TempUnits.TU_F) Then
             ' 25 C gives 77. The number becomes text through the current culture.
-            tempStr = (CType(tempIn, Single) * 9 / 5 + 32)
+            tempStr = (tempIn * 9 / 5 + 32)
         Else
             tempStr = tempIn
         End If

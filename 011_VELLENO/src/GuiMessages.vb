@@ -189,7 +189,7 @@ Module GuiMessages
         ReDim msgData(256)
         Dim mstream As IO.MemoryStream = New IO.MemoryStream(msgData, 0, msgData.Length)
         Dim br As IO.BinaryWriter = New IO.BinaryWriter(mstream)
-        br.Write(CType(mbRecCnt, System.UInt32))
+        br.Write(mbRecCnt)
         ReDim Preserve msgData(CInt(br.BaseStream.Position - 1))
         MsgGetMBRecord = True
     End Function
