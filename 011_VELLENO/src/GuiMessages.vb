@@ -342,7 +342,6 @@ Module GuiMessages
                     ' and ends the transfer before any DATA request.
                     Dim xferHead As DataXferResponse = MsgXferResponse(br)
 
-                    '1918.	Perform this check in parsing the header: the ‘cntNumChannels’ value should be legal for VELLENO.
                     TableAddHeader(DataTableRecords, xferHead.header)
                     DataRecords.totalRecordCount = xferHead.cntRecordsFound
                     ' Must be set before the first DATA request, because MsgXferRecord sizes its
