@@ -40,10 +40,6 @@ Public Class RemoteCommon
             bts(0) = CByte(cmd)
         End If
         bts = PacketProto.PacketProtocol.WrapMessage(bts)
-        Try
-            client.GetStream.Write(bts, 0, bts.Length)
-        Catch ex As Exception
-            Throw
-        End Try
+        client.GetStream.Write(bts, 0, bts.Length)
     End Sub
 End Class

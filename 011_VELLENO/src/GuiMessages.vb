@@ -116,39 +116,34 @@ Module GuiMessages
     ''' </summary>
     Public Function MsgXferRecord(ByRef br As IO.BinaryReader) As DataRecord
         Dim currentRecord As DataRecord = Nothing
-        Try
-            ReDim currentRecord.channelData(DataRecords.channelCnt - 1)
-            currentRecord.sequenceNum = br.ReadUInt32()
-            currentRecord.dateTime.XReg = br.ReadByte
-            currentRecord.dateTime.WeekdayBcd = br.ReadByte()
-            currentRecord.dateTime.SecondsBcd = br.ReadByte()
-            currentRecord.dateTime.MinutesBcd = br.ReadByte()
-            currentRecord.dateTime.HoursBcd = br.ReadByte()
-            currentRecord.dateTime.DateBcd = br.ReadByte()
-            currentRecord.dateTime.MonthBcd = br.ReadByte()
-            currentRecord.dateTime.YearBcd = br.ReadByte()
-            currentRecord.location = GlobalData.BytesToString(br.ReadBytes(22))
-            currentRecord.annotation = GlobalData.BytesToString(br.ReadBytes(32))
-            currentRecord.sampleTimeSec = br.ReadSingle()
-            currentRecord.sampleFlowRateCFM = br.ReadSingle()
-            currentRecord.statusBits = br.ReadUInt16()
-            ' Temperature arrives in tenths of a degree: 235 becomes 23.5.
-            currentRecord.tempC = CSng(br.ReadUInt16 / 10)
-            currentRecord.rh = br.ReadUInt16
-            currentRecord.Co2 = br.ReadUInt16
-            currentRecord.Voc = br.ReadUInt16
-            currentRecord.barPres = br.ReadSingle()
+        ReDim currentRecord.channelData(DataRecords.channelCnt - 1)
+        currentRecord.sequenceNum = br.ReadUInt32()
+        currentRecord.dateTime.XReg = br.ReadByte
+        currentRecord.dateTime.WeekdayBcd = br.ReadByte()
+        currentRecord.dateTime.SecondsBcd = br.ReadByte()
+        currentRecord.dateTime.MinutesBcd = br.ReadByte()
+        currentRecord.dateTime.HoursBcd = br.ReadByte()
+        currentRecord.dateTime.DateBcd = br.ReadByte()
+        currentRecord.dateTime.MonthBcd = br.ReadByte()
+        currentRecord.dateTime.YearBcd = br.ReadByte()
+        currentRecord.location = GlobalData.BytesToString(br.ReadBytes(22))
+        currentRecord.annotation = GlobalData.BytesToString(br.ReadBytes(32))
+        currentRecord.sampleTimeSec = br.ReadSingle()
+        currentRecord.sampleFlowRateCFM = br.ReadSingle()
+        currentRecord.statusBits = br.ReadUInt16()
+        ' Temperature arrives in tenths of a degree: 235 becomes 23.5.
+        currentRecord.tempC = CSng(br.ReadUInt16 / 10)
+        currentRecord.rh = br.ReadUInt16
+        currentRecord.Co2 = br.ReadUInt16
+        currentRecord.Voc = br.ReadUInt16
+        currentRecord.barPres = br.ReadSingle()
 
-            ' Each channel is 9 bytes with no padding: size, delta count, alarm.
-            For n = 0 To currentRecord.channelData.Length - 1
-                currentRecord.channelData(n).chSizeUm = br.ReadSingle()
-                currentRecord.channelData(n).chDeltaCount = br.ReadSingle()
-                currentRecord.channelData(n).chAlarm = br.ReadByte()
-            Next
-        Catch ex As Exception
-            LogException(ex, "", False)
-            Throw
-        End Try
+        ' Each channel is 9 bytes with no padding: size, delta count, alarm.
+        For n = 0 To currentRecord.channelData.Length - 1
+            currentRecord.channelData(n).chSizeUm = br.ReadSingle()
+            currentRecord.channelData(n).chDeltaCount = br.ReadSingle()
+            currentRecord.channelData(n).chAlarm = br.ReadByte()
+        Next
 
         MsgXferRecord = currentRecord
     End Function
@@ -201,52 +196,46 @@ Module GuiMessages
     Public Function MsgMBRecord(ByRef br As IO.BinaryReader) As MBDataRecord
         Dim mbRecData As MBDataRecord = Nothing
 
-        Try
-            ReDim mbRecData.mbChData(DataRecords.channelCnt - 1)
-            mbRecData.sequenceNum = br.ReadUInt32()
-            mbRecData.dateTime.XReg = br.ReadByte()
-            mbRecData.dateTime.WeekdayBcd = br.ReadByte()
-            mbRecData.dateTime.SecondsBcd = br.ReadByte()
-            mbRecData.dateTime.MinutesBcd = br.ReadByte()
-            mbRecData.dateTime.HoursBcd = br.ReadByte()
-            mbRecData.dateTime.DateBcd = br.ReadByte()
-            mbRecData.dateTime.MonthBcd = br.ReadByte()
-            mbRecData.dateTime.YearBcd = br.ReadByte()
-            mbRecData.location = GlobalData.BytesToString(br.ReadBytes(22))
-            mbRecData.annotation = GlobalData.BytesToString(br.ReadBytes(32))
-            mbRecData.sampleTimeSec = br.ReadSingle()
-            mbRecData.sampleFlowRateCFM = br.ReadSingle()
-            mbRecData.statusBits = br.ReadUInt16()
-            ' Kept as the raw tenths value, unlike MsgXferRecord, which divides by 10.
-            mbRecData.tempDecC = br.ReadUInt16
-            mbRecData.rh = br.ReadUInt16()
-            mbRecData.Co2 = br.ReadUInt16()
-            mbRecData.tvoc = br.ReadUInt16()
-            mbRecData.barPres = br.ReadSingle()
+        ReDim mbRecData.mbChData(DataRecords.channelCnt - 1)
+        mbRecData.sequenceNum = br.ReadUInt32()
+        mbRecData.dateTime.XReg = br.ReadByte()
+        mbRecData.dateTime.WeekdayBcd = br.ReadByte()
+        mbRecData.dateTime.SecondsBcd = br.ReadByte()
+        mbRecData.dateTime.MinutesBcd = br.ReadByte()
+        mbRecData.dateTime.HoursBcd = br.ReadByte()
+        mbRecData.dateTime.DateBcd = br.ReadByte()
+        mbRecData.dateTime.MonthBcd = br.ReadByte()
+        mbRecData.dateTime.YearBcd = br.ReadByte()
+        mbRecData.location = GlobalData.BytesToString(br.ReadBytes(22))
+        mbRecData.annotation = GlobalData.BytesToString(br.ReadBytes(32))
+        mbRecData.sampleTimeSec = br.ReadSingle()
+        mbRecData.sampleFlowRateCFM = br.ReadSingle()
+        mbRecData.statusBits = br.ReadUInt16()
+        ' Kept as the raw tenths value, unlike MsgXferRecord, which divides by 10.
+        mbRecData.tempDecC = br.ReadUInt16
+        mbRecData.rh = br.ReadUInt16()
+        mbRecData.Co2 = br.ReadUInt16()
+        mbRecData.tvoc = br.ReadUInt16()
+        mbRecData.barPres = br.ReadSingle()
 
-            For n = 0 To mbRecData.mbChData.Length - 1
-                mbRecData.mbChData(n).chSizeUm = br.ReadSingle()
-                mbRecData.mbChData(n).chDiffCnt = br.ReadSingle()
-                mbRecData.mbChData(n).chDiffCntFt3 = br.ReadSingle()
-                mbRecData.mbChData(n).chDiffCntM3 = br.ReadSingle()
-                mbRecData.mbChData(n).chDiffMass = br.ReadSingle()
-                mbRecData.mbChData(n).chSumCnt = br.ReadSingle()
-                mbRecData.mbChData(n).chSumCntFt3 = br.ReadSingle()
-                mbRecData.mbChData(n).chSumCntM3 = br.ReadSingle()
-                mbRecData.mbChData(n).chSumPM = br.ReadSingle()
-                mbRecData.mbChData(n).chAlarm = br.ReadByte()
-                ' Skips the padding so the next channel starts on its 40-byte boundary.
-                br.ReadBytes(3)
-            Next
+        For n = 0 To mbRecData.mbChData.Length - 1
+            mbRecData.mbChData(n).chSizeUm = br.ReadSingle()
+            mbRecData.mbChData(n).chDiffCnt = br.ReadSingle()
+            mbRecData.mbChData(n).chDiffCntFt3 = br.ReadSingle()
+            mbRecData.mbChData(n).chDiffCntM3 = br.ReadSingle()
+            mbRecData.mbChData(n).chDiffMass = br.ReadSingle()
+            mbRecData.mbChData(n).chSumCnt = br.ReadSingle()
+            mbRecData.mbChData(n).chSumCntFt3 = br.ReadSingle()
+            mbRecData.mbChData(n).chSumCntM3 = br.ReadSingle()
+            mbRecData.mbChData(n).chSumPM = br.ReadSingle()
+            mbRecData.mbChData(n).chAlarm = br.ReadByte()
+            ' Skips the padding so the next channel starts on its 40-byte boundary.
+            br.ReadBytes(3)
+        Next
 
-            ' The total is taken from the last channel only. With channelCnt 0 the index is -1,
-            ' which throws and is logged by the Catch below.
-            mbRecData.tpm = mbRecData.mbChData(DataRecords.channelCnt - 1).chSumPM + mbRecData.mbChData(DataRecords.channelCnt - 1).chDiffMass
-
-        Catch ex As Exception
-            LogException(ex, "", False)
-            Throw
-        End Try
+        ' The total is taken from the last channel only. With channelCnt 0 the index is -1,
+        ' which throws to the Catch in Response.
+        mbRecData.tpm = mbRecData.mbChData(DataRecords.channelCnt - 1).chSumPM + mbRecData.mbChData(DataRecords.channelCnt - 1).chDiffMass
 
         MsgMBRecord = mbRecData
     End Function
@@ -366,7 +355,7 @@ Module GuiMessages
                     ' A reply of 7 bytes or fewer carries no record and ends the transfer.
                     buffLen -= 7
                     If buffLen > 0 Then
-                        ' MsgXferRecord rethrows its read errors, so a bad record is not added
+                        ' A short record makes MsgXferRecord throw, so it is not added
                         ' and the transfer ends in the Catch below.
                         Dim newRecord As DataRecord = MsgXferRecord(br)
                         TableAddRow(newRecord, DataTableRecords)
