@@ -1679,7 +1679,7 @@ namespace nsoftware.IPWorksBLE.Cryptography {
 				}
 				bool stateMatches = IsEmpty(this.buq) || this.buq.Equals(GetParam("state"));
 				if (this.bup == 4) {
-					for (int i = 0; i < this.bua.Count; i++) {
+					for (int i = 0; stateMatches && i < this.bua.Count; i++) {
 						string n = ((ResponseParam)(bua[i])).H().ToLower(CultureInfo.InvariantCulture);
 						string v = ((ResponseParam)(bua[i])).G();
 						if (n.Equals("tenant")) {
