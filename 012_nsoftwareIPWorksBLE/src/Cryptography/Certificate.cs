@@ -225,6 +225,7 @@ namespace nsoftware.IPWorksBLE.Cryptography{
           catch (Exception) {
           }
         }
+        loader = null;
         throw new BleException(0x120, "Cannot export certificate.");
       }
       else {
