@@ -731,7 +731,7 @@ internal class ConnectionBase : PacketTransportBase {
             }
             ;
             if(!streamFrame.H()||streamFrame.h==0) {
-               OnStreamClosed(streamFrame.Q);
+               OnStreamOpened(streamFrame.Q);
             }
             ;
             if(streamFrame.C.Length!=0) {
