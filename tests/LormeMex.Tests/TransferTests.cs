@@ -107,6 +107,7 @@ namespace LormeMex.Tests
                     Assert.Empty(Directory.GetFiles(cloud.Destination));
                     Assert.DoesNotContain(pid, cloud.Receipts());
                     Assert.Contains("0 of 1", Ui.Get<Label>(form, "lblStatus").Text);
+                    Assert.Equal("Unpacking failed", Ui.Get<ListView>(form, "listViewProjects").Items[0].SubItems[1].Text);
                 }
             }
         }

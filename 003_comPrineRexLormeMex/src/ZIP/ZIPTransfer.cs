@@ -41,6 +41,8 @@ namespace com.PrineRex.LormeMex.ZIP
             if (File.Exists(projzip))
             {
                 OpenArchive(projzip);
+                if (_archive == null)
+                    return false;
                 ExtractFiles(new FileSet("\\", "*"), _tempPath);
                 return true;
             }
