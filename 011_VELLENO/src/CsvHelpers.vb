@@ -64,20 +64,22 @@ Module CsvHelpers
     ''' <param name="ObjectArray">Array of Objects from Table Fields</param>
     ''' <returns>List of Strings from Fields</returns>
     Private Function Array_To_CSV(ByRef ObjectArray() As Object) As String()
-        ' Quotes are doubled, and a field is wrapped in quotes if it holds a comma, LF or CR. For
-        ' example, a,"b becomes "a,""b".
+        ' Quotes are doubled, and a field is wrapped in quotes if it holds a comma, LF, CR or quote.
+        ' For example, a,"b becomes "a,""b".
         Dim ReturnString(0 To ObjectArray.GetLength(0) - 1) As String
         Dim cleanString As String
 
-        Dim iPosComma, iPosNewLine, iPosReturn As Integer
+        Dim iPosComma, iPosNewLine, iPosReturn, iPosQuote As Integer
         For i As Integer = 0 To ObjectArray.GetLength(0) - 1
             cleanString = Replace(ObjectArray(i).ToString, """", """""")
             iPosComma = InStr(cleanString, ",")
             iPosNewLine = InStr(cleanString, vbLf)
             iPosReturn = InStr(cleanString, vbCr)
+            iPosQuote = InStr(cleanString, """")
             If (iPosComma > 0) _
             Or (iPosNewLine > 0) _
-            Or (iPosReturn > 0) Then
+            Or (iPosReturn > 0) _
+            Or (iPosQuote > 0) Then
                 ReturnString(i) = """" + cleanString + """"
             Else
                 ReturnString(i) = cleanString

@@ -65,6 +65,7 @@ Public Class CsvTests
         Dim f = MainForm
         Dim folder = TempFolder()
         f.ReadCsv(CsvFiles.WriteCsv(folder))
+        DataRecords.DataTableRecords.Rows(0)("Annotation") = "6"" duct"
         Dim saved = Path.Combine(folder, "saved.csv")
 
         Assert.True(CsvHelpers.Table_To_CSV(DataRecords.DataTableRecords, saved, {New String() {"Model", "PX-2"}, New String() {"Serial #", "0102110305"}, New String() {"Last Cal", "1/2/2024"}, New String() {"Channel Count", "2"}}, True))
@@ -78,5 +79,7 @@ Public Class CsvTests
         f.ReadCsv(saved)
         Assert.Equal(2, DataRecords.DataTableRecords.Rows.Count)
         Assert.Equal("3000000", DataRecords.DataTableRecords.Rows(1)("Ch1 Count"))
+        ' A note that holds a quote is quoted, so it reads back as written.
+        Assert.Equal("6"" duct", DataRecords.DataTableRecords.Rows(0)("Annotation"))
     End Sub
 End Class
