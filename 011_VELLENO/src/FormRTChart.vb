@@ -216,9 +216,9 @@ Public Class FormRTChart
                 Case DialogResult.Cancel
                     e.Cancel = True
             End Select
-            If Not e.Cancel Then
-                StopSampling()
-            End If
+        End If
+        If Not e.Cancel Then
+            StopSampling()
         End If
     End Sub
 

@@ -161,4 +161,22 @@ Public Class ChartTests
             Assert.Equal("0.3um", loaded.ChartSetup.TraceSettings.Rows(0)("TLabel"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub TcpSampling_ClosingBeforeAnyRecordStopsTheInstrument()
+        Dim instrument As New ModbusInstrument
+        Dim setup As New ChartSetup(Nothing)
+        setup.ComLink = ComLink.Tcp
+        setup.IPAddress = "127.0.0.1"
+        setup.IPPort = instrument.Port
+        Settings.RTChartSetup = setup
+
+        Using form As New FormRTChart
+            form.Show()
+            Call_(form, "PictureBoxStartStop_Click", Nothing, EventArgs.Empty)
+            Assert.Equal(CUShort(1), instrument.Registers(mbRegisters.SamplingStartStop))
+            form.Close()
+        End Using
+        Assert.Equal(CUShort(0), instrument.Registers(mbRegisters.SamplingStartStop))
+    End Sub
 End Class
