@@ -153,6 +153,7 @@ namespace com.PrineRex.Reports
                 fs = new FileStream(datfile, FileMode.Open);
                 BinaryReader br = new BinaryReader(fs);
                 BinaryFormatter formatter = new BinaryFormatter();
+                formatter.Binder = new SubstitutionDataBinder();
                 _oldvalues = formatter.Deserialize(fs) as NameValueCollection;
                 fs.Close();
             }
@@ -292,6 +293,36 @@ namespace com.PrineRex.Reports
             {
                 return "";
             }
+        }
+    }
+
+    /// <summary>
+    /// Lets only the saved values be read back: a NameValueCollection of strings, with its lists
+    /// and its case-insensitive comparers.
+    /// </summary>
+    internal sealed class SubstitutionDataBinder : System.Runtime.Serialization.SerializationBinder
+    {
+        private static readonly Type[] _allowed =
+        {
+            typeof(NameValueCollection), typeof(System.Collections.ArrayList),
+            typeof(System.Collections.CaseInsensitiveHashCodeProvider), typeof(System.Collections.CaseInsensitiveComparer),
+            typeof(System.Globalization.CompareInfo), typeof(System.Globalization.TextInfo),
+            typeof(System.Globalization.SortVersion), typeof(Guid)
+        };
+
+        /// <summary>
+        /// Matches by type name alone, so a file written by another framework version still loads.
+        /// </summary>
+        public override Type BindToType(string assemblyName, string typeName)
+        {
+            foreach (Type type in _allowed)
+            {
+                if (type.FullName == typeName)
+                {
+                    return type;
+                }
+            }
+            throw new System.Runtime.Serialization.SerializationException("Unexpected type in substitution data: " + typeName);
         }
     }
 }

@@ -168,6 +168,27 @@ namespace Reports.Tests
         }
 
         [Fact]
+        public void SubstitutionValuesAreSavedAndOnlyTheirCollectionIsReadBack()
+        {
+            using (ReportTestData d = new ReportTestData())
+            {
+                Substitutions subs = new Substitutions();
+                subs.AddOld("CLIENTNAME", "Acme");
+                Assert.True(subs.Save());
+                Assert.Equal("Acme", new Substitutions().GetDefault("CLIENTNAME"));
+
+                // A data file holding anything but the value collection is not read.
+                using (FileStream fs = new FileStream(d.File("Templates") + "\\myinfo.dat", FileMode.Create))
+                {
+                    new System.Runtime.Serialization.Formatters.Binary.BinaryFormatter().Serialize(fs, new Hashtable { { "CLIENTNAME", "Acme" } });
+                }
+                Substitutions other = new Substitutions();
+                Assert.NotNull(other.StartUpValues);
+                Assert.Null(other.GetDefault("CLIENTNAME"));
+            }
+        }
+
+        [Fact]
         public void TextBlockCategoryIsCreatedAndReadBack()
         {
             using (ReportTestData d = new ReportTestData())
