@@ -51,7 +51,7 @@ namespace com.PrineRex.Utilities
         {
             try
             {
-                if (p.CompareTo("0465") == 0)
+                if (p.CompareTo(new WolfRegistry("UI").GetEncryptedRegistryItem("ServicePassword", "0465")) == 0)
                 {
                     return true;
                 }
@@ -66,7 +66,7 @@ namespace com.PrineRex.Utilities
         {
             try
             {
-                if (p.CompareTo("0512") == 0)
+                if (p.CompareTo(new WolfRegistry("UI").GetEncryptedRegistryItem("ExitToOSPassword", "0512")) == 0)
                 {
                     return true;
                 }
@@ -80,7 +80,7 @@ namespace com.PrineRex.Utilities
         {
             try
             {
-                if (p.CompareTo("1111") == 0)
+                if (p.CompareTo(new WolfRegistry("UI").GetEncryptedRegistryItem("DevelopmentPassword", "1111")) == 0)
                 {
                     return true;
                 }
@@ -94,7 +94,7 @@ namespace com.PrineRex.Utilities
         {
             try
             {
-                if (p.CompareTo("0312") == 0)
+                if (p.CompareTo(new WolfRegistry("UI").GetEncryptedRegistryItem("DLOPassword", "0312")) == 0)
                 {
                     return true;
                 }
@@ -108,7 +108,7 @@ namespace com.PrineRex.Utilities
         {
             try
             {
-                if (p.CompareTo("0718") == 0)
+                if (p.CompareTo(new WolfRegistry("UI").GetEncryptedRegistryItem("PocketControllerPassword", "0718")) == 0)
                 {
                     return true;
                 }
@@ -122,7 +122,7 @@ namespace com.PrineRex.Utilities
         {
             try
             {
-                if (p.CompareTo("0203") == 0)
+                if (p.CompareTo(new WolfRegistry("UI").GetEncryptedRegistryItem("IEPassword", "0203")) == 0)
                 {
                     return true;
                 }
@@ -135,7 +135,7 @@ namespace com.PrineRex.Utilities
         {
             try
             {
-                if (p.CompareTo("0212") == 0)
+                if (p.CompareTo(new WolfRegistry("UI").GetEncryptedRegistryItem("DebugLoggingPassword", "0212")) == 0)
                 {
                     return true;
                 }
@@ -149,7 +149,7 @@ namespace com.PrineRex.Utilities
         {
             try
             {
-                if (p.CompareTo("0516") == 0)
+                if (p.CompareTo(new WolfRegistry("UI").GetEncryptedRegistryItem("DevTestPassword", "0516")) == 0)
                 {
                     return true;
                 }
@@ -163,7 +163,7 @@ namespace com.PrineRex.Utilities
         {
             try
             {
-                if (p.CompareTo("0646") == 0)
+                if (p.CompareTo(new WolfRegistry("UI").GetEncryptedRegistryItem("KillRadioPassword", "0646")) == 0)
                 {
                     return true;
                 }
@@ -180,7 +180,7 @@ namespace com.PrineRex.Utilities
         {
             try
             {
-                if (p.CompareTo("0202") == 0)
+                if (p.CompareTo(new WolfRegistry("UI").GetEncryptedRegistryItem("LiveUpdatePassword", "0202")) == 0)
                 {
                     return true;
                 }

@@ -154,6 +154,23 @@ namespace Shared.Tests
         }
 
         [Fact]
+        public void ServicePasswordIsTakenFromItsSetting()
+        {
+            WolfRegistry ui = new WolfRegistry("UI");
+            Assert.True(WolfPassword.CheckServicePassword("0465"));
+            ui.WriteEncryptedRegistryItem("ServicePassword", "8642");
+            try
+            {
+                Assert.True(WolfPassword.CheckServicePassword("8642"));
+                Assert.False(WolfPassword.CheckServicePassword("0465"));
+            }
+            finally
+            {
+                ui.DeleteEntry("ServicePassword");
+            }
+        }
+
+        [Fact]
         public void NotesOfLocationInMissingFolderAreNone()
         {
             using (TempDir d = new TempDir())
