@@ -39,6 +39,8 @@ namespace Rentalix.Tests
             MainForm m = new MainForm(args);
             m.Show();
             Ui.Pump(200);
+            // A registration reminder that is due shows and is closed here, not over a later dialog.
+            Ui.PumpUntil(() => !Ui.Field<Timer>(m, "timerRegister").Enabled);
             return m;
         }
 
