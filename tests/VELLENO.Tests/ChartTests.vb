@@ -100,6 +100,17 @@ Public Class ChartTests
         Return form.GetType.GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(form)
     End Function
 
+    ''' <summary>
+    ''' The graph's setting: Modbus TCP to the instrument on 127.0.0.1.
+    ''' </summary>
+    Private Shared Sub PointGraphAt(ByVal instrument As ModbusInstrument)
+        Dim setup As New ChartSetup(Nothing)
+        setup.ComLink = ComLink.Tcp
+        setup.IPAddress = "127.0.0.1"
+        setup.IPPort = instrument.Port
+        Settings.RTChartSetup = setup
+    End Sub
+
     <Fact>
     Public Sub TcpSampling_ReadsNewRecordIntoTracesAndSavesAsPpcd()
         Dim instrument As New ModbusInstrument
@@ -111,11 +122,7 @@ Public Class ChartTests
         instrument.Registers(mbRegisters.Temp) = 235
         instrument.Registers(mbRegisters.Co2) = 65534
 
-        Dim setup As New ChartSetup(Nothing)
-        setup.ComLink = ComLink.Tcp
-        setup.IPAddress = "127.0.0.1"
-        setup.IPPort = instrument.Port
-        Settings.RTChartSetup = setup
+        PointGraphAt(instrument)
 
         Using form As New FormRTChart
             form.Show()
@@ -165,11 +172,7 @@ Public Class ChartTests
     <Fact>
     Public Sub TcpSampling_ClosingBeforeAnyRecordStopsTheInstrument()
         Dim instrument As New ModbusInstrument
-        Dim setup As New ChartSetup(Nothing)
-        setup.ComLink = ComLink.Tcp
-        setup.IPAddress = "127.0.0.1"
-        setup.IPPort = instrument.Port
-        Settings.RTChartSetup = setup
+        PointGraphAt(instrument)
 
         Using form As New FormRTChart
             form.Show()
