@@ -1063,7 +1063,7 @@ namespace nsoftware.IPWorksBLE.Cryptography {
                 bgv += read;
                 if (T == 1) {
                   if (H > 0) {
-                    read = System.Math.Min(read, (int) (H - bgu));
+                    read = System.Math.Min(read, (int) (H - bim.l()));
                   }
                   if (read > 0) {
                     bim.k(buffer, 0, read);
