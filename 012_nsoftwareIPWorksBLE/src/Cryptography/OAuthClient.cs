@@ -1029,7 +1029,7 @@ namespace nsoftware.IPWorksBLE.Cryptography {
 				string s_out = "";
 				try {
 					byte[] hash = CryptoUtil.M("SHA256", DataUtil.hm(fh));
-					s_out = DataUtil.b(hash);
+					s_out = DataUtil.G(DataUtil.b(hash), "=")[0].Replace("+", "-").Replace("/", "_");
 				} catch (Exception e) {
 				}
 				return s_out;
