@@ -5,8 +5,8 @@ using Windows.Devices.Bluetooth;
 using Windows.Devices.Bluetooth.GenericAttributeProfile;
 namespace nsoftware.IPWorksBLE.Cryptography{
 	/// <summary>
-	/// Wraps one GATT service. It holds the identifier lists of its characteristics and included
-	/// services, which are filled elsewhere.
+	/// Wraps one GATT service. It holds the identifier lists of its characteristics, included
+	/// services and parent services, which are filled elsewhere.
 	/// </summary>
 	internal sealed class Service2 : ICloneableBase {
 		internal GattDeviceService Service;
@@ -14,6 +14,7 @@ namespace nsoftware.IPWorksBLE.Cryptography{
 		private string uuid;
 		internal List<string> Characteristics;
 		internal List<string> IncludedServices;
+		internal List<string> ParentServices;
 
 		public Service2() : this(null, null) {}
 
@@ -24,6 +25,7 @@ namespace nsoftware.IPWorksBLE.Cryptography{
 			this.uuid = (service != null) ? UuidHelper.S(service.Uuid) : "";
 			Characteristics = new List<string>();
 			IncludedServices = new List<string>();
+			ParentServices = new List<string>();
 		}
 		
 		public string GetUuid() {
@@ -33,10 +35,13 @@ namespace nsoftware.IPWorksBLE.Cryptography{
 			return this.Identifier;
 		}
 		/// <summary>
-		/// Both lists are joined with commas in insertion order. An empty list gives "".
+		/// Each list is joined with commas in insertion order. An empty list gives "".
 		/// </summary>
 		public string GetIncludedServiceUuids() {
 			return string.Join(",", IncludedServices);
+		}
+		public string GetParentServiceUuids() {
+			return string.Join(",", ParentServices);
 		}
 		public string GetCharacteristicUuids() {
 			return string.Join(",", Characteristics);

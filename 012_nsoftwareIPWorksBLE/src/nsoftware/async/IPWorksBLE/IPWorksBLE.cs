@@ -1070,8 +1070,7 @@ sealed class BleclientExtraValues : LicenseProvider {
       {
         try
         {
-          // The value is read from GetCharacteristicUuids.
-          return obj.GetCharacteristicUuids();
+          return obj.GetParentServiceUuids();
         }
         catch(NativeException e)
         {
