@@ -112,6 +112,9 @@ namespace com.PrineRex.Reports
 
             checkedListBoxEquipment.Items.Clear();
             checkedListBoxSensors.Items.Clear();
+            // Turned off before the sensors are listed, so its change handler clears none of the
+            // checks restored below.
+            checkBoxIncludeSensors.Checked = false;
 
             string[] list = _equipment.ModelNumbers;
 

@@ -331,6 +331,31 @@ namespace Reports.Tests
         }
 
         [Fact]
+        public void EquipmentStepEditedInPlaceKeepsItsSensors()
+        {
+            using (ReportTestData d = EquipmentData())
+            {
+                d.Set("Directory:Sensors", d.File("Sensors") + "\\");
+                Directory.CreateDirectory(d.File("Sensors"));
+                File.WriteAllText(d.File("Sensors/CO-1.rtf"), RTFConverter.StringToRTF("CO sensor."));
+                ReportFile rf = new ReportFile(new ErrorLogger(false));
+                Report_Equipment_Storage s = new Report_Equipment_Storage();
+                s.selectedsensors = "CO-1,";
+                s.sensors = true;
+                rf.Add(new Report_Equipment(s));
+                // as the designer opens the step for an in-place edit
+                using (ReportWiz_AddEquipment step = new ReportWiz_AddEquipment(rf))
+                {
+                    step.SetInPlaceEdit(s, 0);
+                    step.Show();
+                    Click(step, "Next >>");
+                }
+                Report_Equipment_Storage saved = (Report_Equipment_Storage)((Report_Equipment)rf.FindType(typeof(Report_Equipment))).Storage;
+                Assert.Equal("CO-1,", saved.selectedsensors);
+            }
+        }
+
+        [Fact]
         public void MeasurementParameterAndOutdoorAirTablesFindTheirLocations()
         {
             using (ReportTestData d = new ReportTestData())
