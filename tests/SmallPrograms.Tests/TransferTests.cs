@@ -108,6 +108,8 @@ namespace SmallPrograms.Tests
                     Assert.Equal(File.ReadAllBytes(clx), File.ReadAllBytes(gotclx));
                     Assert.False(new FileInfo(gotloc).IsReadOnly);
                     Assert.True(new FileInfo(gotclx).IsReadOnly);
+                    // the transfer copy stays writable, so the same file downloads again (Windows deletes no read-only file)
+                    Assert.False(new FileInfo(Form1._APPFOLDER + "old.clx").IsReadOnly);
 
                     // Open Last File: with no program for .loc files here, RENTALIX opens it (its single-instance pipe kept apart).
                     string tmp = Environment.GetEnvironmentVariable("TMPDIR"), viewertmp = Ui.TempFolder();

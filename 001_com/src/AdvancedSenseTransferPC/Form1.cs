@@ -830,7 +830,7 @@ namespace AdvancedSenseTransferPC
 							 tempfileinfo.Extension.ToLower().CompareTo(".lsx") == 0 )
 						{
 							destinationinfo.Refresh();	// Mono keeps the "not there" it read before the copy
-							destinationinfo.Attributes = tempfileinfo.Attributes = FileAttributes.ReadOnly;
+							destinationinfo.Attributes = FileAttributes.ReadOnly;
 						}
 
 						destinationfileandpath = string_destinationfile;
