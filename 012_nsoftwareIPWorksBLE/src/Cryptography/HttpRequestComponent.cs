@@ -2213,8 +2213,9 @@ namespace nsoftware.IPWorksBLE.Cryptography {
             }
           }
         } catch (System.Exception ex) {
-          FireError(305,"Faield to compress the post data: " + BleException.MessageOf(ex));
-          return null;
+          BleException error = new BleException(ex, 305, "Failed to compress the post data: " + BleException.MessageOf(ex));
+          FireError(error.ErrorCode(), error.ErrorMessage());
+          throw (error);
         }
       }
       return bit.Y();
@@ -2224,6 +2225,8 @@ namespace nsoftware.IPWorksBLE.Cryptography {
       try {
         IDataStream stream = this.GetCompressedStream();
         return stream == null ? 0 : stream.Qy();
+      } catch (BleException) {
+        throw;
       } catch (System.Exception) {
         return 0;
       }
