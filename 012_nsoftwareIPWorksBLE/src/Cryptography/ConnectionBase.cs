@@ -710,16 +710,14 @@ internal class ConnectionBase : PacketTransportBase {
          case 14:
          case 15:
             // Types 8 to 15 are STREAM frames, with the OFF, LEN and FIN bits in the type. An
-            // unknown ID either opens a new peer stream or, if the ID is already retired, aborts
-            // the rest of this packet.
+            // unknown ID either opens a new peer stream or, if the ID is already retired, the
+            // frame is ignored and the rest of this packet is still processed and acknowledged.
             mC streamFrame=(mC)frame;
             zh dataStream=streams.k(streamFrame.Q);
             if(dataStream==null) {
                if(streams.N(streamFrame.Q)) {
                   LogVerbose("Recv STREAM frame for an old stream: "+(streamFrame.Q).ToString()+", ignore it");
-                  // This return also skips the ackManager.QJ call at the end, so the packet is not
-                  // recorded for acknowledgement.
-                  return ;
+                  break ;
                }
                LogVerbose("Open stream: "+(streamFrame.Q).ToString());
                dataStream=streams.S(streamFrame.Q);
