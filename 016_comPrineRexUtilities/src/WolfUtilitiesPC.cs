@@ -830,7 +830,7 @@ namespace com.PrineRex.Utilities
             }
         }
 
-        public void AddForm(string path)
+        public bool AddForm(string path)
         {
             string formname = DirectoryRelated.RemoveExt(DirectoryRelated.RemovePath(path));
             string destpath = _path + formname + _formextension;
@@ -839,9 +839,11 @@ namespace com.PrineRex.Utilities
                 File.Copy(path, destpath, true);
                 FileInfo dest = new FileInfo(destpath);
                 dest.Attributes = FileAttributes.ReadOnly;
+                return true;
             }
             catch
             {
+                return false;
             }
         }
         public static bool IsHidden(string path)
