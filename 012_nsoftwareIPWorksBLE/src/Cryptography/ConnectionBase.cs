@@ -710,8 +710,8 @@ internal class ConnectionBase : PacketTransportBase {
          case 14:
          case 15:
             // Types 8 to 15 are STREAM frames, with the OFF, LEN and FIN bits in the type. An
-            // unknown ID either opens a new peer stream or, if the ID is already retired, the
-            // frame is ignored and the rest of this packet is still processed and acknowledged.
+            // unknown ID either opens a new peer stream or, if the ID is already retired, is
+            // ignored; the rest of this packet is still processed and acknowledged.
             mC streamFrame=(mC)frame;
             zh dataStream=streams.k(streamFrame.Q);
             if(dataStream==null) {
